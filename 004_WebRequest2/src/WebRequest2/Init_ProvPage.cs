@@ -1,0 +1,6 @@
+namespace WebRequest2
+{
+    class Init_ProvPage
+    {
+    }
+}
