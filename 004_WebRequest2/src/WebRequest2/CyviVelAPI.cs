@@ -9,7 +9,7 @@ namespace WebRequest2
 {
     public class CyviVelAPI
     {
-        private const string BASE_URL = "https://pos-api.members.example";
+        private static readonly string BASE_URL = System.Configuration.ConfigurationManager.AppSettings["BaseUrl"] ?? "https://pos-api.members.example";
         private const string URL_HEALTH = "/health";
         private const string URL_SENDMEMBER = "/members/card";
         private const string URL_RECVMEMBER = "/members?pos_member_id={0}";
