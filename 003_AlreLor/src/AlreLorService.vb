@@ -48,7 +48,7 @@ Public Class AlreLorService
     ''' space-joined list, and "ret" covers result files. Every entry is three letters, so a match
     ''' is always a whole entry.
     ''' </summary>
-    Shared AllTypes As String = String.Join(" ", New String() {FID_COUPON, FID_CHECKIN, FID_CHECKOUT, FID_JOINCI, FID_CHECKOUT, FID_LEAVECO, FID_GETROOMINFO, "ret"})
+    Shared AllTypes As String = String.Join(" ", New String() {FID_COUPON, FID_CHECKIN, FID_CHECKOUT, FID_JOINCI, FID_GETITEM, FID_LEAVECO, FID_GETROOMINFO, "ret"})
 
     ''' <summary>
     ''' RTM 受付開始通知待ち
