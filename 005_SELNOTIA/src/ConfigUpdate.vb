@@ -38,7 +38,7 @@ Public Class ConfigUpdate
 
         ' 追加があれば設定を読み直す
         If _UpdateCounter > 0 Then
-            ConfigurationManager.RefreshSection("applicationSettings/SELNOTIA.MySettings")
+            ConfigurationManager.RefreshSection("applicationSettings/SELNOTIA.My.MySettings")
             My.Settings.Reload()
             Logger.WriteTrace("Config", "Reload...")
         End If
@@ -72,11 +72,11 @@ Public Class ConfigUpdate
 
         Select Case scope
             Case 1
-                node = doc.DocumentElement.SelectSingleNode(String.Format("/configuration/userSettings/SELNOTIA.MySettings/setting[@name='{0}']", name))
-                parentPath = "/configuration/userSettings/SELNOTIA.MySettings"
+                node = doc.DocumentElement.SelectSingleNode(String.Format("/configuration/userSettings/SELNOTIA.My.MySettings/setting[@name='{0}']", name))
+                parentPath = "/configuration/userSettings/SELNOTIA.My.MySettings"
             Case 2
-                node = doc.DocumentElement.SelectSingleNode(String.Format("/configuration/applicationSettings/SELNOTIA.MySettings/setting[@name='{0}']", name))
-                parentPath = "/configuration/applicationSettings/SELNOTIA.MySettings"
+                node = doc.DocumentElement.SelectSingleNode(String.Format("/configuration/applicationSettings/SELNOTIA.My.MySettings/setting[@name='{0}']", name))
+                parentPath = "/configuration/applicationSettings/SELNOTIA.My.MySettings"
         End Select
 
         ' 設定が存在しない場合のみ追加する

@@ -2,18 +2,9 @@ Option Strict On
 Option Explicit On
 
 
-<Global.System.CodeDom.Compiler.GeneratedCodeAttribute("Microsoft.VisualStudio.Editors.SettingsDesigner.SettingsSingleFileGenerator", "16.10.0.0"), _
- Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)> _
+Namespace My
 Partial Friend NotInheritable Class MySettings
     Inherits Global.System.Configuration.ApplicationSettingsBase
-
-    Private Shared defaultInstance As MySettings = CType(Global.System.Configuration.ApplicationSettingsBase.Synchronized(New MySettings()), MySettings)
-
-    Public Shared ReadOnly Property [Default]() As MySettings
-        Get
-            Return defaultInstance
-        End Get
-    End Property
 
     <Global.System.Configuration.UserScopedSettingAttribute(), _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
@@ -1821,3 +1812,4 @@ Partial Friend NotInheritable Class MySettings
         End Set
     End Property
 End Class
+End Namespace
