@@ -185,7 +185,7 @@ Public Class EpsonPrinter
     End Using
   End Function
 
-  Function PrintBitmap(file As String) As Integer
+  Overrides Function PrintBitmap(file As String) As Integer
     CheckInit()
     ' The control is given an absolute path. A relative path resolves against the process's
     ' current directory. The bitmap is printed at its own width and centred.

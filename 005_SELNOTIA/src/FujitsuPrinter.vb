@@ -118,7 +118,7 @@ Public Class FujitsuPrinter
         End Using
     End Function
 
-    Public Function PrintBitmap(ByVal file As String) As Integer
+    Public Overrides Function PrintBitmap(ByVal file As String) As Integer
         CheckInit()
         ' The path is made absolute against the current directory before it is passed to the OPOS
         ' service, and the image is printed at its own size, centred.

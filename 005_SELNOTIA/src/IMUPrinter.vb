@@ -340,7 +340,7 @@ Public Class IMUPrinter : Inherits ReceiptPrinter
         End Using
     End Function
 
-    Public Function PrintBitmap(file As String) As Integer
+    Public Overrides Function PrintBitmap(file As String) As Integer
 
         CheckInit()
 

@@ -20,14 +20,14 @@ Public Class NullMoneyUnit
     ''' <summary>
     ''' Each deposit session starts from zero; the callback runs synchronously before returning.
     ''' </summary>
-    Public Overrides Sub AllowDeposit(Optional callback As CallbackDelegate = Nothing)
+    Public Overrides Sub AllowDeposit(callback As CallbackDelegate)
         _Amount = 0
         If callback IsNot Nothing Then
             callback()
         End If
     End Sub
 
-    Public Overrides Sub DisallowDeposit(Optional callback As CallbackDelegate = Nothing)
+    Public Overrides Sub DisallowDeposit(callback As CallbackDelegate)
         If callback IsNot Nothing Then
             callback()
         End If
@@ -36,7 +36,7 @@ Public Class NullMoneyUnit
     ''' <summary>
     ''' change is ignored; the amount is only reset.
     ''' </summary>
-    Public Overrides Sub FinishDeposit(change As Integer, Optional callback As CallbackDelegate = Nothing)
+    Public Overrides Sub FinishDeposit(change As Integer, callback As CallbackDelegate)
         _Amount = 0
         If callback IsNot Nothing Then
             callback()
@@ -59,13 +59,13 @@ Public Class NullMoneyUnit
         RaiseInitializeCompleted(Me, EventArgs.Empty)
     End Sub
 
-    Public Overrides Sub RepayDeposit(Optional callback As CallbackDelegate = Nothing)
+    Public Overrides Sub RepayDeposit(callback As CallbackDelegate)
         If callback IsNot Nothing Then
             callback()
         End If
     End Sub
 
-    Public Overrides Sub Withdrawal(cnt1 As Integer, cnt5 As Integer, cnt10 As Integer, cnt50 As Integer, cnt100 As Integer, cnt500 As Integer, cnt1000 As Integer, cnt2000 As Integer, cnt5000 As Integer, cnt10000 As Integer, Optional callback As CallbackDelegate = Nothing)
+    Public Overrides Sub Withdrawal(cnt1 As Integer, cnt5 As Integer, cnt10 As Integer, cnt50 As Integer, cnt100 As Integer, cnt500 As Integer, cnt1000 As Integer, cnt2000 As Integer, cnt5000 As Integer, cnt10000 As Integer, callback As CallbackDelegate)
         If callback IsNot Nothing Then
             callback()
         End If

@@ -110,7 +110,7 @@ Public Class NPIExPrinter
         Return stat
     End Function
 
-    Public Function PrintBitmap(file As String) As Integer
+    Public Overrides Function PrintBitmap(file As String) As Integer
         Dim result As Long
         Return _NII.NiiBitImagePrintF(_PrinterName, file, result)
     End Function

@@ -210,7 +210,7 @@ Partial Public MustInherit Class ReceiptPrinter
         ' The footer below uses this indent for both paper widths, not only 80 mm.
         Dim spaces As String = Space(5)
         If Not _Paper80 Then
-            With td.CreditTran()
+            With td.CreditTran
                 ret.Add("        {VH2}障害伝票{}")
                 ret.Add("")
                 ret.Add(td.CreditTran.TrnDate.ToString("yyyy年MM月dd日 HH時mm分"))

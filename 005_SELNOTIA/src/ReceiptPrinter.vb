@@ -70,6 +70,13 @@ Partial Public MustInherit Class ReceiptPrinter
     End Sub
 
     ''' <summary>
+    ''' ビットマップファイルを印字する。印字できないプリンタ (NullPrinter) は何もせず 0 を返す。
+    ''' </summary>
+    Public Overridable Function PrintBitmap(file As String) As Integer
+        Return 0
+    End Function
+
+    ''' <summary>
     ''' Prints fixed sample data through the normal receipt path: 10,000 inserted minus 5,550 billed
     ''' gives 4,450 change.
     ''' </summary>

@@ -200,7 +200,7 @@ Public Class TecPrinter
         End Using
     End Function
 
-    Function PrintBitmap(file As String) As Integer
+    Overrides Function PrintBitmap(file As String) As Integer
         CheckInit()
         Dim err As Integer = _Prn.PrintBitmap(PTR_S_RECEIPT, Path.GetFullPath(file), PTR_BM_ASIS, PTR_BC_CENTER)
         Logger.WriteTrace("Printer", "PrintBitmap={0},{1}", _Prn.ResultCode, _Prn.ResultCodeExtended)
