@@ -14,7 +14,7 @@ Partial Public Class DATAs
             If iCnt < If(kind = Mode.SignIn, 1, 4) Then
                 Throw New Exception("Amount.txt の入力値が不正です...." & "," & iCnt)
             End If
-            code = Nothing
+            code = Nothing 'ここから先の例外は一般エラー
             code = Execute(kind)
         Catch ex As Exception
             If code Is Nothing Then code = APIs.ERR_GENERIC

@@ -54,7 +54,7 @@ Public Class CreditcardWindow
         Logger.WriteTrace("DEBUG", "CreditcardWindow e.ActionName[{0}]", e.ActionName)
         ' Reset to the plain cancel-type modal on every action so a leftover IsPaymentCancel
         ' confirmation is not reused for a status message.
-        Modal.ModalType = ModalControl.ModalTypeEnum.IsCancel
+        Modal.ModalType = ModalControl.ModalTypes.IsCancel
         Select Case e.ActionName
             Case "InsertCard", "CheckCard"
                 _First = True
@@ -200,7 +200,7 @@ Public Class CreditcardWindow
 
     Private Sub PaymentCancelButton_Click(sender As Object, e As RoutedEventArgs) Handles PaymentCancelButton.ButtonClick
         ' お支払い中止しますか
-        Modal.ModalType = ModalControl.ModalTypeEnum.IsPaymentCancel
+        Modal.ModalType = ModalControl.ModalTypes.IsPaymentCancel
         Modal.UpdateModalType()
         Modal.Visibility = Windows.Visibility.Visible
     End Sub
@@ -237,7 +237,7 @@ Public Class CreditcardWindow
     Private Sub ShowCancelModal()
         ' Switches back from the confirmation type so the waiting message uses the plain cancel
         ' layout.
-        Modal.ModalType = ModalControl.ModalTypeEnum.IsCancel
+        Modal.ModalType = ModalControl.ModalTypes.IsCancel
 
         ' 中止します
         Modal.TitleText = "中止します" & vbCrLf & "お待ちください。"

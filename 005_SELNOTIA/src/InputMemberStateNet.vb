@@ -120,10 +120,10 @@ Public Class InputMemberStateNet
             End If
         Else
             ' 無効
-            If e.Result = MemberInfoResult.Invalid Then
+            If e.Result = PMHost.ResultCode.ERR_Used Then
                 '使用中
                 WinCon.NotifyAction("MemberUsed")
-            ElseIf e.Result = MemberInfoResult.Expired Then
+            ElseIf e.Result = PMHost.ResultCode.ERR_Expired Then
                 ' 期間外
                 WinCon.NotifyAction("MemberExpired")
             Else

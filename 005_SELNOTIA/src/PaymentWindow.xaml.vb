@@ -148,7 +148,7 @@ Partial Public Class PaymentWindow
 
     Private Sub PaymentCancelButton_Click(sender As Object, e As RoutedEventArgs) Handles PaymentCancelButton.ButtonClick
 
-        Modal.ModalType = ModalControl.mt.PaymentCancel
+        Modal.ModalType = ModalControl.ModalTypes.PaymentCancel
         Modal.UpdateModalType()
         Modal.Visibility = Visibility.Visible
     End Sub

@@ -17,7 +17,7 @@ Public Class RoomErrorWindow
 
         ' InitializeComponent() 呼び出しの後で初期化を追加します。
         _WinCon = wincon
-        Modal.ModalType = ModalControl.ModalTypeId.YesNo
+        Modal.ModalType = ModalControl.ModalTypes.YesNo
         ' Default title; only 00001, ZEROPAYMENT, 00031 and 00032 replace it.
         Modal.TitleText = "エラーが発生しました"
 

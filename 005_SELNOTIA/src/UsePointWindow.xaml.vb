@@ -93,14 +93,14 @@ Public Class UsePointWindow
 #Region "ヘッダフッダ"
     'お会計中断
     Private Sub PaymentCancelButton_ButtonClick(sender As Object, e As RoutedEventArgs) Handles PaymentCancelButton.ButtonClick
-        Modal.ModalType = ModalControl.ModalTypeEnum.PaymentCancel
+        Modal.ModalType = ModalControl.ModalTypes.PaymentCancel
         Modal.UpdateModalType()
         Modal.Visibility = Windows.Visibility.Visible
     End Sub
 
     'お会計
     Private Sub EnterButton_ButtonClick(sender As Object, e As RoutedEventArgs) Handles EnterButton.ButtonClick
-        Modal.ModalType = ModalControl.ModalTypeEnum.UsePointOK
+        Modal.ModalType = ModalControl.ModalTypes.UsePointOK
         If NotUse.IsChecked Then
             Modal.TitleText = "ポイントを使用しません。" & vbCrLf & "よろしいですか？"
         ElseIf AllUse.IsChecked Then

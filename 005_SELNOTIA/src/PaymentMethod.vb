@@ -1,0 +1,71 @@
+''' <summary>
+''' 支払方法。値は SQLite の transactions.paymenttype に保存され、PMHost の CommitCheckout にも
+''' そのまま渡る (PMHost の PaymentMethods: Cash = 1, Credit = 2)。名前は設定 (CATParams、MineRel.cfg の types)
+''' から大文字小文字を区別せずに読まれるので、保存済みデータと設定のために値と名前は変えないこと。
+''' </summary>
+Public Enum PaymentMethod
+    None = 0 ' 未設定
+    Cash = 1 ' 現金
+    CreditCard = 2 ' クレジット
+    DebitCard = 3 ' デビット
+    ' 電子マネー (4～9: 支払は 4～9、残高照会は 6～9 を使う)
+    QuicPay = 4
+    ID = 5
+    TransitIC = 6
+    Edy = 7
+    Waon = 8
+    Nanaco = 9
+    ' 電子マネー選択画面のボタン用の別名
+    EPayQuicPay = QuicPay
+    EPayId = ID
+    EPayTransitIC = TransitIC
+    EPayEdy = Edy
+    EPayWaon = Waon
+    EPayNanaco = Nanaco
+    ' マルチ端末の結果 (PaymentService の名前) を読むための別名
+    Suica = TransitIC
+    Emvcl = ContactlessEmv
+    ' カード
+    CreditCardOffline = 10
+    CreditCardVoid = 11
+    JDebit = 12
+    JDebitOffline = 13
+    UnionPay = 14
+    UnionPayOffline = 15
+    ContactlessEmv = 16
+    ContactlessEmvOffline = 17
+    ContactlessEmvVoid = 18
+    MultiIF = 19
+    ' コード決済 (MineRel)
+    Alipay = 20
+    AuPay = 21
+    DPayment = 22
+    HamaPay = 23
+    LinePay = 24
+    Merpay = 25
+    OkiPay = 26
+    PayPay = 27
+    RakutenPay = 28
+    UnionQRPay = 29
+    WeChatPay = 30
+    YokaPay = 31
+    YuchoPay = 32
+End Enum
+
+''' <summary>
+''' CAT 端末のサービス。名前は PaymentMethod の名前と同じにすること (J_MupsDevice が名前で変換する)。
+''' 0 はどのサービスにも当たらない支払方法 (現金、コード決済) を表す。
+''' </summary>
+Public Enum PaymentService
+    CreditCard = 1
+    DebitCard
+    UnionPay
+    Suica
+    ID
+    QuicPay
+    Edy
+    Waon
+    Nanaco
+    Emvcl
+    MultiIF
+End Enum
