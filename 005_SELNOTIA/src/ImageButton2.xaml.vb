@@ -8,13 +8,13 @@ Imports System.Windows.Media
 Public Class ImageButton2
 
     Public Shared ReadOnly ImageSourceProperty As DependencyProperty =
-            DependencyProperty.Register("ImageSource", GetType(ImageSource), GetType(ImageButton), New PropertyMetadata(Nothing))
+            DependencyProperty.Register("ImageSource", GetType(ImageSource), GetType(ImageButton2), New PropertyMetadata(Nothing))
 
     Public Shared ReadOnly HoverImageSourceProperty As DependencyProperty =
-        DependencyProperty.Register("HoverImageSource", GetType(ImageSource), GetType(ImageButton), New PropertyMetadata(Nothing))
+        DependencyProperty.Register("HoverImageSource", GetType(ImageSource), GetType(ImageButton2), New PropertyMetadata(Nothing))
 
     Public Shared ReadOnly ButtonMarginProperty As DependencyProperty =
-        DependencyProperty.Register("ButtonMargin", GetType(Thickness), GetType(ImageButton), New PropertyMetadata(Nothing))
+        DependencyProperty.Register("ButtonMargin", GetType(Thickness), GetType(ImageButton2), New PropertyMetadata(Nothing))
 
 
     Public Sub New()

@@ -11,10 +11,10 @@ Public Class RoomButton
     Public Event Click(sender As Object, e As RoutedEventArgs)
 
     Public Shared ReadOnly ImagePathProperty As DependencyProperty =
-        DependencyProperty.Register("ImagePath", GetType(String), GetType(RoomWindow), New FrameworkPropertyMetadata(AddressOf OnImagePathChanged))
+        DependencyProperty.Register("ImagePath", GetType(String), GetType(RoomButton), New FrameworkPropertyMetadata(AddressOf OnImagePathChanged))
 
     Public Shared ReadOnly RoomStatusProperty As DependencyProperty =
-        DependencyProperty.Register("RoomStatus", GetType(Integer), GetType(RoomWindow), New FrameworkPropertyMetadata())
+        DependencyProperty.Register("RoomStatus", GetType(Integer), GetType(RoomButton), New FrameworkPropertyMetadata())
 
     Public Property ImagePath As String
         Get
