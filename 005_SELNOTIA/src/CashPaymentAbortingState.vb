@@ -73,7 +73,7 @@ Public Class CashPaymentAbortingState
             If MoneyUnit.GetDepositAmount > 0 Then
                 WinCon.ShowWindow(GetType(CashPaymentAbortingWindow))
                 ' Lets the window paint before the action notification is sent.
-                Application.DoEvents()
+                System.Windows.Forms.Application.DoEvents()
                 If _ToState = ControlState.Aborted Then
                     WinCon.NotifyAction("CashPaymentAborting")
                 ElseIf _ReadValue Then

@@ -244,6 +244,7 @@ Public MustInherit Class CatDevice
         NonBalance = 6 'カードの残額が不足しています
         Cancel = 7 'キャンセルされました
         RePayment = 8 '再度支払い
+        Unknown = 9 '不明 (新しい通知を表示しない)
     End Enum
 
     Public Class ErrorEventArgs

@@ -21,12 +21,12 @@ Public Class EpsonPrinter
   ''' These escape sequences are embedded in the text passed to PrintNormal rather than sent as
   ''' separate calls.
   ''' </summary>
-  Private Const CMD_LINEFEED As String = ControlChars.Esc + "|lF"
-  Private Const CMD_FEEDPARTIALCUT As String = ControlChars.Esc + "|90fP"
-  Private Const CMD_CHAR_1X As String = ControlChars.Esc + "|1C"
-  Private Const CMD_CHAR_H2X As String = ControlChars.Esc + "|2C"
-  Private Const CMD_CHAR_V2X As String = ControlChars.Esc + "|3C"
-  Private Const CMD_CHAR_VH2X As String = ControlChars.Esc + "|4C"
+  Private Const CMD_LINEFEED As String = vbEsc + "|lF"
+  Private Const CMD_FEEDPARTIALCUT As String = vbEsc + "|90fP"
+  Private Const CMD_CHAR_1X As String = vbEsc + "|1C"
+  Private Const CMD_CHAR_H2X As String = vbEsc + "|2C"
+  Private Const CMD_CHAR_V2X As String = vbEsc + "|3C"
+  Private Const CMD_CHAR_VH2X As String = vbEsc + "|4C"
 
   Private Const PTR_BCS_JAN8 = 103
   Private Const PTR_BCS_JAN13 = 104

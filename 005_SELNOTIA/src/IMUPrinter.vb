@@ -29,18 +29,18 @@ Public Class IMUPrinter : Inherits ReceiptPrinter
     Private Const PTR_SUE_REC_NEAREMPTY As Integer = 25
     Private Const PTR_SUE_REC_PAPEROK As Integer = 26
 
-    Private Const CMD_LINEFEED As String = ControlChars.Escape & "|lF"
-    Private Const CMD_FEEDPARTIALCUT As String = ControlChars.Escape & "|90fP"
-    Private Const CMD_FEED0 As String = ControlChars.Escape & "|lF"
-    Private Const CMD_FEED1 As String = ControlChars.Escape & "|1lF"
+    Private Const CMD_LINEFEED As String = vbEsc & "|lF"
+    Private Const CMD_FEEDPARTIALCUT As String = vbEsc & "|90fP"
+    Private Const CMD_FEED0 As String = vbEsc & "|lF"
+    Private Const CMD_FEED1 As String = vbEsc & "|1lF"
 
-    Private Const CMD_CHAR_1X As String = ControlChars.Escape & "|1C"
-    Private Const CMD_CHAR_H2X As String = ControlChars.Escape & "|2C"
-    Private Const CMD_CHAR_V2X As String = ControlChars.Escape & "|3C"
-    Private Const CMD_CHAR_VH2X As String = ControlChars.Escape & "|4C"
+    Private Const CMD_CHAR_1X As String = vbEsc & "|1C"
+    Private Const CMD_CHAR_H2X As String = vbEsc & "|2C"
+    Private Const CMD_CHAR_V2X As String = vbEsc & "|3C"
+    Private Const CMD_CHAR_VH2X As String = vbEsc & "|4C"
 
     Private Const CMD_BCD_SELECT As String = ChrW(29)
-    Private Const CMD_BCD_PRINT As String = ControlChars.Escape & "|Z1543"
+    Private Const CMD_BCD_PRINT As String = vbEsc & "|Z1543"
 
 
     Private Const PTR_BCS_JAN8 As Integer = 103
@@ -379,7 +379,7 @@ Public Class IMUPrinter : Inherits ReceiptPrinter
             ' "A<m>B<m>" gives {"A","<m>","B","<m>",""}. Pairing by two yields "A<m>" and "B<m>",
             ' and the trailing "" is dropped. Each segment therefore ends with its marker, and
             ' PrintText re-arms the logo for the next segment.
-            Dim pattern As String = ControlChars.Escape & "|sP"
+            Dim pattern As String = vbEsc & "|sP"
             Dim separators() As String = {s}
             If s.Contains(pattern) Then
                 pattern = "(" + Regex.Escape(pattern) + ")"

@@ -228,7 +228,7 @@ Public Class MaintenanceWindow
                 ' The window closes only when it was opened from the keylock, is active and the
                 ' key is locked. While a modal child window is open this window is not active, so
                 ' turning the key then leaves it open.
-                If e.LockState = RBMNY_LCI.RBMNY_LCI_ERROR_STATUS_KEY_LOCK Then
+                If e.LockState = KeylockState.Operation Then
                     Me.Close()
                 End If
             End If

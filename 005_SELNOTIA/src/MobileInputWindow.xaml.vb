@@ -1,3 +1,5 @@
+Imports System.Windows.Input
+Imports System.Windows.Media
 Public Class MobileInputWindow
 
     Private _WinCon As WindowController

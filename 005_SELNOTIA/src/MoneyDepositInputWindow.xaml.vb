@@ -301,7 +301,7 @@ Partial Public Class MoneyDepositInputWindow
 
 #Region "Tenkey"
     Private Sub ShowTenkey(ByVal finish As Action(Of Integer))
-        Keyboard.ClearFocus()
+        System.Windows.Input.Keyboard.ClearFocus()
         TenkeyText.Text = "0枚"
         _TenkeyValue = 0
         Tenkey.Visibility = Visibility.Visible

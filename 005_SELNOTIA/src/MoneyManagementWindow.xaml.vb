@@ -60,7 +60,7 @@ Public Class MoneyManagementWindow
         If My.Settings.MoneyUnit.ToUpper <> "DEMO" AndAlso My.Settings.MoneyUnit.ToUpper <> "NONE" Then
             ' Counts come as "denomination:count" entries split on "," or ";". Empty entries are
             ' skipped, unknown denominations are ignored, and any denomination not listed stays 0.
-            For Each Execute In _MoneyUnit.GetCounts.Split(",", ";")
+            For Each Execute In _MoneyUnit.GetCounts.Split({","c, ";"c})
                 If Execute = "" Then Continue For
                 Dim elele As String() = Execute.Split(":")
                 Select Case elele(0)

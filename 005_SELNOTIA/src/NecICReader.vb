@@ -196,7 +196,7 @@ Public Class NecICReader
             If My.Settings.ICReaderParams Like "COM#" Then
                 Me._Port = Short.Parse(My.Settings.ICReaderParams.Substring(3, 1))
                 If Me._Port < 1 OrElse Me._Port > 8 Then
-                    WriteTrace(LOGNAME, "COM port number must be between COM1 and COM8.")
+                    Logger.WriteTrace(LOGNAME, "COM port number must be between COM1 and COM8.")
                     Return
                 End If
             End If
@@ -205,7 +205,7 @@ Public Class NecICReader
             Me._IC.mInitial(_Port)
             LogAfter("mInitial")
 
-            WriteTrace(LOGNAME, "  pVersion={0}", Me._IC.pVersion)
+            Logger.WriteTrace(LOGNAME, "  pVersion={0}", Me._IC.pVersion)
             _Initialized = True
             ' The white blink marks the first successful open. It does not trigger a restart.
             _BlinkWhite.Set()
@@ -265,7 +265,7 @@ Public Class NecICReader
     Private Sub _IC_OnCardCatch(sender As Object, e As EventArgs) Handles _IC.OnCardCatch
         LogBefore("eCardCatch")
 
-        WriteTrace(LOGNAME, "  pUID={0}", _IC.pUID)
+        Logger.WriteTrace(LOGNAME, "  pUID={0}", _IC.pUID)
 
         ' An empty UID counts as a failed read.
         Dim isError = _IC.pUID = ""
@@ -283,7 +283,7 @@ Public Class NecICReader
         End If
 
         If Not isError Then
-            WriteTrace(LOGNAME, "  pReadBlockData={0}", Me._IC.pReadBlockData)
+            Logger.WriteTrace(LOGNAME, "  pReadBlockData={0}", Me._IC.pReadBlockData)
 
             Dim e2 As New ICReader.CardReadEventArgs
             Dim data = Me._IC.pReadBlockData
@@ -297,14 +297,14 @@ Public Class NecICReader
                 ' five characters at positions 7 to 11. Markers 2 and 3 are only traced.
                 If decoded(6) = ChrW(1) Then
                     Dim value = decoded.Substring(7, 5)
-                    WriteTrace(LOGNAME, "TECOES IC detected (TableNo): ""{0}""", value)
+                    Logger.WriteTrace(LOGNAME, "TECOES IC detected (TableNo): ""{0}""", value)
 
                     e2.CardTypes = {ICReader.TYPE_TECOES}
                     e2.CardData = {value}
                 ElseIf decoded(6) = ChrW(2) Then
-                    WriteTrace(LOGNAME, "TECOES IC detected (NonKeyTableNo)")
+                    Logger.WriteTrace(LOGNAME, "TECOES IC detected (NonKeyTableNo)")
                 ElseIf decoded(6) = ChrW(3) Then
-                    WriteTrace(LOGNAME, "TECOES IC detected (ClerkNo)")
+                    Logger.WriteTrace(LOGNAME, "TECOES IC detected (ClerkNo)")
                 End If
             End If
 
@@ -331,14 +331,14 @@ Public Class NecICReader
     End Sub
 
     Private Sub LogBefore(method As String, ParamArray args As Object())
-        WriteTrace(LOGNAME, "{0}({1})", method, String.Join(", ", args.Select(Function(o) o.ToString()).ToArray))
+        Logger.WriteTrace(LOGNAME, "{0}({1})", method, String.Join(", ", args.Select(Function(o) o.ToString()).ToArray))
     End Sub
 
     Private Sub LogAfter(method As String)
         ' This reports whatever call ran last, so call it straight after the call it logs.
-        WriteTrace(LOGNAME, "{0} result pResultCode={1:X4}, pResultMsg={2}, pIsError={3}", method, _IC.pResultCode, _IC.pResultMsg, _IC.pIsError)
+        Logger.WriteTrace(LOGNAME, "{0} result pResultCode={1:X4}, pResultMsg={2}, pIsError={3}", method, _IC.pResultCode, _IC.pResultMsg, _IC.pIsError)
         If _IC.pIsError Then
-            WriteTrace(LOGNAME, "  pErrorCode={0:X4}, pErrorMsg={1}", _IC.pErrorCode, _IC.pErrorMsg)
+            Logger.WriteTrace(LOGNAME, "  pErrorCode={0:X4}, pErrorMsg={1}", _IC.pErrorCode, _IC.pErrorMsg)
         End If
     End Sub
 End Class

@@ -23,14 +23,14 @@ Public Class TecPrinter
     Const PTR_SUE_REC_NEAREMPTY As Integer = 25 'レシートニアエンド
     Const PTR_SUE_REC_PAPEROK As Integer = 26 ' 用紙あり 
 
-    Const CMD_LINEFEED = ControlChars.Esc & "|lF"
-    Const CMD_FEEDANDCUT = ControlChars.Esc & "|fP"
-    Const CMD_FEEDCUTSTAMP = ControlChars.Esc & "|4lF" & ControlChars.Esc & "|1B" & ControlChars.Esc & "|P"
+    Const CMD_LINEFEED = vbEsc & "|lF"
+    Const CMD_FEEDANDCUT = vbEsc & "|fP"
+    Const CMD_FEEDCUTSTAMP = vbEsc & "|4lF" & vbEsc & "|1B" & vbEsc & "|P"
 
-    Const CMD_CHAR_1X = ControlChars.Esc & "|1C"
-    Const CMD_CHAR_H2X = ControlChars.Esc & "|2C"
-    Const CMD_CHAR_V2X = ControlChars.Esc & "|3C"
-    Const CMD_CHAR_VH2X = ControlChars.Esc & "|4C"
+    Const CMD_CHAR_1X = vbEsc & "|1C"
+    Const CMD_CHAR_H2X = vbEsc & "|2C"
+    Const CMD_CHAR_V2X = vbEsc & "|3C"
+    Const CMD_CHAR_VH2X = vbEsc & "|4C"
 
     Const SEPARATOR As String = ControlChars.Tab
 

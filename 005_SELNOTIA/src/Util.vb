@@ -511,9 +511,13 @@ Public Class Util
 End Class
 
 Module Extensions
+' プリンタのコマンド文字列に使う ESC 文字
+Public Const vbEsc As String = ChrW(27)
+
 ''' <summary>
 ''' Both ends are inclusive. When fromValue is above toValue, the result is always False.
 ''' </summary>
+<System.Runtime.CompilerServices.Extension()>
 Public Function IsRange(Of T As IComparable)(ByVal val As T, ByVal fromValue As T, ByVal toValue As T) As Boolean
     ' low <= val <= high
     If 0 <= val.CompareTo(fromValue) AndAlso val.CompareTo(toValue) <= 0 Then

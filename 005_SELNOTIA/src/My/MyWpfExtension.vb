@@ -114,7 +114,11 @@ Namespace My
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
                     ' The New constraint on T is what allows this call, so every screen class
                     ' needs a public parameterless constructor.
-                    Return New T()
+                    Try
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     ' Every later Get returns this same object, which keeps one shared window per
                     ' class.
