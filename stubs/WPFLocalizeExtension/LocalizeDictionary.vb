@@ -85,9 +85,10 @@ Namespace Engine
                 End If
             End SyncLock
             If rm Is Nothing Then Return Nothing
+            ' 辞書が読めないとき (リソースがない、アセンブリの属性が読めないなど) は見つからないのと同じ
             Try
                 Return rm.GetString(key, Culture)
-            Catch ex As MissingManifestResourceException
+            Catch ex As Exception
                 Return Nothing
             End Try
         End Function

@@ -32,7 +32,11 @@ Public Class PMHostRun
             .Replace("C:\Magic\SUPERSTAR\KARAOKE\PDA\", Work & "/").Replace("C:\Magic\MAGIC.INI", ini) _
             .Replace("</configuration>", "<dllmap dll=""kernel32.dll"" target=""libwin32shim.so"" /><dllmap dll=""user32.dll"" target=""libwin32shim.so"" /></configuration>"))
         Dim bo = Start(Path.Combine(Bin, "BackOffice.exe"), """" & Work & """", Bin)
-        AddHandler bo.OutputDataReceived, Sub(s, e) SyncLock BackOfficeLog : BackOfficeLog.AppendLine(e.Data) : End SyncLock
+        AddHandler bo.OutputDataReceived, Sub(s, e)
+                                              SyncLock BackOfficeLog
+                                                  BackOfficeLog.AppendLine(e.Data)
+                                              End SyncLock
+                                          End Sub
         bo.BeginOutputReadLine()
         Wait(Function() BackOfficeLog.ToString().Contains("BackOffice ready"), "BackOffice start")
         ' PMHost の TCP サーバーは固定ポート 49200: ほかの PMHost が使っている間は待つ
