@@ -25,7 +25,12 @@ Public Class AlreLorFixture
         BackOffice.BeginOutputReadLine()
         AlreLor.My.MySettings.Default("WorkPath") = WorkPath
         AlreLor.My.MySettings.Default("StanbyPort") = Port.ToString
-        Host.Start()
+        Try
+            Host.Start()
+        Catch
+            BackOffice.Kill()
+            Throw
+        End Try
     End Sub
 
     ''' <summary>JSON を POST して (HTTP ステータス, 応答 JSON) を返す。本文が空なら Nothing</summary>

@@ -2,8 +2,6 @@ Imports System.Diagnostics
 Imports System.Net.Sockets
 Imports System.Threading
 
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>
 ''' PMHost.exe を README の手順どおり一時フォルダに置き (作業フォルダ, INI, dllmap, WCF は 127.0.0.1:18510)、
 ''' バックオフィスの代わり (BackOffice.exe) と一緒に起動する。キオスクはテストのプロセスの中で、
