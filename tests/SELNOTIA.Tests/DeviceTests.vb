@@ -1,0 +1,109 @@
+' 機器まわり (課題10): LAN の外付け表示機と、設定による機器の選択
+' (レシートの書式は Util を通り、Util は WPF の My.Application を読むので Mono では動かない。
+'  CAT の選択も、CatDevice が WPF の型を返すメソッドを持つので Mono では型を読めない)
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Text
+Imports Xunit
+Imports SELNOTIA
+
+<Collection("SELNOTIA settings")>
+Public Class DeviceTests
+
+    ' 設定は SELNOTIA の My.Settings (Friend) に実行中だけ書く
+    Private Shared Sub SetSetting(name As String, value As Object)
+        Dim t = GetType(DeviceManager).Assembly.GetType("SELNOTIA.My.MySettings")
+        Dim s = CType(t.GetProperty("Default").GetValue(Nothing), System.Configuration.ApplicationSettingsBase)
+        s(name) = value
+    End Sub
+
+    ' 外付け表示機 (LAN): 部屋番号、完了 (0000 と部屋番号を交互)、消灯をコマンドで送る
+    <Fact>
+    Public Sub TcpStatusDisplayShowsThePayment()
+        Dim listener As New TcpListener(IPAddress.Loopback, 18550)
+        listener.Start()
+        SetSetting("StatusDisplayParams", "PORT=18550,ADDR=127.0.0.1")
+        Dim disp As New TcpStatusDisplay()
+        Try
+            disp.InitLibrary()
+            Using client = listener.AcceptTcpClient()
+                client.ReceiveTimeout = 8000
+                Dim rd = New StreamReader(client.GetStream(), Encoding.ASCII)
+                Dim cmd = Function() As String
+                              Dim c = ChrW(rd.Read())
+                              Return If(c = "D"c, "D" & New String({ChrW(rd.Read()), ChrW(rd.Read()), ChrW(rd.Read()), ChrW(rd.Read())}), CStr(c))
+                          End Function
+                Assert.Equal("C", cmd())
+                disp.ShowPaymentStart("12")
+                Assert.Equal("D  12", cmd())
+                disp.ShowPaymentCompleted("12")
+                Assert.Equal("D0000", cmd())
+                Assert.Equal("D  12", cmd())
+                disp.Clear()
+                Dim rest As New List(Of String)
+                Do
+                    rest.Add(cmd())
+                Loop Until rest.Last() = "C"
+                Assert.All(rest.Take(rest.Count - 1), Sub(c) Assert.Contains(c, {"D0000", "D  12"}))
+                disp.TerminateLibrary()
+                Assert.Equal("C", cmd())
+            End Using
+        Finally
+            disp.TerminateLibrary()
+            listener.Stop()
+        End Try
+    End Sub
+
+    ' 初期化 (InitMachine) はつなぎ直し、"D----" を1秒出してから消す
+    <Fact>
+    Public Sub TcpStatusDisplayInitReconnects()
+        Dim listener As New TcpListener(IPAddress.Loopback, 18551)
+        listener.Start()
+        SetSetting("StatusDisplayParams", "PORT=18551,ADDR=127.0.0.1")
+        Dim disp As New TcpStatusDisplay()
+        Try
+            disp.InitLibrary()
+            Using first = listener.AcceptTcpClient()
+                disp.InitMachine()
+                Using second = listener.AcceptTcpClient()
+                    second.ReceiveTimeout = 5000
+                    Dim buf(5) As Byte
+                    Dim n = 0
+                    Do While n < 6
+                        n += second.GetStream().Read(buf, n, 6 - n)
+                    Loop
+                    Assert.Equal("D----C", Encoding.ASCII.GetString(buf))
+                End Using
+            End Using
+        Finally
+            disp.TerminateLibrary()
+            listener.Stop()
+        End Try
+    End Sub
+
+    ' 設定値ごとに DeviceManager が作る機器クラス
+    <Fact>
+    Public Sub EachDeviceSettingGivesItsClass()
+        Dim cases = {
+            ("StatusDisplay", "COM", GetType(SerialStatusDisplay)), ("StatusDisplay", "LAN", GetType(TcpStatusDisplay)), ("StatusDisplay", "None", GetType(StatusDisplay)),
+            ("ICReader", "WINSCARD", GetType(WscICReader)), ("ICReader", "Toppan", GetType(ToppanNfcReader)), ("ICReader", "None", GetType(ICReader)),
+            ("ReceiptPrinter", "Fujitsu", GetType(FujitsuPrinter)), ("ReceiptPrinter", "None", GetType(NullPrinter)),
+            ("MoneyUnit", "None", GetType(NullMoneyUnit))}
+        Dim getters As New Dictionary(Of String, Func(Of Object)) From {
+            {"StatusDisplay", Function() DeviceManager.GetStatusDisplay()},
+            {"ICReader", Function() DeviceManager.GetICReader()},
+            {"ReceiptPrinter", Function() DeviceManager.GetPrinter()},
+            {"MoneyUnit", Function() DeviceManager.GetMoneyUnit()}}
+        Dim fields As New Dictionary(Of String, String) From {
+            {"StatusDisplay", "_Disp"}, {"ICReader", "_ICReader"}, {"ReceiptPrinter", "_Printer"}, {"MoneyUnit", "_MoneyUnit"}}
+        For Each c In cases
+            ' 機器は最初の取得で作られて残るので、設定ごとに作り直させる
+            GetType(DeviceManager).GetField(fields(c.Item1), BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
+            SetSetting(c.Item1, c.Item2)
+            Assert.Equal(c.Item3, getters(c.Item1).Invoke().GetType())
+        Next
+    End Sub
+
+End Class
