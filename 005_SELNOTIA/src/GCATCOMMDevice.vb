@@ -3,7 +3,7 @@
 ''' 通信コントロール (AxGCATCOMMLib.AxGCATCOMM) を介して電文をやりとりする。
 ''' 要求は mSend で送り、応答電文は OnReceive で受け取って ReceiveData で解析する。
 ''' 
-''' 要求電文: 1-2 レコード区分 "10"、3 業務種別 (支払方法の値)、4-5 取引種別、6-13 金額、14-21 税
+''' 要求電文: 1-2 レコード区分 "10"、3-4 支払方法 (PaymentMethod の値)、5-6 取引種別、7-14 金額、15-22 税
 ''' 応答電文: 1-2 レコード区分、3 業務種別、4-5 取引種別、17- エラーステータス、21-22 取引結果、
 '''           24以降 伝票項目 (タブ区切り: 伝票番号, 承認番号, カード会社, 会員番号, 有効期限,
 '''           端末番号, 通番, 金額, 取引日時 yyyyMMddHHmmss)
@@ -154,7 +154,7 @@ Public Class GCATCOMMDevice
     Private Sub Send(trn As String, price As Integer, tax As Integer)
         _Trn = trn
         If trn <> TRN_ABORT Then _Fields = New String() {}
-        Dim data = "10" & CInt(CurrentPaymentMethod).ToString() & trn & price.ToString("D8") & tax.ToString("D8")
+        Dim data = "10" & CInt(CurrentPaymentMethod).ToString("D2") & trn & price.ToString("D8") & tax.ToString("D8")
         Logger.WriteGCATLog(LOGNAME, "SEND {0}", False, data)
         Dim ret = _CAT.mSend(data)
         If ret <> 0 Then
