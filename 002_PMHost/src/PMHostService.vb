@@ -68,7 +68,7 @@ Public Class PMHostService
     ''' Space-separated list of every prefix DeleteResultFile may remove, plus "ret" for result
     ''' files. DeleteResultFile never cleans up a prefix that is not listed here.
     ''' </summary>
-    Private Shared AllTypes As String = String.Join(" ", {FID_CARDINFO, FID_CHECKOUT, FID_PAYMENT, FID_FINISH, FID_ABORT, FID_TINFO, FID_REQCO, FID_COMCO, FID_REQUESTCI, FID_COMMITCI, FID_MULTICI, FID_VERIFYMEM, FID_ABORTCI, FID_CLOSINGINFO, FID_GETRI, FID_ENTRYORDER, FID_RYOSHUSHO, FID_TV_QUERY, FID_TV_ENTRY, FID_TV_CANCEL_QUERY, FID_TV_ABORT, "ret"})
+    Private Shared AllTypes As String = String.Join(" ", {FID_CARDINFO, FID_CHECKOUT, FID_PAYMENT, FID_FINISH, FID_ABORT, FID_TINFO, FID_REQCO, FID_COMCO, FID_REQUESTCI, FID_COMMITCI, FID_MULTICI, FID_VERIFYMEM, FID_ABORTCI, FID_CLOSINGINFO, FID_DEPOSITANDWITHDRAWAL, FID_GETRI, FID_ENTRYORDER, FID_RYOSHUSHO, FID_TV_QUERY, FID_TV_ENTRY, FID_TV_CANCEL_QUERY, FID_TV_ABORT, "ret"})
 
     ''' <summary>
     ''' Member code carried from one call to the next within this instance. QueryCardInfo,

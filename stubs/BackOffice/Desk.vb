@@ -261,11 +261,7 @@ Public Class Desk
             sb.AppendFormat("{0},{1}" & vbCrLf, rm.No, If(rm.Occupied, 1, 0))
         Next
         sb.Append("#" & vbCrLf)
-        Dim tmp As String = Path.Combine(WorkPath, "ROOM.TMP")
-        File.WriteAllText(tmp, sb.ToString(), Encoding.ASCII)
-        Dim lst As String = Path.Combine(WorkPath, "ROOM.LST")
-        If File.Exists(lst) Then File.Delete(lst)
-        File.Move(tmp, lst)
+        File.WriteAllText(Path.Combine(WorkPath, "ROOM.LST"), sb.ToString(), Encoding.ASCII)
     End Sub
 
 #End Region
@@ -463,7 +459,7 @@ Public Class Desk
         Dim b As Bill = MakeBill(rooms(0), Bool(Str(f, "UsePoint")), 0, Nothing)
         co.Bills.Add(b)
         Checkouts(term) = co
-        Dim a As Answer = RoomAnswer(b)
+        Dim a As Answer = RoomAnswer(b, False)
         a.Add("GuestType", 1)
         a.Add("MemberExpires", b.Room.Member.Expires.ToString("yyyyMMdd"))
         a.Add("Tax", b.Tax)
@@ -471,9 +467,9 @@ Public Class Desk
     End Function
 
     ''' <summary>
-    ''' 精算内容の項目 (PMHost の ReadRoomInfo / BeginCheckout が読む名前)。
+    ''' 精算内容の項目 (PMHost の ReadRoomInfo / BeginCheckout が読む名前)。明細は 名前, 数量, 金額 [, 時刻 (ReadRoomInfo のみ)]。
     ''' </summary>
-    Private Function RoomAnswer(ByVal b As Bill) As Answer
+    Private Function RoomAnswer(ByVal b As Bill, Optional ByVal withTime As Boolean = True) As Answer
         Dim a As Answer = Answer.Ok()
         Dim rm As Room = b.Room
         Dim m As Member = rm.Member
@@ -515,7 +511,7 @@ Public Class Desk
         a.Add("Message2", StoreName)
         For i = 0 To rm.Items.Count - 1
             Dim it As RoomItem = rm.Items(i)
-            a.Add("Item" & i, String.Join(vbTab, it.Item.Name, it.Amount, it.Item.Price * it.Amount, it.Time.ToString("yyyy/MM/dd HH:mm:ss")))
+            a.Add("Item" & i, String.Join(vbTab, it.Item.Name, it.Amount, it.Item.Price * it.Amount) & If(withTime, vbTab & it.Time.ToString("yyyy/MM/dd HH:mm:ss"), ""))
         Next
         Return a
     End Function
