@@ -23,6 +23,7 @@ Public Class DeviceTests
     <Fact>
     Public Sub TcpStatusDisplayShowsThePayment()
         Dim listener As New TcpListener(IPAddress.Loopback, 18550)
+        listener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
         listener.Start()
         SetSetting("StatusDisplayParams", "PORT=18550,ADDR=127.0.0.1")
         Dim disp As New TcpStatusDisplay()
@@ -60,6 +61,7 @@ Public Class DeviceTests
     <Fact>
     Public Sub TcpStatusDisplayInitReconnects()
         Dim listener As New TcpListener(IPAddress.Loopback, 18551)
+        listener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
         listener.Start()
         SetSetting("StatusDisplayParams", "PORT=18551,ADDR=127.0.0.1")
         Dim disp As New TcpStatusDisplay()
