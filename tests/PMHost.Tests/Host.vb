@@ -37,6 +37,8 @@ Public Class Host
             .Replace("</configuration>", "<dllmap dll=""kernel32.dll"" target=""libwin32shim.so"" /><dllmap dll=""user32.dll"" target=""libwin32shim.so"" /></configuration>")
         File.WriteAllText(Path.Combine(app, "PMHost.exe.config"), cfg)
         StartBackOffice()
+        ' TCP サーバーのポート 49200 は固定: ほかの PMHost (別のテスト) が使っている間は待つ
+        Wait(Function() Not PortOpen(TcpPort), "port " & TcpPort & " free", 600)
         Exe = Mono(Path.Combine(app, "PMHost.exe"), "", app)
         WaitPort(WcfPort, True)
     End Sub
