@@ -8,7 +8,9 @@ Public Class StartupTests
 
     Private Shared Sub ErrorBoxCloses(ByVal h As Host)
         Host.Wait(Function() FindWindow("エラー").HasValue, "error box")
-        Assert.Null(Host.Client(0).GetVersion())
+        Using c = Host.Client(0)
+            Assert.Null(c.GetVersion())
+        End Using
         PressOk(FindWindow("エラー").Value)
         Assert.True(h.Exe.WaitForExit(20000))
         Assert.False(Host.PortOpen(Host.WcfPort))
