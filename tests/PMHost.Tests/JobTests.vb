@@ -62,7 +62,7 @@ Public Class JobTests
     Public Sub CardCheckoutSequence()
         Using c = Host.Client(13)
             Assert.Equal(4, c.QueryCardInfo("12345678901").ResultCode)
-            Assert.Equal(2, c.QueryCardInfo("10000101").ResultCode)
+            Assert.Equal(2, c.QueryCardInfo("10000102").ResultCode)
             Dim ci = c.QueryCardInfo("10000202")
             Assert.Equal("高橋二郎", ci.GuestName)
             Assert.False(ci.CanUsePoint)

@@ -29,18 +29,31 @@ Public Class PMHostRun
             .Replace("net.tcp://localhost:8733/", "net.tcp://127.0.0.1:" & WcfPort & "/") _
             .Replace("C:\Magic\SUPERSTAR\KARAOKE\PDA\", Work & "/").Replace("C:\Magic\MAGIC.INI", ini) _
             .Replace("</configuration>", "<dllmap dll=""kernel32.dll"" target=""libwin32shim.so"" /><dllmap dll=""user32.dll"" target=""libwin32shim.so"" /></configuration>"))
-        Dim bo = Start(Path.Combine(Bin, "BackOffice.exe"), """" & Work & """", Bin)
-        AddHandler bo.OutputDataReceived, Sub(s, e)
-                                              SyncLock BackOfficeLog
-                                                  BackOfficeLog.AppendLine(e.Data)
-                                              End SyncLock
-                                          End Sub
-        bo.BeginOutputReadLine()
-        Wait(Function() BackOfficeLog.ToString().Contains("BackOffice ready"), "BackOffice start")
-        ' PMHost の TCP サーバーは固定ポート 49200: ほかの PMHost が使っている間は待つ
-        Wait(Function() Not PortOpen(49200), "port 49200 free", 300)
-        Start(Path.Combine(app, "PMHost.exe"), "", app)
-        Wait(Function() PortOpen(WcfPort), "PMHost start")
+        Try
+            Dim bo = Start(Path.Combine(Bin, "BackOffice.exe"), """" & Work & """", Bin)
+            AddHandler bo.OutputDataReceived, Sub(s, e)
+                                                  SyncLock BackOfficeLog
+                                                      BackOfficeLog.AppendLine(e.Data)
+                                                  End SyncLock
+                                              End Sub
+            bo.BeginOutputReadLine()
+            Wait(Function() BackOfficeLog.ToString().Contains("BackOffice ready"), "BackOffice start")
+            ' PMHost の TCP サーバーは固定ポート 49200: ほかの PMHost (PMHost.Tests) が使っている間は待ち、
+            ' 取り合いに負けて立ち上がらなければ止めてやり直す
+            For attempt As Integer = 1 To 5
+                Wait(Function() Not PortOpen(49200), "port 49200 free", 300)
+                Start(Path.Combine(app, "PMHost.exe"), "", app)
+                Try
+                    Wait(Function() PortOpen(WcfPort), "PMHost start")
+                    Exit For
+                Catch ex As TimeoutException When attempt < 5
+                    StopAll(app, False)
+                End Try
+            Next
+        Catch
+            Dispose()
+            Throw
+        End Try
     End Sub
 
     Public Function Start(ByVal exe As String, ByVal args As String, ByVal dir As String) As Process
@@ -70,14 +83,43 @@ Public Class PMHostRun
         Loop
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each p In Procs
-            Try
-                If Not p.HasExited Then p.Kill()
-                p.WaitForExit()
-            Catch ex As Exception
-            End Try
+    ''' <summary>
+    ''' PMHost は落ちると自分を起動し直すので、コマンド行に dir を含むプロセスが消えるまで止める。
+    ''' all が False ならバックオフィス (最初に起動したもの) は残す。
+    ''' </summary>
+    Private Sub StopAll(ByVal dir As String, ByVal all As Boolean)
+        For i As Integer = 1 To 50
+            Dim left = Directory.GetDirectories("/proc").Select(Function(d) Path.GetFileName(d)).Where(Function(n) n.All(AddressOf Char.IsDigit) AndAlso CmdLine(n).Contains(dir)).ToList()
+            If left.Count = 0 Then Exit For
+            For Each pid In left
+                Try
+                    Process.GetProcessById(CInt(pid)).Kill()
+                Catch ex As Exception
+                End Try
+            Next
+            Thread.Sleep(200)
         Next
+        If all Then
+            For Each p In Procs
+                Try
+                    If Not p.HasExited Then p.Kill()
+                    p.WaitForExit()
+                Catch ex As Exception
+                End Try
+            Next
+        End If
+    End Sub
+
+    Private Shared Function CmdLine(ByVal pid As String) As String
+        Try
+            Return File.ReadAllText("/proc/" & pid & "/cmdline")
+        Catch ex As Exception
+            Return ""
+        End Try
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        StopAll(Root, True)
         Try
             Directory.Delete(Root, True)
         Catch ex As Exception
