@@ -2,12 +2,10 @@
 ' 端末はつながっていない。端末への命令は実機で端末が応答しないときと同じく送信エラー (pSendError)
 ' として完了イベントで返し、カードリーダへの命令はリーダのエラー (pIDCardError) として返す。
 ' 売上で渡された金額・税・商品コードは覚えて答える。カードは入らないので読取りのイベントは上がらない。
-Imports System.ComponentModel
-Imports System.Windows.Forms
+' OcxState と ISupportInitialize は基底の OposControl.AxControl (stubs/OposControl) にある。
 
 Public Class AxCardSettle
-    Inherits Control
-    Implements ISupportInitialize
+    Inherits OposControl.AxControl
 
     Private Const NO_TERMINAL As Short = 1
     Private Const NO_READER As Short = 1
@@ -33,15 +31,6 @@ Public Class AxCardSettle
     Public Event OnPinPadDisable(ByVal sender As Object, ByVal e As _DCardSettleEvents_OnPinPadDisableEvent)
     Public Event OnPinPadChange(ByVal sender As Object, ByVal e As _DCardSettleEvents_OnPinPadChangeEvent)
     Public Event OnPinPadFix(ByVal sender As Object, ByVal e As EventArgs)
-
-    ' フォームデザイナが設定する (中身は使わない)
-    Public Property OcxState As AxHost.State
-
-    Public Sub BeginInit() Implements ISupportInitialize.BeginInit
-    End Sub
-
-    Public Sub EndInit() Implements ISupportInitialize.EndInit
-    End Sub
 
     Public Sub mOpen()
     End Sub

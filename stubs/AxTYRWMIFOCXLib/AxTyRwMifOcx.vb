@@ -1,12 +1,10 @@
 ' 代替: NEC IC カードリーダ TyRwMif OCX の ActiveX ラッパー AxTYRWMIFOCXLib.AxTyRwMifOcx (NecICReaderContainer が載せる)。
 ' リーダはつながっていない。初期化で渡されたポートを覚え、リーダを使う命令は実機がないときと同じく
 ' 失敗 (False, pIsError) を返す。カードは来ないので eCardCatch / eCardLost は上がらない。
-Imports System.ComponentModel
-Imports System.Windows.Forms
+' OcxState と ISupportInitialize は基底の OposControl.AxControl (stubs/OposControl) にある。
 
 Public Class AxTyRwMifOcx
-    Inherits Control
-    Implements ISupportInitialize
+    Inherits OposControl.AxControl
 
     Private Const NO_READER As Integer = 1
 
@@ -15,15 +13,6 @@ Public Class AxTyRwMifOcx
 
     Public Event eCardCatch(ByVal sender As Object, ByVal e As EventArgs)
     Public Event eCardLost(ByVal sender As Object, ByVal e As EventArgs)
-
-    ' フォームデザイナが設定する (中身は使わない)
-    Public Property OcxState As AxHost.State
-
-    Public Sub BeginInit() Implements ISupportInitialize.BeginInit
-    End Sub
-
-    Public Sub EndInit() Implements ISupportInitialize.EndInit
-    End Sub
 
     ' リーダがないので、どの命令もエラーで終わる
     Private Function NoReader() As Boolean

@@ -1,14 +1,9 @@
 ' 代替: 釣銭機 U3mny の ActiveX ラッパー AxU3MNYLib.AxU3mny (U3mnyContainer, U3mnyAllContainer が載せる)。
-' 釣銭機はつながっていない。プロパティに書かれた値を覚えて答え、命令は受け取るだけで何もしない
-' (電源の入っていない機械と同じく、完了イベントは来ない)。
-Imports System.ComponentModel
-Imports System.Windows.Forms
+' 両機種にあるプロパティと命令は基底の OposControl.U3MnyControl (stubs/OposControl) にある。U3mny だけの番号付き
+' プロパティも書かれた値を覚えて答え、U3mny だけの命令も受け取るだけ (完了イベントは来ない)。
 
 Public Class AxU3mny
-    Inherits Control
-    Implements ISupportInitialize
-
-    Private ReadOnly _Values As New Dictionary(Of String, Short)
+    Inherits OposControl.U3MnyControl
 
     Public Event eMNYInsertValNP(ByVal sender As Object, ByVal e As _DU3mnyEvents_eMNYInsertValNPEvent)
     Public Event eMNYNearEndNP(ByVal sender As Object, ByVal e As _DU3mnyEvents_eMNYNearEndNPEvent)
@@ -34,25 +29,10 @@ Public Class AxU3mny
     Public Event eMNYTakeStart(ByVal sender As Object, ByVal e As EventArgs)
     Public Event eMNYUnitAlmInf(ByVal sender As Object, ByVal e As _DU3mnyEvents_eMNYUnitAlmInfEvent)
 
-    ' フォームデザイナが設定する (中身は使わない)
-    Public Property OcxState As AxHost.State
-
-    Public Sub BeginInit() Implements ISupportInitialize.BeginInit
-    End Sub
-
-    Public Sub EndInit() Implements ISupportInitialize.EndInit
-    End Sub
-
     Public Sub mMNYInitial()
     End Sub
 
-    Public Sub mMNYShutdown()
-    End Sub
-
     Public Sub mMNYEnableNP(ByVal request As String, ByVal valLmt1000 As Short, ByVal inMnyLmt As Integer)
-    End Sub
-
-    Public Sub mMNYDisable(ByVal disType As Short)
     End Sub
 
     Public Sub mMNYChangeNP(ByVal outYMny As Integer, ByVal exchangeUmu As Short, ByVal exchangeMode As Short, ByVal exchangePtn As Short, ByVal val As String, ByVal nendVal As String)
@@ -61,213 +41,57 @@ Public Class AxU3mny
     Public Sub mMNYCollectNP(ByVal val As String)
     End Sub
 
-    Public Sub mMNYCollectStop()
-    End Sub
-
     Public Sub mMNYResetNP(ByVal resetRequest As String, ByVal coinUnitType As String, ByVal billUnitType As String, ByVal optionUnitType As String, ByVal unitUseRequest As String, ByVal selectorAuto As Short, ByVal bcaType As Short, ByVal selEsc As Short, ByVal hopperUseRequest As String)
-    End Sub
-
-    Public Sub mMNYAutoCollectNP(ByVal reqNEnd As String)
-    End Sub
-
-    Public Sub mMNYAlmBuzz(ByVal req As Short, ByVal time As Short)
-    End Sub
-
-    Public Sub mMNYForgetBuzz(ByVal req As Short, ByVal time As Short)
     End Sub
 
     Public Sub mMNYOtsuriLED(ByVal ctr As Short)
     End Sub
 
-    Public Property pMNYNearEnd(ByVal idx As Short) As Short
-        Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYNearEnd" & idx, value)
-            Return value
-        End Get
-        Set(ByVal value As Short)
-            _Values("pMNYNearEnd" & idx) = value
-        End Set
-    End Property
-
-    Public Property pMNYFull(ByVal idx As Short) As Short
-        Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYFull" & idx, value)
-            Return value
-        End Get
-        Set(ByVal value As Short)
-            _Values("pMNYFull" & idx) = value
-        End Set
-    End Property
-
-    Public Property pMNYStatus(ByVal idx As Short) As Short
-        Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYStatus" & idx, value)
-            Return value
-        End Get
-        Set(ByVal value As Short)
-            _Values("pMNYStatus" & idx) = value
-        End Set
-    End Property
-
     Public Property pMNYSelHopType(ByVal idx As Short) As Short
         Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYSelHopType" & idx, value)
-            Return value
+            Return GetValue("pMNYSelHopType", idx)
         End Get
         Set(ByVal value As Short)
-            _Values("pMNYSelHopType" & idx) = value
+            SetValue("pMNYSelHopType", idx, value)
         End Set
     End Property
 
     Public Property pMNYOptionType(ByVal idx As Short) As Short
         Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYOptionType" & idx, value)
-            Return value
+            Return GetValue("pMNYOptionType", idx)
         End Get
         Set(ByVal value As Short)
-            _Values("pMNYOptionType" & idx) = value
-        End Set
-    End Property
-
-    Public Property pMNYSystemStatus(ByVal idx As Short) As Short
-        Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYSystemStatus" & idx, value)
-            Return value
-        End Get
-        Set(ByVal value As Short)
-            _Values("pMNYSystemStatus" & idx) = value
-        End Set
-    End Property
-
-    Public Property pMNYSelectorStatus(ByVal idx As Short) As Short
-        Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYSelectorStatus" & idx, value)
-            Return value
-        End Get
-        Set(ByVal value As Short)
-            _Values("pMNYSelectorStatus" & idx) = value
-        End Set
-    End Property
-
-    Public Property pMNYHopperStatus(ByVal idx As Short) As Short
-        Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYHopperStatus" & idx, value)
-            Return value
-        End Get
-        Set(ByVal value As Short)
-            _Values("pMNYHopperStatus" & idx) = value
+            SetValue("pMNYOptionType", idx, value)
         End Set
     End Property
 
     Public Property pMNYBvBcaPdStatus(ByVal idx As Short) As Short
         Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYBvBcaPdStatus" & idx, value)
-            Return value
+            Return GetValue("pMNYBvBcaPdStatus", idx)
         End Get
         Set(ByVal value As Short)
-            _Values("pMNYBvBcaPdStatus" & idx) = value
-        End Set
-    End Property
-
-    Public Property pMNYLifterStatus(ByVal idx As Short) As Short
-        Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYLifterStatus" & idx, value)
-            Return value
-        End Get
-        Set(ByVal value As Short)
-            _Values("pMNYLifterStatus" & idx) = value
-        End Set
-    End Property
-
-    Public Property pMNYGateStatus(ByVal idx As Short) As Short
-        Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYGateStatus" & idx, value)
-            Return value
-        End Get
-        Set(ByVal value As Short)
-            _Values("pMNYGateStatus" & idx) = value
-        End Set
-    End Property
-
-    Public Property pMNYTounyuuStatus(ByVal idx As Short) As Short
-        Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYTounyuuStatus" & idx, value)
-            Return value
-        End Get
-        Set(ByVal value As Short)
-            _Values("pMNYTounyuuStatus" & idx) = value
-        End Set
-    End Property
-
-    Public Property pMNYHanyouIOStatus(ByVal idx As Short) As Short
-        Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYHanyouIOStatus" & idx, value)
-            Return value
-        End Get
-        Set(ByVal value As Short)
-            _Values("pMNYHanyouIOStatus" & idx) = value
+            SetValue("pMNYBvBcaPdStatus", idx, value)
         End Set
     End Property
 
     Public Property pMNYUnitUseRequest(ByVal idx As Short) As Short
         Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYUnitUseRequest" & idx, value)
-            Return value
+            Return GetValue("pMNYUnitUseRequest", idx)
         End Get
         Set(ByVal value As Short)
-            _Values("pMNYUnitUseRequest" & idx) = value
+            SetValue("pMNYUnitUseRequest", idx, value)
         End Set
     End Property
 
     Public Property pMNYInMnyEnbDis(ByVal idx As Short) As Short
         Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYInMnyEnbDis" & idx, value)
-            Return value
+            Return GetValue("pMNYInMnyEnbDis", idx)
         End Get
         Set(ByVal value As Short)
-            _Values("pMNYInMnyEnbDis" & idx) = value
+            SetValue("pMNYInMnyEnbDis", idx, value)
         End Set
     End Property
 
-    Public Property pMNYEndStatus(ByVal idx As Short) As Short
-        Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYEndStatus" & idx, value)
-            Return value
-        End Get
-        Set(ByVal value As Short)
-            _Values("pMNYEndStatus" & idx) = value
-        End Set
-    End Property
-
-    Public Property pMNYUnitErrCode(ByVal idx As Short) As Short
-        Get
-            Dim value As Short
-            _Values.TryGetValue("pMNYUnitErrCode" & idx, value)
-            Return value
-        End Get
-        Set(ByVal value As Short)
-            _Values("pMNYUnitErrCode" & idx) = value
-        End Set
-    End Property
-
-    Public Property pMNYUnitType As Short
-    Public Property pMNYTaskStatus As Short
 
 End Class
 
