@@ -20,7 +20,7 @@ Public Class PMHostRun
     Public Sub New()
         Dim app As String = Path.Combine(Root, "app")
         Directory.CreateDirectory(app)
-        For Each f In Directory.GetFiles(Bin).Where(Function(x) Path.GetFileName(x) = "PMHost.exe" OrElse x.EndsWith(".so"))
+        For Each f In Directory.GetFiles(Bin).Where(Function(x) Path.GetFileName(x) = "PMHost.exe" OrElse Path.GetFileName(x).StartsWith("System.") OrElse x.EndsWith(".so"))
             File.Copy(f, Path.Combine(app, Path.GetFileName(f)))
         Next
         Dim ini As String = Path.Combine(Root, "MAGIC.INI")
