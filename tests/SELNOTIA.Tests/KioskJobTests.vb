@@ -1,0 +1,75 @@
+' 画面を通らずに動く職務 (ゲート、スタンドアロンの価格読み取り) と、職務が頼る規則 (エラーコード、ゲートのチェック番号)
+Imports System.IO
+Imports System.Net
+Imports System.Reflection
+Imports System.Text
+Imports Xunit
+Imports SELNOTIA
+
+<Collection("SELNOTIA settings")>
+Public Class KioskJobTests
+
+    ' 設定は SELNOTIA の My.Settings (Friend) に実行中だけ書く
+    Private Shared Sub SetSetting(name As String, value As Object)
+        Dim t = GetType(DataManager).Assembly.GetType("SELNOTIA.My.MySettings")
+        CType(t.GetProperty("Default").GetValue(Nothing), System.Configuration.ApplicationSettingsBase)(name) = value
+    End Sub
+
+    ' 退場: GateClient.PostExit がゲート (ポートはコードで 30009 固定) に退場許可を送る
+    <Fact>
+    Public Sub ExitIsPostedToTheGate()
+        SetSetting("GateHostAddress", "127.0.0.1")
+        Using gate As New HttpListener
+            gate.Prefixes.Add("http://127.0.0.1:30009/")
+            gate.Start()
+            GateClient.PostExit("CARD0042", "42")
+            Dim ctx = gate.GetContextAsync()
+            Assert.True(ctx.Wait(10000), "no request")
+            Dim body = New StreamReader(ctx.Result.Request.InputStream).ReadToEnd()
+            Dim answer = Encoding.UTF8.GetBytes("{""resultCode"":""0"",""errorCode"":"""",""status"":""""}")
+            ctx.Result.Response.OutputStream.Write(answer, 0, answer.Length)
+            ctx.Result.Response.Close()
+            Assert.Equal("/gate/api/permitExit", ctx.Result.Request.Url.AbsolutePath)
+            Assert.Equal("{""count"":""1"",""uidlist"":[{""uid"":""CARD0042"",""lamp"":""12"",""sound"":""60""}]}", body)
+        End Using
+    End Sub
+
+    ' スタンドアロン (SystemType=STANDALONE): 読み取ったコードから価格を取り出す (既定は値そのもの、設定で JAN 形式)
+    <Fact>
+    Public Sub StandalonePriceIsReadFromTheScannedCode()
+        SetSetting("SystemType", "STANDALONE")
+        Dim dm = DataManager.GetInstance()
+        Dim parse = GetType(DataManager).GetMethod("ParseNONPLU", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Dim args As Object() = {"1500", 0, 0}
+        Assert.True(CBool(parse.Invoke(dm, args)))
+        Assert.Equal(1500, args(2))
+        SetSetting("NonPLUParams", "")
+        args = {"2012340015007", 0, 0}
+        Assert.True(CBool(parse.Invoke(dm, args)))
+        Assert.Equal({1234, 1500}, {args(1), args(2)})
+        Assert.False(CBool(parse.Invoke(dm, New Object() {"4912340015007", 0, 0})))
+        SetSetting("NonPLUParams", "ISPRICE")
+    End Sub
+
+    ' エラーコード: 種類ごとの先頭桁と 4 桁ゼロ埋め、ErrorCodes.txt の * による見出し
+    <Fact>
+    Public Sub ErrorCodesMapToTheirFamily()
+        Assert.Equal("00206", ErrorCodeManager.GetAppErrorCode(ErrorCode.RmsDataExpired))
+        Assert.Equal("10012", ErrorCodeManager.GetMoneyUnitCode("12"))
+        Assert.Equal("6S800", ErrorCodeManager.GetCreditTerminalCode("S800"))
+        Assert.Equal("アプリケーションエラー", ErrorCodeManager.GetErrorMessage("00206"))
+        Assert.Equal("", ErrorCodeManager.GetErrorMessage(""))
+    End Sub
+
+    ' ゲートのチェック番号: 月日時, 1, 端末番号, 4 桁の通番, 重み 1・3 の検査数字 (合計が 10 の倍数)
+    <Fact>
+    Public Sub GateCheckCodeCarriesItsCheckDigit()
+        Dim a = GateCheckCode.GetNextVal()
+        Dim b = GateCheckCode.GetNextVal()
+        For Each code In {a, b}
+            Assert.Equal(Date.Now.ToString("MMddHH") & "11", code.Substring(0, 8))
+            Assert.Equal(0, code.Select(Function(c, i) (AscW(c) - AscW("0"c)) * If(i Mod 2 = 0, 1, 3)).Sum() Mod 10)
+        Next
+        Assert.Equal(CInt(a.Substring(8, 4)) + 1, CInt(b.Substring(8, 4)))
+    End Sub
+End Class
