@@ -22,9 +22,10 @@ Public Enum PaymentMethod
     EPayEdy = Edy
     EPayWaon = Waon
     EPayNanaco = Nanaco
-    ' マルチ端末の結果 (PaymentService の名前) を読むための別名
+    ' マルチ端末の結果 (PaymentService の名前) と設定 CATParams の既定値 (Credit, EMVCL, Suica) を読むための別名
     Suica = TransitIC
     Emvcl = ContactlessEmv
+    Credit = CreditCard
     ' カード
     CreditCardOffline = 10
     CreditCardVoid = 11

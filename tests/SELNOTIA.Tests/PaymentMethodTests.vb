@@ -4,12 +4,16 @@ Imports SELNOTIA
 ' 支払方法の分類 (PaymentMethodUtil) と値: 支払の各状態が頼る規則
 Public Class PaymentMethodTests
 
-    ' マルチ端末の結果は PaymentService の名前で PaymentMethod に読み替えられる (J_MupsDevice)
+    ' マルチ端末の結果は PaymentService の名前で PaymentMethod に読み替えられる (J_MupsDevice)。
+    ' 設定 CATParams の既定値の名前もすべて支払方法として読める
     <Fact>
     Public Sub EveryServiceNameReadsAsAMethodOfThatService()
         For Each s As PaymentService In [Enum].GetValues(GetType(PaymentService))
             Dim pm = CType([Enum].Parse(GetType(PaymentMethod), [Enum].GetName(GetType(PaymentService), s), True), PaymentMethod)
             Assert.Equal(s, PaymentMethodUtil.GetService(pm))
+        Next
+        For Each name In "Credit,EMVCL,UnionPay,Waon,Suica,ID,Edy,QuicPay,Nanaco".Split(","c)
+            Assert.NotEqual(CType(0, PaymentService), PaymentMethodUtil.GetService(CType([Enum].Parse(GetType(PaymentMethod), name, True), PaymentMethod)))
         Next
     End Sub
 
