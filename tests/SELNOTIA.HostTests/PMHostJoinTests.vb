@@ -36,6 +36,8 @@ Public Class PMHostJoinTests
         Dim r As PaymentResult = c.CommitCheckout(method, cpinfo, New PaymentDetails() {pd1})
         Assert.Equal(0, r.ResultCode)
         Assert.Contains("PaymentMethod=2", Host.BackOfficeLog.ToString())
+        ' PMHost はクレジット (PaymentMethods.Credit) として受けた
+        Assert.Contains("CommitCheckout(1, Credit)", String.Concat(Directory.GetFiles(Path.Combine(Host.Root, "app"), "PMHOST_*.log").Select(AddressOf File.ReadAllText)))
 
         Dim ry As RyoshushoInfo = c.RequestIssueRyoshusho(r.SlipNo)
         Assert.Equal(0, ry.ResultCode)
