@@ -6,6 +6,18 @@ Imports System.Text
 Imports Xunit
 Imports SELNOTIA
 
+<Assembly: AssemblyFixture(GetType(SettingsLoaded))>
+
+''' <summary>
+''' 設定を最初のテストより前に一度読んでおく (Mono の設定の初回読み込みは二つのスレッドから同時に走ると壊れる)。
+''' </summary>
+Public Class SettingsLoaded
+    Public Sub New()
+        Dim t = GetType(DataManager).Assembly.GetType("SELNOTIA.My.MySettings")
+        Dim unused = CType(t.GetProperty("Default").GetValue(Nothing), System.Configuration.ApplicationSettingsBase)("TerminalID")
+    End Sub
+End Class
+
 <Collection("SELNOTIA settings")>
 Public Class KioskJobTests
 

@@ -9,7 +9,9 @@ Imports SELNOTIA
 ''' コード決済 (MineRelCatDevice の作業スレッドと MineRelAPI) を決済 API の代わり (PaymentApi.exe, 127.0.0.1:18511) に向けて動かす。
 ''' 応答の遅延は 127.0.0.1:18512 の中継 (支払だけ 23 秒遅らせて返す) で作る。
 ''' InitMachine の設定読み込みは My.Application (WPF) を使い Mono では通らないため、MineRel.cfg の値を MineRelAPI に直接置く。
+''' 設定を読むので、設定を書くテストと同じ組で順に動かす (Mono の設定の初回読み込みは同時に走ると壊れる)。
 ''' </summary>
+<Collection("SELNOTIA settings")>
 Public Class MineRelTests
     Implements IDisposable
 
