@@ -135,7 +135,7 @@ Public Class GloryMoneyUnitContainer
     End Sub
 
     Public Event DataEvent(ByVal sender As Object, ByVal e As OposDataEventArgs)
-    Private Sub AxCashChanger1_DataEvent(ByVal sender As Object, ByVal e As OposDataEventArgs) Handles Me.DataEvent
+    Private Sub AxCashChanger1_DataEvent(ByVal sender As Object, ByVal e As AxOposCashChanger_CCO._IOPOSCashChangerEvents_DataEventEvent) Handles AxCashChanger1.DataEvent
         RaiseEvent DataEvent(Me, New OposDataEventArgs() With {.eventNumber = e.eventNumber, .pData = e.pData, .pString = e.pString})
     End Sub
 

@@ -276,7 +276,7 @@ Public Class Util
         End Try
     End Sub
 
-    Private Shared Sub wmplayer_StatusChange()
+    Private Shared Sub wmplayer_StatusChange() Handles wmplayer.StatusChange
         Try
             If wmplayer.playState = WMPLib.WMPPlayState.wmppsMediaEnded Then
                 If PlayList.Count > PlayNo + 1 Then

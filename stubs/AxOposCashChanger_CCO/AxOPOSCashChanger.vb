@@ -8,6 +8,8 @@ Public Class AxOPOSCashChanger
 
     Public Event StatusUpdateEvent(ByVal sender As Object, ByVal e As _IOPOSCashChangerEvents_StatusUpdateEventEvent)
     Public Event DirectIOEvent(ByVal sender As Object, ByVal e As _IOPOSCashChangerEvents_DirectIOEventEvent)
+    ' 入金がないので上がらない
+    Public Event DataEvent(ByVal sender As Object, ByVal e As _IOPOSCashChangerEvents_DataEventEvent)
 
     Public Function BeginDeposit() As Integer
         Return NoDevice()
@@ -50,5 +52,11 @@ End Class
 Public Class _IOPOSCashChangerEvents_DirectIOEventEvent
     Public eventNumber As Integer
     Public pData As Integer
+    Public pString As String
+End Class
+
+Public Class _IOPOSCashChangerEvents_DataEventEvent
+    Public eventNumber As Integer
+    Public pData As IntPtr
     Public pString As String
 End Class

@@ -9,12 +9,16 @@ Public Class WindowsMediaPlayer
 
     Private _PlayState As WMPPlayState = WMPPlayState.wmppsUndefined
 
+    ' 再生状態が変わったとき
+    Public Event StatusChange()
+
     Public Property playState As WMPPlayState
         Get
             Return _PlayState
         End Get
         Friend Set(ByVal value As WMPPlayState)
             _PlayState = value
+            RaiseEvent StatusChange()
         End Set
     End Property
 
