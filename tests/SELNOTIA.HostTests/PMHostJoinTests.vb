@@ -6,9 +6,9 @@ Imports SELNOTIA.PMHost
 ''' </summary>
 <Collection("PMHost")>
 Public Class PMHostJoinTests
-    Private ReadOnly Host As PMHostRun
+    Private ReadOnly Host As RunningHost
 
-    Public Sub New(ByVal host As PMHostRun)
+    Public Sub New(ByVal host As RunningHost)
         Me.Host = host
     End Sub
 
