@@ -4,7 +4,7 @@
 ''' 要求は mSend で送り、応答電文は OnReceive で受け取って ReceiveData で解析する。
 ''' 
 ''' 要求電文: 1-2 レコード区分 "10"、3-4 支払方法 (PaymentMethod の値)、5-6 取引種別、7-14 金額、15-22 税
-''' 応答電文: 1-2 レコード区分、3 業務種別、4-5 取引種別、17- エラーステータス、21-22 取引結果、
+''' 応答電文: 1-2 レコード区分、3 業務種別 (端末が扱ったサービス: PaymentService の値を16進1桁)、4-5 取引種別、17- エラーステータス、21-22 取引結果、
 '''           24以降 伝票項目 (タブ区切り: 伝票番号, 承認番号, カード会社, 会員番号, 有効期限,
 '''           端末番号, 通番, 金額, 取引日時 yyyyMMddHHmmss)
 ''' </summary>
@@ -86,6 +86,7 @@ Public Class GCATCOMMDevice
     Public Overrides Sub EnableCard()
         SalesSent = False
         RaiseCardEnabled(Me, EventArgs.Empty)
+        RaiseCardSet(Me, EventArgs.Empty)
     End Sub
 
     Public Overrides Sub DisableCard()
@@ -183,6 +184,12 @@ Public Class GCATCOMMDevice
             Case Else
                 If ok Then
                     _Fields = ReceiveData.MidSafe(e.rcvBuff, 24, e.rcvBuff.Length).Split(vbTab)
+                    ' マルチ決済は端末が選んだサービス (業務種別) の支払方法に置き換える (J_MupsDevice と同じ)
+                    Dim s As Integer
+                    If CurrentPaymentMethod = PaymentMethod.MultiIF AndAlso Integer.TryParse(ReceiveData.MidSafe(e.rcvBuff, 3, 1), Globalization.NumberStyles.HexNumber, Nothing, s) AndAlso
+                        [Enum].IsDefined(GetType(PaymentService), s) Then
+                        CurrentPaymentMethod = [Enum].Parse(GetType(PaymentMethod), [Enum].GetName(GetType(PaymentService), s), True)
+                    End If
                     RaiseSalesCompleted(Me, New SalesResultEventArgs With {.Succeeded = True})
                 ElseIf _Trn = TRN_CANCEL Then
                     RaiseCancelCompleted(Me, New CancelEventArgs With {.CancelType = CancelType.ShowError})

@@ -35,22 +35,23 @@ Public Enum PaymentMethod
     UnionPayOffline = 15
     ContactlessEmv = 16
     ContactlessEmvOffline = 17
-    ContactlessEmvVoid = 18
-    MultiIF = 19
-    ' コード決済 (MineRel)
-    Alipay = 20
-    AuPay = 21
-    DPayment = 22
-    HamaPay = 23
-    LinePay = 24
-    Merpay = 25
-    OkiPay = 26
-    PayPay = 27
-    RakutenPay = 28
-    UnionQRPay = 29
-    WeChatPay = 30
-    YokaPay = 31
-    YuchoPay = 32
+    ' 取消とマルチ端末は売上集計のどの範囲 (DataManager.GetSalesReport) にも入らない値にする
+    ContactlessEmvVoid = 20
+    MultiIF = 21
+    ' コード決済 (MineRel。売上集計はオンライン 30～59、オフライン 60～89)
+    Alipay = 30
+    AuPay = 31
+    DPayment = 32
+    HamaPay = 33
+    LinePay = 34
+    Merpay = 35
+    OkiPay = 36
+    PayPay = 37
+    RakutenPay = 38
+    UnionQRPay = 39
+    WeChatPay = 40
+    YokaPay = 41
+    YuchoPay = 42
 End Enum
 
 ''' <summary>
