@@ -674,6 +674,8 @@ Public Class DataManager
         cmd = New SQLiteCommand("CREATE TABLE IF NOT EXISTS credit (seqno INT,date DATETIME,termno INT,type VARCHAR(4),slipno INT,chargeamount INT,companyname VARCHAR(10),membercode VARCHAR(19),authno INT,kid VARCHAR(3))", _SQL)
         cmd.ExecuteNonQuery()
         AddColumn("credit", "tranid", "INT", "0")  '2018.12.17 トランザクションID追加
+        AddColumn("credit", "trannumber", "VARCHAR(20)", "''")  '取引番号 (GetCreditTransactions が読む)
+        AddColumn("credit", "accountnumber", "VARCHAR(20)", "''")  '占有桁数 (同上)
 
         cmd = New SQLiteCommand("CREATE TABLE IF NOT EXISTS report (numsales  INT,totalsales INT,cashsales INT,creditsales INT,input INT,output INT)", _SQL)
         cmd.ExecuteNonQuery()
@@ -760,7 +762,7 @@ Public Class DataManager
     Public Sub SaveCreditTransaction(ByVal ctran As CreditTransactionData, ByVal td As TransactionData)
         Try
             'クレジットTBL（SQLITE）
-            Dim cmd As New SQLiteCommand("INSERT INTO credit (seqno, date, termno, type, slipno, chargeamount, companyname, membercode, authno, kid, tranid)VALUES (@seqno, @date, @termno, @type, @slipno, @chargeamount, @companyname, @membercode, @authno, @kid, @tranid)", _SQL)
+            Dim cmd As New SQLiteCommand("INSERT INTO credit (seqno, date, termno, type, slipno, chargeamount, companyname, membercode, authno, kid, tranid, trannumber, accountnumber)VALUES (@seqno, @date, @termno, @type, @slipno, @chargeamount, @companyname, @membercode, @authno, @kid, @tranid, @trannumber, @accountnumber)", _SQL)
             cmd.Parameters.Add(New SQLiteParameter("@seqno", ctran.SequenceNo))
             cmd.Parameters.Add(New SQLiteParameter("@date", ctran.TrnDate))
             cmd.Parameters.Add(New SQLiteParameter("@termno", ctran.TerminalNo))
@@ -772,6 +774,8 @@ Public Class DataManager
             cmd.Parameters.Add(New SQLiteParameter("@authno", ctran.AuthNo))
             cmd.Parameters.Add(New SQLiteParameter("@kid", ctran.KID))
             cmd.Parameters.Add(New SQLiteParameter("@tranid", td.ID))
+            cmd.Parameters.Add(New SQLiteParameter("@trannumber", ctran.TransactionNo))
+            cmd.Parameters.Add(New SQLiteParameter("@accountnumber", ctran.AccountNumber))
             cmd.ExecuteNonQuery()
         Catch ex As Exception
         End Try
