@@ -63,6 +63,54 @@ Public Class KioskJobTests
         SetSetting("NonPLUParams", "ISPRICE")
     End Sub
 
+    ' 取引を支払方法ごとに保存する (支払の各状態と同じく BeginTransaction → SaveTransaction)
+    Private Shared Function Store(dm As DataManager, method As PaymentMethod, amount As Integer) As TransactionData
+        dm.BeginTransaction()
+        With dm.TransactionData
+            .PaymentMethod = method
+            .BilledAmount = amount
+            .Timestamp = Date.Now
+            .Result = TransactionResult.Completed
+        End With
+        dm.SaveTransaction()
+        Return dm.TransactionData
+    End Function
+
+    ' 売上集計: 現金、クレジット、電子マネー、コード決済がそれぞれの合計に入り、マルチ端末のままの取引はどこにも入らない
+    <Fact>
+    Public Sub SalesReportCountsEachMethodInItsTotal()
+        SetSetting("SystemType", "STANDALONE")
+        Dim dm = DataManager.GetInstance()
+        Dim before = dm.GetSalesReport()
+        Store(dm, PaymentMethod.Cash, 1000)
+        Store(dm, PaymentMethod.CreditCard, 2000)
+        Store(dm, PaymentMethod.Suica, 300)
+        Store(dm, PaymentMethod.PayPay, 1500)
+        Store(dm, PaymentMethod.WeChatPay, 800)
+        Store(dm, PaymentMethod.MultiIF, 500)
+        Dim r = dm.GetSalesReport()
+        Assert.Equal({1, 1000}, {r.NumOfTrans - before.NumOfTrans, r.TotalSales - before.TotalSales})
+        Assert.Equal({1, 2000}, {r.NumOfCreditTrans - before.NumOfCreditTrans, r.TotalCreditSales - before.TotalCreditSales})
+        Assert.Equal({1, 300}, {r.NumOfEmoneyTrans - before.NumOfEmoneyTrans, r.TotalEmoneySales - before.TotalEmoneySales})
+        Assert.Equal({2, 2300}, {r.NumOfCodePayTrans - before.NumOfCodePayTrans, r.TotalCodePaySales - before.TotalCodePaySales})
+        Assert.Equal(before.NumOfEmoneyTransOffline, r.NumOfEmoneyTransOffline)
+    End Sub
+
+    ' 中断した決済の確認 (CreditResultCheckWindow): 最後のカード売上の伝票を端末番号で読み戻す
+    <Fact>
+    Public Sub LastCardSaleIsFoundByItsTerminal()
+        SetSetting("SystemType", "STANDALONE")
+        Dim dm = DataManager.GetInstance()
+        Dim td = Store(dm, PaymentMethod.CreditCard, 4200)
+        dm.SaveCreditTransaction(New CreditTransactionData With {.TerminalNo = "77", .SlipNo = "123", .ChargeAmount = 4200,
+                                 .TransactionNo = "T9001", .AccountNumber = "0042", .TrnDate = Date.Now}, td)
+        Dim ct = DataManager.GetRecentCreditTransactions(PaymentMethod.CreditCard, "77")
+        Assert.NotNull(ct)
+        Assert.Equal({"123", "T9001", "0042"}, {ct.SlipNo, ct.TransactionNo, ct.AccountNumber})
+        Assert.Equal(4200, ct.ChargeAmount)
+        Assert.Null(DataManager.GetRecentCreditTransactions(PaymentMethod.CreditCard, "78"))
+    End Sub
+
     ' エラーコード: 種類ごとの先頭桁と 4 桁ゼロ埋め、ErrorCodes.txt の * による見出し
     <Fact>
     Public Sub ErrorCodesMapToTheirFamily()
