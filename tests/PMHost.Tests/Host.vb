@@ -5,12 +5,12 @@ Imports System.Threading
 
 ''' <summary>
 ''' PMHost.exe をこのマシン向けの設定(作業フォルダ, INI, WCF ポート, dllmap)で一時フォルダに置いて起動し、
-''' バックオフィスの代わり (BackOffice.exe) と一緒に動かす。SELNOTIA.HostTests もこのファイルを取り込む。
+''' バックオフィスの代わり (BackOffice.exe) と一緒に動かす。
 ''' </summary>
 Public Class Host
     Implements IDisposable
 
-    ' WCF ポートはテストの設定ファイルのクライアントのエンドポイント (PMHost.Tests は 18310, SELNOTIA.HostTests は 18510) から
+    ' WCF ポートはキオスクの設定ファイルのクライアントのエンドポイント (ビルドで 18310 に向けたもの) から
     Public Shared ReadOnly WcfPort As Integer = New PMHost.PMHostServiceClient().Endpoint.Address.Uri.Port
     Public Const TcpPort As Integer = 49200
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "pmhost-tests-" & Guid.NewGuid().ToString("N"))
