@@ -1,6 +1,6 @@
 ' 代替: J-Mups 決済端末 (EVRW) の ActiveX ラッパー AxJMUPS_EMV_EVRWCOLib.AxEVRW (J_MupsContainer が載せる)。
-' 端末はつながっていない。Open/ClaimDevice/DeviceEnabled の状態と設定値 (金額など) を覚え、端末と
-' やりとりする操作は実機がないときと同じく OPOS_E_NOHARDWARE を返す。取引は起きないので結果の項目は空。
+' 端末はつながっていない。Open/ClaimDevice/DeviceEnabled の状態と設定値 (金額など) を覚え、有効にできないので端末と
+' やりとりする操作は実機がないときと同じく OPOS_E_DISABLED を返す。取引は起きないので結果の項目は空。
 ' OPOS の状態の規則と共通の操作は基底の OposControl.OposDeviceControl (stubs/OposControl) にある。
 
 Public Class AxEVRW

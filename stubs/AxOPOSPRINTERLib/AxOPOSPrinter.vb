@@ -1,5 +1,5 @@
 ' 代替: OPOS プリンタ OCX の ActiveX ラッパー AxOPOSPRINTERLib.AxOPOSPrinter (TecPrinterContainer, PrinterContainer が載せる)。
-' プリンタはつながっていない。状態の規則と印字の操作は基底の OposControl.OposPrinterControl (stubs/OposControl) にあり、どれも OPOS_E_NOHARDWARE で終わる。
+' プリンタはつながっていない。状態の規則と印字の操作は基底の OposControl.OposPrinterControl (stubs/OposControl) にあり、有効にできない (OPOS_E_NOHARDWARE) ので印字は OPOS_E_DISABLED で終わる。
 
 Public Class AxOPOSPrinter
     Inherits OposControl.OposPrinterControl

@@ -1,6 +1,6 @@
 ' 代替: OPOS CashChanger CCO の ActiveX ラッパー AxOposCashChanger_CCO.AxOPOSCashChanger (GloryMoneyUnitContainer が載せる)。
-' 釣銭機はつながっていない。Open/ClaimDevice/DeviceEnabled の状態と設定値を覚え、機械を動かす操作は
-' 実機がないときと同じく OPOS_E_NOHARDWARE を返す。入金はないので入金額・枚数は 0 のまま。
+' 釣銭機はつながっていない。Open/ClaimDevice の状態と設定値を覚え、DeviceEnabled = True は OPOS_E_NOHARDWARE で
+' 失敗するので、機械を動かす操作は実機がないときと同じく OPOS_E_DISABLED を返す。入金はないので入金額・枚数は 0 のまま。
 ' OPOS の状態の規則と共通の操作は基底の OposControl.OposDeviceControl (stubs/OposControl) にある。
 
 Public Class AxOPOSCashChanger

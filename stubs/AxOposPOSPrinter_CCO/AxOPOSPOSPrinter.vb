@@ -1,6 +1,6 @@
 ' 代替: OPOS POSPrinter CCO の ActiveX ラッパー AxOposPOSPrinter_CCO.AxOPOSPOSPrinter (IMUPrinterContainer が載せる)。
 ' 状態の規則と印字の操作は基底の OposControl.OposPrinterControl (stubs/OposControl) にある。ここの設定値は覚え、
-' CheckHealth も実機がないときと同じく OPOS_E_NOHARDWARE を返す。センサーの能力はないものとして答える。
+' CheckHealth も実機がないときと同じく (有効にできないので) OPOS_E_DISABLED を返す。センサーの能力はないものとして答える。
 
 Public Class AxOPOSPOSPrinter
     Inherits OposControl.OposPrinterControl

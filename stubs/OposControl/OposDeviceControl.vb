@@ -1,6 +1,7 @@
 ' 代替の共通部分: OPOS 装置の ActiveX ラッパーの代替 (プリンタ、POSPrinter、釣銭機、スキャナ、POSPower、EVRW) の基底。
 ' Open/ClaimDevice/ReleaseDevice/Close/DeviceEnabled の状態を OPOS の規則どおりに覚えて ResultCode に残す
-' (101 クローズ中、103 未占有、105 無効、106 不正)。機械はつながっていないので、状態が揃えば 107 OPOS_E_NOHARDWARE。
+' (101 クローズ中、103 未占有、105 無効、106 不正)。機械はつながっていないので、DeviceEnabled = True は
+' 107 OPOS_E_NOHARDWARE で失敗して無効のまま (操作は 105)。DeviceEnabled を使わない装置は状態が揃えば 107。
 Public MustInherit Class OposDeviceControl
     Inherits AxControl
 
@@ -85,6 +86,9 @@ Public MustInherit Class OposDeviceControl
                 Done(OPOS_E_CLOSED)
             ElseIf Not _Claimed Then
                 Done(OPOS_E_NOTCLAIMED)
+            ElseIf value Then
+                ' 機械がないので有効にできない
+                Done(OPOS_E_NOHARDWARE)
             Else
                 _Enabled = value
                 Done(OPOS_SUCCESS)

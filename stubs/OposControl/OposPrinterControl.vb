@@ -1,5 +1,5 @@
 ' 代替の共通部分: OPOS プリンタの ActiveX ラッパーの代替 (AxOPOSPRINTERLib, AxOposPOSPrinter_CCO) の基底。
-' プリンタはつながっていない。印字の操作は実機がないときと同じく OPOS_E_NOHARDWARE を返し、設定値は覚える。
+' プリンタはつながっていない。有効にできないので、印字の操作は実機がないときと同じく OPOS_E_DISABLED を返し、設定値は覚える。
 Public MustInherit Class OposPrinterControl
     Inherits OposDeviceControl
 
