@@ -108,4 +108,29 @@ Public Class DeviceTests
         Next
     End Sub
 
+    ' 釣銭機 (Glory) は機械がないので有効にできない: 起動時の初期化 (InitMachine) は初期化失敗 (InitFailure) と 107 のエラーを上げる
+    <Fact>
+    Public Sub GloryMoneyUnitReportsNoDeviceAtStart()
+        Dim field = GetType(DeviceManager).GetField("_MoneyUnit", BindingFlags.NonPublic Or BindingFlags.Static)
+        field.SetValue(Nothing, Nothing)
+        SetSetting("MoneyUnit", "Glory")
+        Dim mu = DeviceManager.GetMoneyUnit()
+        Dim codes As New List(Of String)
+        Dim completed = False
+        AddHandler mu.OnError, Sub(s, e) codes.Add(e.Code)
+        AddHandler mu.InitializeCompleted, Sub(s, e) completed = True
+        Try
+            Assert.IsType(Of GloryMoneyUnit)(mu)
+            mu.GetControl()
+            mu.InitLibrary()
+            mu.InitMachine()
+            Assert.True(mu.InitFailure)
+            Assert.False(completed)
+            Assert.Equal({ErrorCodeManager.GetMoneyUnitCode("107")}, codes)
+        Finally
+            mu.TerminateLibrary()
+            field.SetValue(Nothing, Nothing)
+        End Try
+    End Sub
+
 End Class
