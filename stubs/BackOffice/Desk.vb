@@ -104,6 +104,7 @@ Public Class Bill
     Public Discount As Integer
     Public PointsToUse As Integer
     Public Coupon As Coupon
+    Public Member As Member
 
     Public ReadOnly Property Total As Integer
         Get
@@ -122,7 +123,7 @@ Public Class Bill
     End Property
     Public ReadOnly Property Gained As Integer
         Get
-            Return If(Room.Member Is Nothing, 0, Charge \ 100)
+            Return If(Member Is Nothing, 0, Charge \ 100)
         End Get
     End Property
 End Class
@@ -330,17 +331,18 @@ Public Class Desk
 
     ''' <summary>
     ''' 料金計算: コース料金 + 超過30分ごとの延長料金 + 注文。クーポン値引きとポイント利用を引く。
+    ''' 会員は部屋の会員 (精算時に会員が示されればその会員)。
     ''' </summary>
-    Private Function MakeBill(ByVal rm As Room, ByVal usepoint As Boolean, ByVal pointamount As Integer, ByVal cp As Coupon) As Bill
-        Dim b As New Bill With {.Room = rm, .Coupon = cp}
+    Private Function MakeBill(ByVal rm As Room, ByVal usepoint As Boolean, ByVal pointamount As Integer, ByVal cp As Coupon, Optional ByVal m As Member = Nothing) As Bill
+        Dim b As New Bill With {.Room = rm, .Coupon = cp, .Member = If(m, rm.Member)}
         b.Staying = CInt(Math.Floor((DateTime.Now - rm.Checkin).TotalMinutes))
         Dim over As Integer = Math.Max(0, b.Staying - rm.Minutes)
         b.AmountRoom = If(rm.Course Is Nothing, 0, rm.Course.Price) + CInt(Math.Ceiling(over / 30.0)) * rm.ExtendPrice
         b.AmountFood = rm.Items.Where(Function(x) x.Item.Kind = "Food").Sum(Function(x) x.Item.Price * x.Amount)
         b.AmountOther = rm.Items.Where(Function(x) x.Item.Kind <> "Food").Sum(Function(x) x.Item.Price * x.Amount)
         b.Discount = If(cp Is Nothing, 0, Math.Min(cp.Discount, b.Total))
-        If usepoint AndAlso rm.Member IsNot Nothing Then
-            b.PointsToUse = Math.Min(rm.Member.Points, b.Total - b.Discount)
+        If usepoint AndAlso b.Member IsNot Nothing Then
+            b.PointsToUse = Math.Min(b.Member.Points, b.Total - b.Discount)
             If pointamount > 0 Then b.PointsToUse = Math.Min(b.PointsToUse, pointamount)
         End If
         Return b
@@ -472,12 +474,13 @@ Public Class Desk
     Private Function RoomAnswer(ByVal b As Bill, Optional ByVal withTime As Boolean = True) As Answer
         Dim a As Answer = Answer.Ok()
         Dim rm As Room = b.Room
-        Dim m As Member = rm.Member
+        Dim m As Member = b.Member
         Dim now As DateTime = DateTime.Now
         a.Add("RoomNo", rm.No)
         a.Add("RoomName", rm.Name)
-        a.Add("GuestName", rm.GuestName)
+        a.Add("GuestName", If(m Is rm.Member, rm.GuestName, m.Name))
         a.Add("MemberCode", If(m Is Nothing, "", m.Code))
+        a.Add("NonMember", (m Is Nothing).ToString())
         a.Add("CheckinDate", rm.Checkin.ToString("yyyyMMdd"))
         a.Add("CheckinTime", rm.Checkin.ToString("HHmmss"))
         a.Add("CheckoutDate", now.ToString("yyyyMMdd"))
@@ -522,7 +525,7 @@ Public Class Desk
         Dim b As Bill = co.Bills(0)
         Dim a As Answer = Answer.Ok()
         a.Add("GuestName", b.Room.GuestName)
-        Dim sl As Slip = Settle(co, Int(f, "PaymentMethod") = 1)
+        Dim sl As Slip = Settle(term, co, Int(f, "PaymentMethod") = 1)
         a.Add("SlipNo", sl.No)
         a.Add("ReceiptNo", NextReceiptNo - 1)
         a.Add("Message1", "ご利用ありがとうございました。")
@@ -531,15 +534,16 @@ Public Class Desk
     End Function
 
     ''' <summary>
-    ''' 精算確定: 伝票と領収番号を起こし、ポイントを更新し、部屋を空ける。
+    ''' 精算確定: 伝票と領収番号を起こし、現金なら端末の在高に足し、ポイントを更新し、部屋を空ける。
     ''' </summary>
-    Private Function Settle(ByVal co As Checkout, ByVal cash As Boolean) As Slip
+    Private Function Settle(ByVal term As Integer, ByVal co As Checkout, ByVal cash As Boolean) As Slip
         Dim sl As New Slip With {.No = NextSlipNo, .Amount = co.Bills.Sum(Function(x) x.Charge), .Tax = co.Bills.Sum(Function(x) x.Tax), .GuestName = co.Bills(0).Room.GuestName}
         NextSlipNo += 1
         NextReceiptNo += 1
         Slips(sl.No) = sl
+        If cash Then Terminal(term).Cash += sl.Amount
         For Each b In co.Bills
-            If b.Room.Member IsNot Nothing Then b.Room.Member.Points += b.Gained - b.PointsToUse
+            If b.Member IsNot Nothing Then b.Member.Points += b.Gained - b.PointsToUse
             b.Room.Vacate()
         Next
         co.Paid = True
@@ -547,12 +551,25 @@ Public Class Desk
         Return sl
     End Function
 
+    ''' <summary>
+    ''' 精算照会: 示された会員 (MemberCode) とクーポン (CouponData の QR, CouponID, DiscountCD の順) を最初の部屋に当てる。
+    ''' ProcType 3 (会員の確認) と 4 (クーポンの明細取得) は答えるだけで、精算中の内容は変えない。
+    ''' </summary>
     Private Function RequestCheckout(ByVal term As Integer, ByVal f As Dictionary(Of String, String)) As Answer
         Dim card As String = Str(f, "CardCode")
         Dim rooms As List(Of Room) = CardRooms(card)
         If rooms.Count = 0 Then Return CardError(card)
+        Dim m As Member = Nothing
+        If Str(f, "MemberCode") <> "" Then
+            m = FindMember(Str(f, "MemberCode"))
+            If m Is Nothing Then Return New Answer(ERROR_UNREGISTERED_CARD, "該当する会員がありません。")
+            If m.Expires < BusinessDate Then Return New Answer(ERROR_INVALID_CARD, "この会員カードは有効期限切れです。")
+        End If
         Dim cp As Coupon = Nothing
-        If Str(f, "CouponID") <> "" Then
+        If Str(f, "CouponData") <> "" Then
+            cp = Coupons.FirstOrDefault(Function(x) x.QR = Str(f, "CouponData"))
+            If CouponError(cp) IsNot Nothing Then Return CouponError(cp)
+        ElseIf Str(f, "CouponID") <> "" Then
             cp = Coupons.FirstOrDefault(Function(x) x.ID = Str(f, "CouponID"))
             If CouponError(cp) IsNot Nothing Then Return CouponError(cp)
         ElseIf Int(f, "DiscountCD") <> 0 Then
@@ -561,9 +578,9 @@ Public Class Desk
         End If
         Dim co As New Checkout
         For Each rm In rooms
-            co.Bills.Add(MakeBill(rm, Bool(Str(f, "UsePoint")), Int(f, "PointUseAmount"), If(rm Is rooms(0), cp, Nothing)))
+            co.Bills.Add(MakeBill(rm, Bool(Str(f, "UsePoint")), Int(f, "PointUseAmount"), If(rm Is rooms(0), cp, Nothing), If(rm Is rooms(0), m, Nothing)))
         Next
-        Checkouts(term) = co
+        If Int(f, "ProcType") <> 3 AndAlso Int(f, "ProcType") <> 4 Then Checkouts(term) = co
         If co.Bills.Count = 1 Then Return RoomAnswer(co.Bills(0))
         Dim a As Answer = Answer.Ok()
         For i = 0 To co.Bills.Count - 1
@@ -579,7 +596,7 @@ Public Class Desk
         Dim method As Integer = Int(f, "PaymentMethod")
         Dim paid As Integer = If(method = 1, Int(f, "ReceivedCash") - Int(f, "ChangedCash"), If(method = 2, Int(f, "C_ChargeAmount"), charge))
         If paid <> charge Then Return New Answer(ERROR_AMOUNT_MISMATCH, String.Format("お支払金額({0})がご請求額({1})と一致しません。", paid, charge))
-        Dim m As Member = co.Bills(0).Room.Member
+        Dim m As Member = co.Bills(0).Member
         Dim used As Integer = co.Bills.Sum(Function(x) x.PointsToUse)
         Dim gained As Integer = co.Bills.Sum(Function(x) x.Gained)
         Dim lines As New List(Of String) From {StoreName, "ご利用明細"}
@@ -595,9 +612,8 @@ Public Class Desk
         If method = 1 Then
             lines.Add(String.Format("お預り {0,8:#,0}", Int(f, "ReceivedCash")))
             lines.Add(String.Format("お釣り {0,8:#,0}", Int(f, "ChangedCash")))
-            Terminal(term).Cash += charge
         End If
-        Dim sl As Slip = Settle(co, method = 1)
+        Dim sl As Slip = Settle(term, co, method = 1)
         Checkouts.Remove(term)
         lines.Add(String.Format("伝票番号 {0}", sl.No))
         File.WriteAllText(Path.Combine(WorkPath, String.Format("KAIKEI_{0:00}.txt", term)), String.Join(vbCrLf, lines) & vbCrLf, SJIS)
