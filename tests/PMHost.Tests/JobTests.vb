@@ -43,6 +43,21 @@ Public Class JobTests
         End Using
     End Sub
 
+    ' 精算時に読んだクーポン (QR): 明細取得 (ProcType 4) で値引きが見え、OK (ProcType 1) で同じクーポンを ID で当てる。期限切れは 6
+    <Fact>
+    Public Sub CouponScannedAtCheckout()
+        Using c = Host.Client(24)
+            Dim ri = c.RequestCheckout2("205", True, False, Nothing, 0, "QR-C100", 0, "", 4, "")
+            Assert.Equal(0, ri.ResultCode)
+            Assert.Equal((10, "C100", 100), (ri.CouponCode, ri.CouponID, ri.TotalDiscount))
+            Assert.Equal(ri.TotalAmount - 100, ri.BilledAmount)
+            Assert.False(ri.NonMember)
+            Assert.Equal(ri.BilledAmount, c.RequestCheckout2("205", False, False, Nothing, ri.CouponCode, "", 0, "", 1, ri.CouponID).BilledAmount)
+            Assert.Equal(6, c.RequestCheckout2("205", False, False, Nothing, 0, "QR-C999", 0, "", 4, "").ResultCode)
+            Assert.Equal(0, c.CancelCheckout().ResultCode)
+        End Using
+    End Sub
+
     ' 会員カードで照会 (ポイント利用) してから取消: 取消後は確定できない
     <Fact>
     Public Sub CancelCheckoutDropsTheBill()
