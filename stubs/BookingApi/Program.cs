@@ -60,8 +60,18 @@ namespace BookingApi
                     try
                     {
                         Serve(client.GetStream());
+                        // 送信側だけ閉じ、相手が閉じるまで（長くて 5 秒）読み捨ててから閉じる。
+                        // 応答してすぐ閉じると、相手がまだ送っている本文への RST で相手の書き込みが切られる
+                        client.Client.Shutdown(SocketShutdown.Send);
+                        client.Client.ReceiveTimeout = 5000;
+                        byte[] rest = new byte[4096];
+                        while (client.Client.Receive(rest) > 0) { }
                     }
                     catch (IOException e)
+                    {
+                        Console.WriteLine(e.Message);
+                    }
+                    catch (SocketException e)
                     {
                         Console.WriteLine(e.Message);
                     }
@@ -69,7 +79,7 @@ namespace BookingApi
             }
         }
 
-        // HTTP/1.1 の要求を1つ読み、応答して接続を閉じる
+        // HTTP/1.1 の要求を1つ読んで応答する（接続は Main が閉じる）
         private static void Serve(NetworkStream stream)
         {
             MemoryStream head = new MemoryStream();
