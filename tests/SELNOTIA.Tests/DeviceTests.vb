@@ -12,13 +12,6 @@ Imports SELNOTIA
 <Collection("SELNOTIA settings")>
 Public Class DeviceTests
 
-    ' 設定は SELNOTIA の My.Settings (Friend) に実行中だけ書く
-    Private Shared Sub SetSetting(name As String, value As Object)
-        Dim t = GetType(DeviceManager).Assembly.GetType("SELNOTIA.My.MySettings")
-        Dim s = CType(t.GetProperty("Default").GetValue(Nothing), System.Configuration.ApplicationSettingsBase)
-        s(name) = value
-    End Sub
-
     ' 外付け表示機 (LAN): 部屋番号、完了 (0000 と部屋番号を交互)、消灯をコマンドで送る
     <Fact>
     Public Sub TcpStatusDisplayShowsThePayment()

@@ -13,19 +13,24 @@ Imports SELNOTIA
 ''' </summary>
 Public Class SettingsLoaded
     Public Sub New()
-        Dim t = GetType(DataManager).Assembly.GetType("SELNOTIA.My.MySettings")
-        Dim unused = CType(t.GetProperty("Default").GetValue(Nothing), System.Configuration.ApplicationSettingsBase)("TerminalID")
+        Dim unused = KioskSettings.Settings("TerminalID")
     End Sub
 End Class
 
+''' <summary>
+''' 設定は SELNOTIA の My.Settings (Friend) に実行中だけ書く
+''' </summary>
+Public Module KioskSettings
+    Public ReadOnly Settings As System.Configuration.ApplicationSettingsBase =
+        CType(GetType(DataManager).Assembly.GetType("SELNOTIA.My.MySettings").GetProperty("Default").GetValue(Nothing), System.Configuration.ApplicationSettingsBase)
+
+    Public Sub SetSetting(name As String, value As Object)
+        Settings(name) = value
+    End Sub
+End Module
+
 <Collection("SELNOTIA settings")>
 Public Class KioskJobTests
-
-    ' 設定は SELNOTIA の My.Settings (Friend) に実行中だけ書く
-    Private Shared Sub SetSetting(name As String, value As Object)
-        Dim t = GetType(DataManager).Assembly.GetType("SELNOTIA.My.MySettings")
-        CType(t.GetProperty("Default").GetValue(Nothing), System.Configuration.ApplicationSettingsBase)(name) = value
-    End Sub
 
     ' 退場: GateClient.PostExit がゲート (ポートはコードで 30009 固定) に退場許可を送る
     <Fact>
@@ -80,6 +85,9 @@ Public Class KioskJobTests
     <Fact>
     Public Sub SalesReportCountsEachMethodInItsTotal()
         SetSetting("SystemType", "STANDALONE")
+        ' 集計は釣銭機の在高も読む: 釣銭機なしのキオスクとして
+        SetSetting("MoneyUnit", "None")
+        GetType(DeviceManager).GetField("_MoneyUnit", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
         Dim dm = DataManager.GetInstance()
         Dim before = dm.GetSalesReport()
         Store(dm, PaymentMethod.Cash, 1000)
