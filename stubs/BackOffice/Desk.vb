@@ -367,6 +367,15 @@ Public Class Desk
         Return If(d.ContainsKey(key), d(key), "")
     End Function
 
+    ''' <summary>
+    ''' 会員が分からなければ 1、有効期限切れなら 4。使える会員なら Nothing。
+    ''' </summary>
+    Private Function MemberError(ByVal m As Member) As Answer
+        If m Is Nothing Then Return New Answer(ERROR_UNREGISTERED_CARD, "該当する会員がありません。")
+        If m.Expires < BusinessDate Then Return New Answer(ERROR_INVALID_CARD, "この会員カードは有効期限切れです。")
+        Return Nothing
+    End Function
+
     Private Function CouponError(ByVal cp As Coupon) As Answer
         If cp Is Nothing OrElse cp.Expires < BusinessDate Then Return New Answer(ERROR_COUPON_ERROR, "このクーポンは使用できません。")
         Return Nothing
@@ -435,8 +444,7 @@ Public Class Desk
 
     Private Function BeginCheckout(ByVal term As Integer, ByVal f As Dictionary(Of String, String)) As Answer
         Dim m As Member = FindMember(Str(f, "MemberCD"))
-        If m Is Nothing Then Return New Answer(ERROR_UNREGISTERED_CARD, "該当する会員がありません。")
-        If m.Expires < BusinessDate Then Return New Answer(ERROR_INVALID_CARD, "この会員カードは有効期限切れです。")
+        If MemberError(m) IsNot Nothing Then Return MemberError(m)
         Dim rooms As List(Of Room) = CardRooms(m.Code)
         If rooms.Count = 0 Then Return New Answer(ERROR_ROOM_UNAVAILABLE, "ご利用中の部屋がありません。")
         Dim co As New Checkout
@@ -562,8 +570,7 @@ Public Class Desk
         Dim m As Member = Nothing
         If Str(f, "MemberCode") <> "" Then
             m = FindMember(Str(f, "MemberCode"))
-            If m Is Nothing Then Return New Answer(ERROR_UNREGISTERED_CARD, "該当する会員がありません。")
-            If m.Expires < BusinessDate Then Return New Answer(ERROR_INVALID_CARD, "この会員カードは有効期限切れです。")
+            If MemberError(m) IsNot Nothing Then Return MemberError(m)
         End If
         Dim cp As Coupon = Nothing
         If Str(f, "CouponData") <> "" Then

@@ -94,8 +94,7 @@ Public Class DeviceTests
         Dim fields As New Dictionary(Of String, String) From {
             {"StatusDisplay", "_Disp"}, {"ICReader", "_ICReader"}, {"ReceiptPrinter", "_Printer"}, {"MoneyUnit", "_MoneyUnit"}}
         For Each c In cases
-            ' 機器は最初の取得で作られて残るので、設定ごとに作り直させる
-            GetType(DeviceManager).GetField(fields(c.Item1), BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
+            ForgetDevice(fields(c.Item1))
             SetSetting(c.Item1, c.Item2)
             Assert.Equal(c.Item3, getters(c.Item1).Invoke().GetType())
         Next
@@ -104,8 +103,7 @@ Public Class DeviceTests
     ' 釣銭機 (Glory) は機械がないので有効にできない: 起動時の初期化 (InitMachine) は初期化失敗 (InitFailure) と 107 のエラーを上げる
     <Fact>
     Public Sub GloryMoneyUnitReportsNoDeviceAtStart()
-        Dim field = GetType(DeviceManager).GetField("_MoneyUnit", BindingFlags.NonPublic Or BindingFlags.Static)
-        field.SetValue(Nothing, Nothing)
+        ForgetDevice("_MoneyUnit")
         SetSetting("MoneyUnit", "Glory")
         Dim mu = DeviceManager.GetMoneyUnit()
         Dim codes As New List(Of String)
@@ -122,7 +120,7 @@ Public Class DeviceTests
             Assert.Equal({ErrorCodeManager.GetMoneyUnitCode("107")}, codes)
         Finally
             mu.TerminateLibrary()
-            field.SetValue(Nothing, Nothing)
+            ForgetDevice("_MoneyUnit")
         End Try
     End Sub
 

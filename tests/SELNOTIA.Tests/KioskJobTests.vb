@@ -27,6 +27,11 @@ Public Module KioskSettings
     Public Sub SetSetting(name As String, value As Object)
         Settings(name) = value
     End Sub
+
+    ' DeviceManager は機器を最初の取得で作って残すので、設定を変えたら作り直させる
+    Public Sub ForgetDevice(field As String)
+        GetType(DeviceManager).GetField(field, BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
+    End Sub
 End Module
 
 <Collection("SELNOTIA settings")>
@@ -87,7 +92,7 @@ Public Class KioskJobTests
         SetSetting("SystemType", "STANDALONE")
         ' 集計は釣銭機の在高も読む: 釣銭機なしのキオスクとして
         SetSetting("MoneyUnit", "None")
-        GetType(DeviceManager).GetField("_MoneyUnit", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Nothing)
+        ForgetDevice("_MoneyUnit")
         Dim dm = DataManager.GetInstance()
         Dim before = dm.GetSalesReport()
         Store(dm, PaymentMethod.Cash, 1000)
