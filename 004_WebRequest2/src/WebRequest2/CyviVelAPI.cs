@@ -698,6 +698,7 @@ namespace WebRequest2
 
             try
             {
+                _Complete = false;
                 Logger.Write(log, "Request={0}", new object[] { request.Address.ToString() });
                 GetHostAddresses(request.Address.Host);
 
