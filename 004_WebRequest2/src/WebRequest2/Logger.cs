@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Text;
-using Microsoft.VisualBasic.CompilerServices;
 using System.Windows.Forms;
 
 namespace WebRequest2
@@ -98,12 +97,9 @@ namespace WebRequest2
                     // in the catch.
                     sw.WriteLine(string.Format(msg, args));
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                     // Any logging failure is swallowed so that logging never stops the caller.
-                    ProjectData.SetProjectError(ex);
-                    Exception e = ex;
-                    ProjectData.ClearProjectError();
                 }
                 finally
                 {

@@ -70,7 +70,7 @@ namespace WebRequest2
 
             Logger.Write("Main", "Start WebRequest2");
             for (int index = 0; index < args.Length; ++index)
-                Logger.Write("Main", "args{0}={1}", (object)index, index == 1 ? (object)"****" : (object)args[index]);
+                Logger.Write("Main", "args{0}={1}", index, index == 1 ? "****" : args[index]);
             WebResult webResult = null;
             if (args.Length >= 1)
             {
@@ -110,7 +110,7 @@ namespace WebRequest2
                                 // Joins a date argument and a time argument into an ISO 8601 UTC
                                 // form, e.g. "2020-01-02" and "10:00:00" give
                                 // "2020-01-02T10:00:00Z".
-                                string str = string.Format("{0}T{1}Z", (object)args[3], (object)args[4]);
+                                string str = string.Format("{0}T{1}Z", args[3], args[4]);
                                 Util.WorkPath = args[5];
                                 webResult = instance.ReqQueryReservations(str);
                                 break;
@@ -195,9 +195,7 @@ namespace WebRequest2
                 }
                 catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(ex);
-                    Exception exception = ex;
-                    Logger.Write("Main", exception.ToString());
+                    Logger.Write("Main", ex.ToString());
                     // Any failure, including a bad shop number, yields a fixed three-line reply:
                     // code -999, 0, and a message. The caller always gets a parseable response.
                     webResult = new WebResult(new List<string>()
@@ -206,7 +204,6 @@ namespace WebRequest2
             0.ToString(),
             "POS内部エラーが発生しました。"
           });
-                    ProjectData.ClearProjectError();
                 }
             }
             if (webResult != null)
@@ -215,13 +212,13 @@ namespace WebRequest2
                 // The reply is written in Shift_JIS, and any existing file is overwritten.
                 using (StreamWriter streamWriter = new StreamWriter(path, false, Util.Shift_JIS))
                 {
-                    int num = 0;
+                    int index = 0;
                     // The last line is written without a newline, so the file has no trailing line
                     // break. An empty Content writes an empty file.
-                    int count = webResult.Content.Count - 1;
+                    int last = webResult.Content.Count - 1;
                     foreach (string line in webResult.Content)
                     {
-                        if (num == count)
+                        if (index == last)
                         {
                             streamWriter.Write(line);
                         }
@@ -229,7 +226,7 @@ namespace WebRequest2
                         {
                             streamWriter.WriteLine(line);
                         }
-                        ++num;
+                        ++index;
                     }
                 }
                 // Long replies (more than 1000 lines) and listed master-data replies are kept as
@@ -240,12 +237,12 @@ namespace WebRequest2
                     string path2 = Path.Combine(Logger.LogPath, "response_" + args[0] + "_" + DateTime.Today.ToString("dd") + ".txt");
                     if (File.Exists(path2))
                     {
-                        Logger.Write("Main", "{0}を削除", (object)path2);
+                        Logger.Write("Main", "{0}を削除", path2);
                         // File.Copy does not overwrite, so the old copy must be deleted first.
                         File.Delete(path2);
                     }
                     File.Copy(path, path2);
-                    Logger.Write("Main", "{0}を{1}にコピー", (object)path, (object)path2);
+                    Logger.Write("Main", "{0}を{1}にコピー", path, path2);
                 }
             }
             // FINISH is written last, so the waiting caller sees it only after response.txt is
@@ -257,7 +254,7 @@ namespace WebRequest2
         {
             // RoundtripKind keeps the Z or offset kind of the input rather than converting to
             // local time.
-            return DateTime.Parse(str, (IFormatProvider)null, DateTimeStyles.RoundtripKind);
+            return DateTime.Parse(str, null, DateTimeStyles.RoundtripKind);
         }
 
         private static string NormalizeString(string input)

@@ -4,7 +4,6 @@ using System.Net.NetworkInformation;
 using System.Text;
 using System.Collections.Generic;
 using System.Windows.Forms;
-using Microsoft.VisualBasic.CompilerServices;
 
 namespace WebRequest2
 {
@@ -20,44 +19,41 @@ namespace WebRequest2
         /// </summary>
         public static string CreateLine(List<string> s)
         {
-            int num = s.Count - 1;
-            int num2 = 0;
-            string text = "";
+            int last = s.Count - 1;
+            int index = 0;
+            string line = "";
             foreach (string item in s)
             {
-                if (num2 != num)
+                if (index != last)
                 {
-                    text = text + item + ",";
+                    line = line + item + ",";
                 }
-                else if (num2 == num)
+                else if (index == last)
                 {
-                    text += item;
+                    line += item;
                 }
 
-                checked
-                {
-                    num2++;
-                }
+                index++;
             }
 
-            return text;
+            return line;
         }
 
         public static string ReadReqJson()
         {
             string result = "";
             // The request file is read from the fixed work folder as Shift_JIS.
-            string text = Path.Combine(WorkPath, "request.json");
-            if (File.Exists(text) == true)
+            string path = Path.Combine(WorkPath, "request.json");
+            if (File.Exists(path) == true)
             {
-                WebRequest2.Logger.Write("Util", "Exist {0}", text);
+                WebRequest2.Logger.Write("Util", "Exist {0}", path);
             }
             else
             {
-                WebRequest2.Logger.Write("Util", "Not exist {0}", text);
+                WebRequest2.Logger.Write("Util", "Not exist {0}", path);
             }
             // The log only records whether the file exists; a missing file still throws here.
-            using (StreamReader streamReader = new StreamReader(text, Shift_JIS))
+            using (StreamReader streamReader = new StreamReader(path, Shift_JIS))
             {
                 result = streamReader.ReadToEnd();
             }
@@ -91,8 +87,8 @@ namespace WebRequest2
             string result;
             if (args.Length > 0)
             {
-                int num = checked(args.Length - 1);
-                for (int i = 0; i <= num; i = checked(i + 1))
+                int last = args.Length - 1;
+                for (int i = 0; i <= last; i++)
                 {
                     if (args[i] is string)
                     {
@@ -119,7 +115,7 @@ namespace WebRequest2
         public static string EscapeStringForJson(string input)
         {
             StringBuilder stringBuilder = new StringBuilder();
-            for (int i = 0; i <= input.Length - 1; i = checked(i + 1))
+            for (int i = 0; i <= input.Length - 1; i++)
             {
                 if (input[i] == '"')
                 {
@@ -133,7 +129,7 @@ namespace WebRequest2
                 {
                     if (input[i] == '&')
                     {
-                        stringBuilder.Append(Conversions.ToString('＆'));
+                        stringBuilder.Append('＆');
                     }
                     else
                     {
@@ -168,11 +164,8 @@ namespace WebRequest2
                     return true;
                 }
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
-                ProjectData.ClearProjectError();
             }
             return false;
         }
@@ -249,36 +242,36 @@ namespace WebRequest2
             List<string> result = new List<string>();
             int length = buf.Length;
             int start =0;
-            for (int i = 0; i < length; i = checked(i + 1))
+            for (int i = 0; i < length; i++)
             {
                 if (buf[i] == '\r')
                 {
-                    if (checked(i + 1 < buf.Length && buf[i + 1] == '\n'))
+                    if (i + 1 < buf.Length && buf[i + 1] == '\n')
                     {
-                        result.Add(buf.Substring(start, checked(i - start)));
+                        result.Add(buf.Substring(start, i - start));
                         // Skips the LF of a CRLF pair.
-                        i = checked(i + 1);
+                        i++;
                     }
                     else
                     {
-                        result.Add(buf.Substring(start, checked(i - start)));
+                        result.Add(buf.Substring(start, i - start));
                     }
 
-                    start = checked(i + 1);
+                    start = i + 1;
                 }
                 else
                 {
                     if (buf[i] == '\n')
                     {
-                        result.Add(buf.Substring(start, checked(i - start)));
-                        start = checked(i + 1);
+                        result.Add(buf.Substring(start, i - start));
+                        start = i + 1;
                     }
                 }
             }
 
             if (start < buf.Length)
             {
-                result.Add(buf.Substring(start, checked(buf.Length - start)));
+                result.Add(buf.Substring(start, buf.Length - start));
             }
 
             return result.ToArray();

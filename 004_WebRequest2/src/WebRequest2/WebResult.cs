@@ -13,20 +13,19 @@ namespace WebRequest2
         /// </summary>
         public WebResult(List<string> c)
         {
-            // This list is replaced at once by the argument, so Content can be null.
-            Content = new List<string>();
+            // Content is the argument as given, so it can be null.
             Content = c;
-            int num = 0;
-            bool flag;
+            int lineNo = 0;
+            bool logLines;
             if (Content != null)
             {
-                flag = Content.Count <= 1000 && !MainForm._LogNotWrite;
+                logLines = Content.Count <= 1000 && !MainForm._LogNotWrite;
                 foreach (string item in Content)
                 {
-                    if (flag == true)
+                    if (logLines == true)
                     {
-                        num = checked(num + 1);
-                        Logger.Write("WebResult", "content{0}={1}", num, item);
+                        lineNo++;
+                        Logger.Write("WebResult", "content{0}={1}", lineNo, item);
                     }
                 }
             }
