@@ -1585,7 +1585,7 @@ Public Class PMHostService
             If ReadResult(rstate, rmsg, rdata, rdatalist) Then
                 If rstate = 0 Then
                     Dim cnt As Integer = rdata.TryGetInt("Count", 0)
-                    Dim ret2 As New List(Of CheckinResult)
+                    Dim results As New List(Of CheckinResult)
                     Dim footerMessages As New List(Of String)
                     For i = 1 To 50
                         If rdata.ContainsKey("ReceiptFooter" & i) Then
@@ -1595,25 +1595,25 @@ Public Class PMHostService
                     ' The number of results comes from the reply's Count, not from infos. A
                     ' missing or zero Count returns an empty array while success is logged.
                     For i = 1 To cnt
-                        Dim ret3 As New CheckinResult
-                        ret3.ResultCode = 0
-                        ret3.ResultMessage = "処理が完了しました。"
-                        ret3.GuestID = rdata.TryGetInt("ID" & i & "_GuestID", 0)
-                        ret3.CheckinTime = DateTime.ParseExact(rdata.Item("ID" & i & "_CheckinTime"), "yyyyMMddHHmm", Nothing)
-                        ret3.CheckoutTime = DateTime.ParseExact(rdata.Item("ID" & i & "_CheckoutTime"), "yyyyMMddHHmm", Nothing)
+                        Dim result As New CheckinResult
+                        result.ResultCode = 0
+                        result.ResultMessage = "処理が完了しました。"
+                        result.GuestID = rdata.TryGetInt("ID" & i & "_GuestID", 0)
+                        result.CheckinTime = DateTime.ParseExact(rdata.Item("ID" & i & "_CheckinTime"), "yyyyMMddHHmm", Nothing)
+                        result.CheckoutTime = DateTime.ParseExact(rdata.Item("ID" & i & "_CheckoutTime"), "yyyyMMddHHmm", Nothing)
                         Dim stime As String = rdata.Item("ID" & i & "_StayingTime")
-                        ret3.StayingTime = New TimeSpan(Integer.Parse(stime.Substring(0, 2)), Integer.Parse(stime.Substring(2, 2)), 0)
-                        ret3.NumberOfGuest = rdata.TryGetInt("ID" & i & "_TotalGuest", 0)
-                        ret3.RoomNo = rdata.Item("ID" & i & "_RoomNo")
-                        ret3.RoomName = rdata.Item("ID" & i & "_RoomName")
+                        result.StayingTime = New TimeSpan(Integer.Parse(stime.Substring(0, 2)), Integer.Parse(stime.Substring(2, 2)), 0)
+                        result.NumberOfGuest = rdata.TryGetInt("ID" & i & "_TotalGuest", 0)
+                        result.RoomNo = rdata.Item("ID" & i & "_RoomNo")
+                        result.RoomName = rdata.Item("ID" & i & "_RoomName")
                         ' Each result gets its own copy of the shared footer lines.
-                        ret3.FooterMessages = footerMessages.ToArray
-                        ret2.Add(ret3)
+                        result.FooterMessages = footerMessages.ToArray
+                        results.Add(result)
                     Next
 
                     Logger.Write("  Result=({0}, {1})", 0, "処理が完了しました。")
 
-                    Return ret2.ToArray
+                    Return results.ToArray
                 Else
                     ret.ResultCode = rstate
                     ret.ResultMessage = rmsg
@@ -1878,8 +1878,7 @@ Public Class PMHostService
 
         For i = 1 To 3
             Try
-                Dim ffile As Byte() = IO.File.ReadAllBytes(fp)
-                ret.Content = ffile
+                ret.Content = IO.File.ReadAllBytes(fp)
                 ret.LastWriteTime = IO.File.GetLastWriteTime(fp)
             Catch ex As Exception
                 System.Threading.Thread.Sleep(100)
@@ -2082,18 +2081,17 @@ Public Class PMHostService
     Public Function GetRoomInfo(ByVal card As String) As RoomInfo Implements IPMHostService.GetRoomInfo
         Try
             Dim ret As New RoomInfo
-            Dim command As String = FID_GETRI
 
             Dim wdata As New Dictionary(Of String, String)
 
             wdata.Add("CardCode", card)
             wdata.Add("TerminalID", _TInfo.TerminalID.ToString)
 
-            WriteXml(command, "GetRoomInfo", wdata)
+            WriteXml(FID_GETRI, "GetRoomInfo", wdata)
 
             Logger.Write("GetRoomInfo({0}, {1})", _TInfo.TerminalID, card)
 
-            If Not WaitForAccept(command) Then
+            If Not WaitForAccept(FID_GETRI) Then
                 ret.ResultCode = ERROR_OPERATION_TIMEOUT
                 ret.ResultMessage = "時間内に応答しませんでした。"
 
@@ -2220,15 +2218,15 @@ Public Class PMHostService
             ' Sale lines go out as SD1_, SD2_, ... under Count, and each line is logged before
             ' the file is written. A Nothing Details array throws, and the result is returned
             ' as ERROR_FILE_UNDEFINED.
-            For Each details In salesdata.Details
-                wdata.Add("SD" & idx & "_BandNumber", details.BandNumber.ToString)
-                wdata.Add("SD" & idx & "_ItemCode", details.ItemCode.ToString)
-                wdata.Add("SD" & idx & "_Amount", details.Amount.ToString)
-                wdata.Add("SD" & idx & "_Price", details.Price.ToString)
-                wdata.Add("SD" & idx & "_SerialNumber", details.SerialNumber.ToString)
+            For Each detail In salesdata.Details
+                wdata.Add("SD" & idx & "_BandNumber", detail.BandNumber.ToString)
+                wdata.Add("SD" & idx & "_ItemCode", detail.ItemCode.ToString)
+                wdata.Add("SD" & idx & "_Amount", detail.Amount.ToString)
+                wdata.Add("SD" & idx & "_Price", detail.Price.ToString)
+                wdata.Add("SD" & idx & "_SerialNumber", detail.SerialNumber.ToString)
                 idx = idx + 1
 
-                Logger.Write("EntrySales({0}, {1}, {2}, {3})", _TInfo.TerminalID, details.BandNumber, details.ItemCode, details.SerialNumber)
+                Logger.Write("EntrySales({0}, {1}, {2}, {3})", _TInfo.TerminalID, detail.BandNumber, detail.ItemCode, detail.SerialNumber)
             Next
 
             WriteXml(FID_TV_ENTRY, "EntrySales", wdata)
@@ -2376,18 +2374,18 @@ Public Class PMHostService
 
             Dim idx As Integer = 1
 
-            For Each details In orderdata.Details
-                wdata.Add("SD" & idx & "_ItemCode", details.ItemCode.ToString)
-                wdata.Add("SD" & idx & "_Amount", details.Amount.ToString)
-                wdata.Add("SD" & idx & "_Price", details.Price.ToString)
-                wdata.Add("SD" & idx & "_SetA", details.SetA.ToString)
-                wdata.Add("SD" & idx & "_SetB", details.SetB.ToString)
-                wdata.Add("SD" & idx & "_SetC", details.SetC.ToString)
-                wdata.Add("SD" & idx & "_SetD", details.SetD.ToString)
-                wdata.Add("SD" & idx & "_SetE", details.SetE.ToString)
+            For Each detail In orderdata.Details
+                wdata.Add("SD" & idx & "_ItemCode", detail.ItemCode.ToString)
+                wdata.Add("SD" & idx & "_Amount", detail.Amount.ToString)
+                wdata.Add("SD" & idx & "_Price", detail.Price.ToString)
+                wdata.Add("SD" & idx & "_SetA", detail.SetA.ToString)
+                wdata.Add("SD" & idx & "_SetB", detail.SetB.ToString)
+                wdata.Add("SD" & idx & "_SetC", detail.SetC.ToString)
+                wdata.Add("SD" & idx & "_SetD", detail.SetD.ToString)
+                wdata.Add("SD" & idx & "_SetE", detail.SetE.ToString)
                 idx = idx + 1
 
-                Logger.Write("EntryOrder({0}, {1}, {2}, {3} × {4}, [{5},{6},{7},{8},{9}])", _TInfo.TerminalID, card, details.ItemCode, details.Price, details.Amount, details.SetA, details.SetB, details.SetC, details.SetD, details.SetE)
+                Logger.Write("EntryOrder({0}, {1}, {2}, {3} × {4}, [{5},{6},{7},{8},{9}])", _TInfo.TerminalID, card, detail.ItemCode, detail.Price, detail.Amount, detail.SetA, detail.SetB, detail.SetC, detail.SetD, detail.SetE)
             Next
 
             WriteXml(FID_ENTRYORDER, "EntryOrder", wdata)
@@ -2572,19 +2570,18 @@ Public Class PMHostService
     Public Function RequestIssueRyoshusho(ByVal slipno As Integer) As RyoshushoInfo Implements IPMHostService.RequestIssueRyoshusho
         Try
             Dim ret As New RyoshushoInfo
-            Dim command As String = FID_RYOSHUSHO
 
             Dim wdata As New Dictionary(Of String, String)
             wdata.Add("TerminalID", _TInfo.TerminalID.ToString)
             wdata.Add("SlipNo", slipno.ToString)
 
-            WriteXml(command, "RequestIssueRyoshusho", wdata)
+            WriteXml(FID_RYOSHUSHO, "RequestIssueRyoshusho", wdata)
 
             ' The terminal ID and the eight-digit slip number are logged with no separator:
             ' terminal 7 with slip 1234 gives "RequestIssueRyoshusho(700001234)".
             Logger.Write("RequestIssueRyoshusho({0}{1})", _TInfo.TerminalID, slipno.ToString("D8"))
 
-            If Not WaitForAccept(command) Then
+            If Not WaitForAccept(FID_RYOSHUSHO) Then
                 ret.ResultCode = ERROR_OPERATION_TIMEOUT
                 ret.ResultMessage = "時間内に応答しませんでした。"
 

@@ -26,11 +26,11 @@ Module RestartManager
         ' session stays open while the caller is still consuming results.
         Try
             ' セッションの開始
-            If RmStartSession(hSession, 0, Guid.NewGuid.ToString("N")) <> 0 Then
+            If RmStartSession(hSession, 0, Guid.NewGuid.ToString("N")) <> ERROR_SUCCESS Then
                 Throw New Win32Exception("Failed to start a Restart Manager session.")
             End If
 
-            If RmRegisterResources(hSession, CType(filePaths.Length, UInteger), filePaths, 0, Nothing, 0, Nothing) <> 0 Then
+            If RmRegisterResources(hSession, CType(filePaths.Length, UInteger), filePaths, 0, Nothing, 0, Nothing) <> ERROR_SUCCESS Then
                 Throw New Win32Exception("Failed to register target files to a Restart Manager session.")
 
             Else

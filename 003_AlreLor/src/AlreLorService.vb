@@ -61,12 +61,11 @@ Public Class AlreLorService
         Dim endtime As Long = dt.Ticks
 
         Do Until (DateTime.Now.Ticks > endtime)
-            ' For example, cmd "cic" and terminal 7 poll for "cic007.acc" every 100 ms, because
-            ' ERROR_FILE_UNDEFINED is 100.
+            ' For example, cmd "cic" and terminal 7 poll for "cic007.acc" every 100 ms.
             If File.Exists(IO.Path.Combine(My.MySettings.Default.WorkPath, String.Format("{0}{1:000}.acc", cmd, terminalID))) Then
                 Return True
             End If
-            Thread.Sleep(ERROR_FILE_UNDEFINED)
+            Thread.Sleep(100)
         Loop
 
         ' WaitForAcceptタイムアウト
@@ -98,7 +97,7 @@ Public Class AlreLorService
                 found = True
                 Exit Do
             End If
-            Thread.Sleep(ERROR_FILE_UNDEFINED)
+            Thread.Sleep(100)
         Loop
         If found Then
             Dim xmlDoc As New XmlDocument
@@ -383,8 +382,8 @@ Public Class AlreLorService
             result.ErrorMessage = "時間内に応答しませんでした。"
         Else
             Dim msg As String = ""
-            Dim data2 As Dictionary(Of String, String) = Nothing
-            If ReadResult(status, msg, info.TerminalID, data2) Then
+            Dim data_fromHost As Dictionary(Of String, String) = Nothing
+            If ReadResult(status, msg, info.TerminalID, data_fromHost) Then
                 If status = 0 Then
                     Dim code As Integer = 0
                     Dim name As String = ""
@@ -393,8 +392,8 @@ Public Class AlreLorService
                     ' code is an Integer receiving a string, so the value is converted on return.
                     ' A non-numeric CouponCode raises InvalidCastException, which this method does
                     ' not catch.
-                    result.CouponCode = If(data2.TryGetValue("CouponCode", code), code, 0)
-                    result.CouponName = If(data2.TryGetValue("CouponName", name), name, "")
+                    result.CouponCode = If(data_fromHost.TryGetValue("CouponCode", code), code, 0)
+                    result.CouponName = If(data_fromHost.TryGetValue("CouponName", name), name, "")
                 Else
                     ' Non-zero store results are passed through unchanged with the store's
                     ' message.
@@ -441,19 +440,17 @@ Public Class AlreLorService
             result.ErrorMessage = "時間内に応答しませんでした。"
         Else
             Dim msg As String = ""
-            Dim data2 As Dictionary(Of String, String) = Nothing
-            If ReadResult(status, msg, info.TerminalID, data2) Then
+            Dim data_fromHost As Dictionary(Of String, String) = Nothing
+            If ReadResult(status, msg, info.TerminalID, data_fromHost) Then
                 If status = 0 Then
                     Dim bufStr As String = ""
-                    Dim path1 As String = Path.Combine(My.MySettings.Default.WorkPath, String.Format("ReceptionReceipt{0:000}.txt", info.TerminalID))
-                    Dim path2 As String = Path.Combine(My.MySettings.Default.WorkPath, String.Format("ReceptionReceipt{0:000}.txt", info.TerminalID))
                     result.ErrorCode = 0
                     result.ErrorMessage = ""
-                    result.ReceptionPrePrintData = If(data2.TryGetValue("ReceptionPrePrintData", bufStr), bufStr, "")
-                    result.ReceptionAfterPrintData = If(data2.TryGetValue("ReceptionAfterPrintData", bufStr), bufStr, "")
+                    result.ReceptionPrePrintData = If(data_fromHost.TryGetValue("ReceptionPrePrintData", bufStr), bufStr, "")
+                    result.ReceptionAfterPrintData = If(data_fromHost.TryGetValue("ReceptionAfterPrintData", bufStr), bufStr, "")
                     ' A present ReceptionQR is prefixed with "@", so "X1" becomes "@X1", and an
                     ' absent one stays "".
-                    result.ReceptionQR = If(data2.TryGetValue("ReceptionQR", bufStr), "@" & bufStr, "")
+                    result.ReceptionQR = If(data_fromHost.TryGetValue("ReceptionQR", bufStr), "@" & bufStr, "")
                 Else
                     result.ErrorCode = status
                     result.ErrorMessage = msg
@@ -488,15 +485,15 @@ Public Class AlreLorService
             result.ErrorMessage = "時間内に応答しませんでした。"
         Else
             Dim msg As String = ""
-            Dim data2 As Dictionary(Of String, String) = Nothing
-            If ReadResult(status, msg, info.TerminalID, data2) Then
+            Dim data_fromHost As Dictionary(Of String, String) = Nothing
+            If ReadResult(status, msg, info.TerminalID, data_fromHost) Then
                 If status = 0 Then
                     Dim bufStr As String = ""
                     result.ErrorCode = 0
                     result.ErrorMessage = ""
-                    result.ReceptionPrePrintData = If(data2.TryGetValue("ReceptionPrePrintData", bufStr), bufStr, "")
-                    result.ReceptionAfterPrintData = If(data2.TryGetValue("ReceptionAfterPrintData", bufStr), bufStr, "")
-                    result.ReceptionQR = If(data2.TryGetValue("ReceptionQR", bufStr), "@" & bufStr, "")
+                    result.ReceptionPrePrintData = If(data_fromHost.TryGetValue("ReceptionPrePrintData", bufStr), bufStr, "")
+                    result.ReceptionAfterPrintData = If(data_fromHost.TryGetValue("ReceptionAfterPrintData", bufStr), bufStr, "")
+                    result.ReceptionQR = If(data_fromHost.TryGetValue("ReceptionQR", bufStr), "@" & bufStr, "")
                 Else
                     result.ErrorCode = status
                     result.ErrorMessage = msg
@@ -529,8 +526,8 @@ Public Class AlreLorService
             result.ErrorMessage = "時間内に応答しませんでした。"
         Else
             Dim msg As String = ""
-            Dim data2 As Dictionary(Of String, String) = Nothing
-            If ReadResult(status, msg, info.TerminalID, data2) Then
+            Dim data_fromHost As Dictionary(Of String, String) = Nothing
+            If ReadResult(status, msg, info.TerminalID, data_fromHost) Then
                 If status = 0 Then
                     result.ErrorCode = 0
                     result.ErrorMessage = ""
@@ -683,7 +680,6 @@ Public Class AlreLorService
                 Dim status As Integer = 0
                 Dim msg As String = ""
                 Dim data_fromHost As Dictionary(Of String, String) = Nothing
-                Dim datalist As List(Of Dictionary(Of String, String)) = New List(Of Dictionary(Of String, String))
                 ' No datalist is passed, so if the reply holds Room elements, data_fromHost is the
                 ' last room's dictionary.
                 If ReadResult(status, msg, info.TerminalID, data_fromHost) Then

@@ -269,7 +269,7 @@ Public Class Server
         retObj &= "}"
 
         'jsonステータス処理分岐
-        If _rc.ErrorCode = 3 Then
+        If _rc.ErrorCode = AlreLorService.ERROR_OPERATION_TIMEOUT Then
             HttpStatusCode = 500
             HttpStatusMessage = "POS timeout.内部エラーPOS応答なし"
         End If
@@ -363,7 +363,7 @@ Public Class Server
         retObj &= "}"
 
         'jsonステータス処理分岐
-        If _rc.ErrorCode = 3 Then
+        If _rc.ErrorCode = AlreLorService.ERROR_OPERATION_TIMEOUT Then
             HttpStatusCode = 500
             HttpStatusMessage = "POS timeout.内部エラーPOS応答なし"
         End If
@@ -441,7 +441,7 @@ Public Class Server
         retObj &= "}"
 
         'jsonステータス処理分岐
-        If _rc.ErrorCode = 3 Then
+        If _rc.ErrorCode = AlreLorService.ERROR_OPERATION_TIMEOUT Then
             HttpStatusCode = 500
             HttpStatusMessage = "POS timeout.内部エラーPOS応答なし"
         End If
@@ -515,7 +515,7 @@ Public Class Server
         retObj &= "}"
 
         'jsonステータス処理分岐
-        If _rc.ErrorCode = 3 Then
+        If _rc.ErrorCode = AlreLorService.ERROR_OPERATION_TIMEOUT Then
             HttpStatusCode = 500
             HttpStatusMessage = "POS timeout.内部エラーPOS応答なし"
         End If
@@ -615,7 +615,7 @@ Public Class Server
         retObj &= "]}"
 
         'jsonステータス処理分岐
-        If _rc.ErrorCode = 3 Then
+        If _rc.ErrorCode = AlreLorService.ERROR_OPERATION_TIMEOUT Then
             HttpStatusCode = 500
             HttpStatusMessage = "POS timeout.内部エラーPOS応答なし"
         End If
@@ -685,7 +685,7 @@ Public Class Server
         retObj &= "}"
 
         'jsonステータス処理分岐
-        If _rc.ErrorCode = 3 Then
+        If _rc.ErrorCode = AlreLorService.ERROR_OPERATION_TIMEOUT Then
             HttpStatusCode = 500
             HttpStatusMessage = "POS timeout.内部エラーPOS応答なし"
         End If
