@@ -21,7 +21,7 @@ Partial Public MustInherit Class ReceiptPrinter
 
         res.Add("")
         ' The amount is double-size with a trailing "-", for example ￥12,000-.
-        res.Add(StrDup(9, " ") & "{VH2}" & String.Format("￥{0:#,0}-", td.BilledAmount) & "{}") ''###065-'[v173]  '[v165]
+        res.Add(StrDup(9, " ") & "{VH2}" & String.Format("￥{0:#,0}-", td.BilledAmount) & "{}")
         res.Add(StrDup(4, " ") & StrDup(14, "─"))
 
         res.Add(Line(4, "お支払い方法：" & PaymentMethodUtil.GetName(td.PaymentMethod), 42, ""))
@@ -87,11 +87,11 @@ Partial Public MustInherit Class ReceiptPrinter
 
         ReceiptDetail80(res, ri, td)
 
-        res.Add("{CUT}") '[v?131]
+        res.Add("{CUT}")
 
         ' Lines are joined with the {LF} token, not newline characters. The printer layer
         ' interprets this token along with {VH2}, {V2}, {CUT} and {JAN:}.
-        Return String.Join("{LF}", res.ToArray) '[v?125]
+        Return String.Join("{LF}", res.ToArray)
     End Function
 
 
@@ -159,7 +159,6 @@ Partial Public MustInherit Class ReceiptPrinter
             buf.Add("")
         End If
 
-        '[v172]
         If Not (My.MySettings.Default.SystemType = "SPARESORT") AndAlso (ri.TotalOtherCharge <> 0 OrElse ri.TotalRoomCharge <> 0 OrElse ri.TotalFoodCharge <> 0) Then
 
             If ri.TotalOtherCharge <> 0 Then
@@ -173,7 +172,6 @@ Partial Public MustInherit Class ReceiptPrinter
             End If
             buf.Add("")
         Else
-            '[v167]
             If Not SystemType.IsSTANDALONE Then
                 ' The subtotal excludes outside tax, both normal and reduced. For example, billed
                 ' 11,000 with outside tax 1,000 prints 10,000. It is omitted on STANDALONE.
@@ -223,7 +221,7 @@ Partial Public MustInherit Class ReceiptPrinter
 
             buf.Add(Line(0, "合計金額", 41, ri.BilledAmount.ToString("\\#,0")))
 
-        Else '[v167]
+        Else
 
             ' Outside tax is listed before the total because it is added to it. Inside tax follows
             ' the total because it is already included.
@@ -263,7 +261,7 @@ Partial Public MustInherit Class ReceiptPrinter
                 buf.Add(Line(0, PaymentMethodUtil.GetName(td.PaymentMethod), 41, td.CreditTran.ChargeAmount.ToString("\\#,0")))
             End If
             If PaymentMethodUtil.IsMobileCodePayment(td.PaymentMethod) Then
-                buf.Add(Line(0, "(No." + CStr(td.CreditTran.SequenceNo) + ")", 41, ""))
+                buf.Add(Line(0, "(No." + td.CreditTran.SequenceNo + ")", 41, ""))
             End If
         End If
 
@@ -298,7 +296,7 @@ Partial Public MustInherit Class ReceiptPrinter
                     ' The stamp-duty check uses the amount net of every tax component and of bath
                     ' tax, not the billed total. For example, billed 55,000 with outside tax 5,000
                     ' and bath tax 150 gives 49,850. The check runs only for cash payments.
-                    Dim claimed As Integer = ri.BilledAmount - ri.NormalOutsideTax - ri.NormalInsideTax - ri.ReducedOutsideTax - ri.ReducedInsideTax - totalBathTax '[今回対応] [v195] [v190] [v188]
+                    Dim claimed As Integer = ri.BilledAmount - ri.NormalOutsideTax - ri.NormalInsideTax - ri.ReducedOutsideTax - ri.ReducedInsideTax - totalBathTax
                     If claimed >= My.MySettings.Default.StampDutyThreshold Then '収入印紙が必要な金額の場合
                         If My.MySettings.Default.PrintStampDutyMarking Then '印紙不要の時省略する設定
                             buf.AddRange(MakeStampDutyMark())
@@ -307,7 +305,7 @@ Partial Public MustInherit Class ReceiptPrinter
                         End If
                     End If
                 Else
-                    Dim claimed As Integer = ri.BilledAmount - ri.OutsideTax - ri.InsideTax - totalBathTax '[今回対応] [v195] [v190] [v188]
+                    Dim claimed As Integer = ri.BilledAmount - ri.OutsideTax - ri.InsideTax - totalBathTax
                     If claimed >= My.MySettings.Default.StampDutyThreshold Then '収入印紙が必要な金額の場合
                         If My.MySettings.Default.PrintStampDutyMarking Then '印紙不要の時省略する設定
                             buf.AddRange(MakeStampDutyMark())
@@ -333,7 +331,7 @@ Partial Public MustInherit Class ReceiptPrinter
             Dim msgs_ft() As String = If(My.MySettings.Default.ReceiptFooterMessages = "", {}, Split(My.MySettings.Default.ReceiptFooterMessages, vbCrLf))
             Dim msgs_ad3() As String = If(My.MySettings.Default.ReceiptAd3Messages = "", {}, Split(My.MySettings.Default.ReceiptAd3Messages, vbCrLf))
 
-            If msgs_ad2.Concat(msgs_ft).Concat(msgs_ad3).Count > 0 Then  '[v176]
+            If msgs_ad2.Concat(msgs_ft).Concat(msgs_ad3).Count > 0 Then
                 buf.Add("")
                 buf.AddRange(FormatReceiptMessages(msgs_ad2))
                 buf.AddRange(FormatReceiptMessages(msgs_ft))
@@ -346,13 +344,11 @@ Partial Public MustInherit Class ReceiptPrinter
             EmoneyInfo(td.CreditTran, td.PaymentMethod, buf)
         End If
 
-        buf.Add("")                                                                                     '[v?208]
-        buf.Add(String.Format("精算機番号：{0}", My.MySettings.Default.TerminalID))               '[v?208]
+        buf.Add("")
+        buf.Add(String.Format("精算機番号：{0}", My.MySettings.Default.TerminalID))
 
-        '[v221]
         If My.MySettings.Default.PrintGateCheckCode Then
 
-            ' [v220]
             buf.Add("")
             ' A gate-check barcode is fetched and printed on each receipt when the setting is
             ' enabled.
@@ -368,10 +364,10 @@ Partial Public MustInherit Class ReceiptPrinter
     ''' </summary>
     Private Sub ReceiptDetail80CyviVel(ByRef buf As List(Of String), ByVal ri As PMHost.RoomInfo, ByVal td As TransactionData)
 
-        buf.Add("") '[v218]
+        buf.Add("")
         If ri.TotalRoomCharge <> 0 Then ' 部屋料金が0でない場合
-            Dim saferver As String = String.Format("{0} {1}", If(ri.RoomTaxType = 1, "外", If(ri.RoomTaxType = 2, "内", If(ri.RoomTaxType = 3, "非", "  "))), ri.TotalRoomCharge.ToString("#,0").PadLeft(9))
-            buf.Add(Line(0, "Receipt_RoomCharge", 41, saferver)) '部屋料金
+            Dim roomChargeText As String = String.Format("{0} {1}", If(ri.RoomTaxType = 1, "外", If(ri.RoomTaxType = 2, "内", If(ri.RoomTaxType = 3, "非", "  "))), ri.TotalRoomCharge.ToString("#,0").PadLeft(9))
+            buf.Add(Line(0, "Receipt_RoomCharge", 41, roomChargeText)) '部屋料金
         End If
 
         For Each item In ri.Items
@@ -400,7 +396,7 @@ Partial Public MustInherit Class ReceiptPrinter
         Next
 
         buf.Add("------------------------------------------")
-        Dim containsReducedTaxItem As Boolean '[v219]
+        Dim containsReducedTaxItem As Boolean
         If containsReducedTaxItem Then
             buf.Add("")
         End If
@@ -425,7 +421,7 @@ Partial Public MustInherit Class ReceiptPrinter
         ' A negative billed amount prints as 0 on the total line.
         buf.Add(Line(0, String.Format("{0,2}%合計金額", ri.NormalTaxRate), 41, Math.Max(0, ri.BilledAmount).ToString("#,0"))) '一般合計金額
 
-        buf.Add(Line(0, "(内消費税額", 42, tax.ToString("#,0") & ")")) '[v219]
+        buf.Add(Line(0, "(内消費税額", 42, tax.ToString("#,0") & ")"))
 
         buf.Add("")
 
@@ -447,7 +443,7 @@ Partial Public MustInherit Class ReceiptPrinter
                 buf.Add(Line(0, PaymentMethodUtil.GetName(td.PaymentMethod), 41, td.CreditTran.ChargeAmount.ToString("\\#,0")))
             End If
             If PaymentMethodUtil.IsMobileCodePayment(td.PaymentMethod) Then
-                buf.Add(Line(0, "(No." + CStr(td.CreditTran.SequenceNo) + ")", 41, ""))
+                buf.Add(Line(0, "(No." + td.CreditTran.SequenceNo + ")", 41, ""))
             End If
         End If
 
@@ -469,23 +465,21 @@ Partial Public MustInherit Class ReceiptPrinter
             ' Here stamp duty depends on net cash received and on PrintStampDutyMarking alone. For
             ' example, 60,000 inserted with 5,000 change gives 55,000. No revenue-stamp column is
             ' printed otherwise.
-            If My.MySettings.Default.PrintStampDutyMarking AndAlso td.InsertedCash - td.ChangedCash >= My.MySettings.Default.StampDutyThreshold Then   '印紙不要の時省略する設定  '[2016/01/26] 並び順の入れ替え　'[v226]
+            If My.MySettings.Default.PrintStampDutyMarking AndAlso td.InsertedCash - td.ChangedCash >= My.MySettings.Default.StampDutyThreshold Then   '印紙不要の時省略する設定  '[2016/01/26] 並び順の入れ替え
                 buf.AddRange(MakeStampDutyMark())
             End If
 
             buf.Add("")
 
-            '[v191]-------
             buf.AddRange(FormatReceiptMessages(td.PaymentResult.ReceiptAd2Messages))
             buf.AddRange(FormatReceiptMessages(td.PaymentResult.ReceiptFooterMessages))
-            '[v200]----------------
             buf.AddRange(FormatReceiptMessages(td.PaymentResult.ReceiptAd3Messages))
 
             Dim msgs_ad2() As String = If(My.MySettings.Default.ReceiptAd2Messages = "", {}, Split(My.MySettings.Default.ReceiptAd2Messages, vbCrLf))
             Dim msgs_ft() As String = If(My.MySettings.Default.ReceiptFooterMessages = "", {}, Split(My.MySettings.Default.ReceiptFooterMessages, vbCrLf))
             Dim msgs_ad3() As String = If(My.MySettings.Default.ReceiptAd3Messages = "", {}, Split(My.MySettings.Default.ReceiptAd3Messages, vbCrLf))
 
-            If msgs_ad2.Concat(msgs_ft).Concat(msgs_ad3).Count > 0 Then  '[v176]
+            If msgs_ad2.Concat(msgs_ft).Concat(msgs_ad3).Count > 0 Then
                 buf.Add("")
                 buf.AddRange(FormatReceiptMessages(msgs_ad2))
                 buf.AddRange(FormatReceiptMessages(msgs_ft))
@@ -499,13 +493,11 @@ Partial Public MustInherit Class ReceiptPrinter
             EmoneyInfo(td.CreditTran, td.PaymentMethod, buf)
         End If
 
-        buf.Add("")                                                                                     '[v?208]
-        buf.Add(String.Format("精算機番号：{0}", My.MySettings.Default.TerminalID))               '[v?208]
+        buf.Add("")
+        buf.Add(String.Format("精算機番号：{0}", My.MySettings.Default.TerminalID))
 
-        '[v221]
         If My.MySettings.Default.PrintGateCheckCode Then
 
-            ' [v220]
             buf.Add("")
             buf.Add("{JAN:" + GateCheckCode.GetNextVal() + "}")
 
@@ -519,10 +511,10 @@ Partial Public MustInherit Class ReceiptPrinter
 
         ' The reprint mark needs a card transaction flagged Reprint.
         If td.CreditTran IsNot Nothing AndAlso td.CreditTran.Reprint Then
-            buf.Add(Line(0, "", 47, "{V2}（再印字）{}")) '[v298]
+            buf.Add(Line(0, "", 47, "{V2}（再印字）{}"))
         End If
 
-        buf.Add("") '[v218]
+        buf.Add("")
 
     End Sub
 
