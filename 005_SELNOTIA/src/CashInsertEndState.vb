@@ -49,7 +49,7 @@ Public Class CashInsertEndState
         Dim change As Integer = cash - todopaydata.BilledAmount
         todopaydata.PaymentMethod = PaymentMethod.Cash
         todopaydata.CreditTran = Nothing
-        todopaydata.ChangedCash = CType(change, Integer)
+        todopaydata.ChangedCash = change
         todopaydata.InsertedCash = If(Dataman.CashAvailable, MoneyUnit.GetDepositAmount(), 0)
         Dataman.SaveTransaction()
     End Sub

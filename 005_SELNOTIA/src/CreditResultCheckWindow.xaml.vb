@@ -182,7 +182,7 @@ Public Class CreditResultCheckWindow
                                           "「復帰」ボタンを押し、有人レジで改めてお会計をしてください。")
                 Me.Result = 1
             Else
-                Dim flag As String = ""
+                Dim slipNames As String = ""
 
                 ' Counts the brands whose reprint did not match. Only when exactly one differs is
                 ' the transaction's payment method set to it, since with several the charged brand
@@ -191,7 +191,7 @@ Public Class CreditResultCheckWindow
                 If Not cc Then
                     DeviceManager.GetPrinter().PrintCreditReceipt(_CAT_Tran)
 
-                    flag = String.Format("「{0}」", PaymentMethodUtil.GetSlipHeaderName(PaymentMethod.CreditCard))
+                    slipNames = String.Format("「{0}」", PaymentMethodUtil.GetSlipHeaderName(PaymentMethod.CreditCard))
                     If errorcount = 1 Then
                         dm.TransactionData.PaymentMethod = PaymentMethod.CreditCard
                     End If
@@ -200,7 +200,7 @@ Public Class CreditResultCheckWindow
                 If Not ce Then
                     DeviceManager.GetPrinter().PrintCreditReceipt(_CAT_TranContactless)
 
-                    flag &= String.Format("「{0}」", PaymentMethodUtil.GetSlipHeaderName(PaymentMethod.ContactlessEmv))
+                    slipNames &= String.Format("「{0}」", PaymentMethodUtil.GetSlipHeaderName(PaymentMethod.ContactlessEmv))
                     If errorcount = 1 Then
                         dm.TransactionData.PaymentMethod = PaymentMethod.ContactlessEmv
                     End If
@@ -209,7 +209,7 @@ Public Class CreditResultCheckWindow
                 If Not cu Then
                     DeviceManager.GetPrinter().PrintCreditReceipt(_CAT_TranUnionPay)
 
-                    flag &= String.Format("「{0}」", PaymentMethodUtil.GetSlipHeaderName(PaymentMethod.UnionPay))
+                    slipNames &= String.Format("「{0}」", PaymentMethodUtil.GetSlipHeaderName(PaymentMethod.UnionPay))
                     If errorcount = 1 Then
                         dm.TransactionData.PaymentMethod = PaymentMethod.UnionPay
                     End If
@@ -218,7 +218,7 @@ Public Class CreditResultCheckWindow
                 Me.Result = 2
                 MessageWindow.ShowMessage(
                     "クレジットの決済が成立している可能性があります。" & vbCr &
-                    "印刷された" & flag & "を確認してください。")
+                    "印刷された" & slipNames & "を確認してください。")
 
             End If
 

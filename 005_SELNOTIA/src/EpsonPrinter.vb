@@ -99,10 +99,9 @@ Public Class EpsonPrinter
   Public Overrides Function PrintText(data As String) As Integer
     CheckInit()
 
-    Dim s0 As String = data
     ' Each command token maps to a printer escape. An empty token returns to normal character
     ' size, and unknown tokens are dropped.
-    data = TranslateCommands(s0, Function(x) As String
+    data = TranslateCommands(data, Function(x) As String
                                    Select Case x
                                      Case "LF"
                                        Return CMD_LINEFEED

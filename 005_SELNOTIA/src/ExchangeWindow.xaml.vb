@@ -69,12 +69,12 @@ Public Class ExchangeWindow
                     requires1000 += Integer.Parse(m(1)) * 10
             End Select
         Next
-        Dim flag1 As Integer = MoneyUnit.GetDepositAmount
+        Dim depositAmount As Integer = MoneyUnit.GetDepositAmount
         ' A new anonymous object raises no change events, so replacing DataContext is what
         ' refreshes the bindings.
         DataContext = New With {
-            .TotalInput = flag1,
-            .AmountSatisfied = flag1 >= 50 AndAlso
+            .TotalInput = depositAmount,
+            .AmountSatisfied = depositAmount >= 50 AndAlso
             c1 >= requires1 AndAlso
             c5 >= requires5 AndAlso
             c10 >= requires10 AndAlso

@@ -203,14 +203,14 @@ Public Class GateClient
                 Try
                     Dim js As New Json.DataContractJsonSerializer(GetType(ApiResult))
                     Dim data As New MemoryStream(Encoding.UTF8.GetBytes(result))
-                    Dim voo As ApiResult = DirectCast(js.ReadObject(data), ApiResult)
+                    Dim reply As ApiResult = DirectCast(js.ReadObject(data), ApiResult)
 
                     ' Only a resultCode of "0" counts as accepted. Anything else is logged along
                     ' with its errorCode.
-                    If voo.resultCode = "0" Then
+                    If reply.resultCode = "0" Then
                         result = "OK"
                     Else
-                        result = String.Format("ERROR({0}, {1})", voo.resultCode, voo.errorCode)
+                        result = String.Format("ERROR({0}, {1})", reply.resultCode, reply.errorCode)
                     End If
                 Catch ex As Exception
                     Logger.WriteTrace(LOGNAME, ex.ToString)
@@ -260,12 +260,12 @@ Public Class GateClient
                 Try
                     Dim js As New Json.DataContractJsonSerializer(GetType(ApiResult))
                     Dim data As New MemoryStream(Encoding.UTF8.GetBytes(result))
-                    Dim voo As ApiResult = DirectCast(js.ReadObject(data), ApiResult)
+                    Dim reply As ApiResult = DirectCast(js.ReadObject(data), ApiResult)
 
-                    If voo.resultCode = "0" Then
+                    If reply.resultCode = "0" Then
                         result = "OK"
                     Else
-                        result = String.Format("ERROR({0}, {1})", voo.resultCode, voo.errorCode)
+                        result = String.Format("ERROR({0}, {1})", reply.resultCode, reply.errorCode)
                     End If
                 Catch ex As Exception
                     Logger.WriteTrace(LOGNAME, ex.ToString)

@@ -1060,28 +1060,28 @@ Public Class GloryMoneyUnit
         ' checkResult returned 0; ret keeps the last non-zero result.
         Dim ret As Integer = 0
 
-        Dim sum_drama As Integer = 0
-        Dim sum_telop As Integer = 0
+        Dim residualAmount As Integer = 0
+        Dim registerValue As Integer = 0
 
-        sum_drama = My.Settings.MoneyLinkedResidualAmount
-        sum_telop = 0
+        residualAmount = My.Settings.MoneyLinkedResidualAmount
+        registerValue = 0
 
         ' The amount is split into hundreds and a remainder. For example, 12345 writes "14,7B"
         ' (123) and then "15,2D" (the last two decimal digits, 45). An amount of 7 writes "14,0"
         ' and "15,7".
-        If sum_drama >= 100 Then
-            sum_telop = CInt(Math.Floor(sum_drama / 100))
+        If residualAmount >= 100 Then
+            registerValue = CInt(Math.Floor(residualAmount / 100))
         Else
-            sum_telop = 0
+            registerValue = 0
         End If
-        SSWWrite_BIIL("14," & sum_telop.ToString("X"))
-        Dim str_Level As String = sum_drama.ToString()
-        If str_Level.Length >= 2 Then
-            sum_telop = CInt(str_Level.Substring(str_Level.Length - 2, 2))
-        ElseIf str_Level.Length >= 1 Then
-            sum_telop = CInt(str_Level.Substring(str_Level.Length - 1, 1))
+        SSWWrite_BIIL("14," & registerValue.ToString("X"))
+        Dim amountText As String = residualAmount.ToString()
+        If amountText.Length >= 2 Then
+            registerValue = CInt(amountText.Substring(amountText.Length - 2, 2))
+        ElseIf amountText.Length >= 1 Then
+            registerValue = CInt(amountText.Substring(amountText.Length - 1, 1))
         Else
-            sum_telop = 0
+            registerValue = 0
         End If
         Dim checkResult = Sub(r As Integer)
                               If r <> 0 Then
@@ -1090,7 +1090,7 @@ Public Class GloryMoneyUnit
                           End Sub
         ' Splits a threshold in two: mode 0 is num Mod 100, and mode 1 is (num \ 100) Mod 10,
         ' since \ binds tighter than Mod. For example, 1234 gives 34 ("22") and 2 ("2").
-        Dim SSWWrite_RESIDUAL = Function(num As Integer, mode As Integer)
+        Dim SplitThreshold = Function(num As Integer, mode As Integer)
                                     Select Case mode
                                         Case 0
                                             Return num Mod 100
@@ -1101,7 +1101,7 @@ Public Class GloryMoneyUnit
                                     End Select
                                 End Function
 
-        checkResult(SSWWrite_BIIL("15," & sum_telop.ToString("X")))
+        checkResult(SSWWrite_BIIL("15," & registerValue.ToString("X")))
 
         '釣銭最小寄枚数設定
         checkResult(SSWWrite_BIIL("51," & My.Settings.MoneyLinkedResidualPriority10000.ToString("X")))
@@ -1113,8 +1113,8 @@ Public Class GloryMoneyUnit
         If IsS1000 Then
             ' The S1000 takes the 1000-yen, 100-yen and 10-yen thresholds as two registers each.
             ' The N300 takes the whole value in one register.
-            checkResult(SSWWrite_BIIL("60," & SSWWrite_RESIDUAL(My.Settings.MoneyLinkedResidualThreshold1000, 0).ToString("X")))
-            checkResult(SSWWrite_BIIL("99," & SSWWrite_RESIDUAL(My.Settings.MoneyLinkedResidualThreshold1000, 1).ToString("X")))
+            checkResult(SSWWrite_BIIL("60," & SplitThreshold(My.Settings.MoneyLinkedResidualThreshold1000, 0).ToString("X")))
+            checkResult(SSWWrite_BIIL("99," & SplitThreshold(My.Settings.MoneyLinkedResidualThreshold1000, 1).ToString("X")))
         Else
             checkResult(SSWWrite_BIIL("60," & My.Settings.MoneyLinkedResidualThreshold1000.ToString("X")))
         End If
@@ -1128,15 +1128,15 @@ Public Class GloryMoneyUnit
 
         checkResult(SSWWrite_COIN("61," & My.Settings.MoneyLinkedResidualThreshold500.ToString("X")))
         If IsS1000 Then
-            checkResult(SSWWrite_COIN("62," & SSWWrite_RESIDUAL(My.Settings.MoneyLinkedResidualThreshold100, 0).ToString("X")))
-            checkResult(SSWWrite_COIN("116," & SSWWrite_RESIDUAL(My.Settings.MoneyLinkedResidualThreshold100, 1).ToString("X")))
+            checkResult(SSWWrite_COIN("62," & SplitThreshold(My.Settings.MoneyLinkedResidualThreshold100, 0).ToString("X")))
+            checkResult(SSWWrite_COIN("116," & SplitThreshold(My.Settings.MoneyLinkedResidualThreshold100, 1).ToString("X")))
         Else
             checkResult(SSWWrite_COIN("62," & My.Settings.MoneyLinkedResidualThreshold100.ToString("X")))
         End If
         checkResult(SSWWrite_COIN("63," & My.Settings.MoneyLinkedResidualThreshold50.ToString("X")))
         If IsS1000 Then
-            checkResult(SSWWrite_COIN("64," & SSWWrite_RESIDUAL(My.Settings.MoneyLinkedResidualThreshold10, 0).ToString("X")))
-            checkResult(SSWWrite_COIN("117," & SSWWrite_RESIDUAL(My.Settings.MoneyLinkedResidualThreshold10, 1).ToString("X")))
+            checkResult(SSWWrite_COIN("64," & SplitThreshold(My.Settings.MoneyLinkedResidualThreshold10, 0).ToString("X")))
+            checkResult(SSWWrite_COIN("117," & SplitThreshold(My.Settings.MoneyLinkedResidualThreshold10, 1).ToString("X")))
         Else
             checkResult(SSWWrite_COIN("64," & My.Settings.MoneyLinkedResidualThreshold10.ToString("X")))
         End If

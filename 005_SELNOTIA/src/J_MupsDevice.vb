@@ -326,13 +326,13 @@ Public Class J_MupsDevice
         If ClaimDeviceResult = OPOS_SUCCESS Then
             _CAT.DeviceEnabled = False
             ErrorCode = _CAT.ReleaseDevice
-            If ErrorCode = 0 Then
+            If ErrorCode = OPOS_SUCCESS Then
                 ClaimDeviceResult = -1
             End If
         End If
-        If ErrorCode = 0 Then
+        If ErrorCode = OPOS_SUCCESS Then
             ErrorCode = _CAT.Close
-            If ErrorCode = 0 Then
+            If ErrorCode = OPOS_SUCCESS Then
                 OpenResult = -1
             End If
         End If

@@ -754,12 +754,10 @@ Public Class MainWindow
         Dim MoneyUnitOverfull As Boolean = MoneyUnit.HasReachedStopLine(Nothing) OrElse MoneyUnit.HasError
 
         ' プリンターの用紙切れ
-        Dim PrinterOverfull As Boolean = Printer.PaperEnd
+        Dim printerEnd As Boolean = Printer.PaperEnd
 
         ' 通貨ユニットに問題があれば業務停止(２）
         Dim judge As Boolean = MoneyUnitOverfull
-
-        Dim printerEnd As Boolean = PrinterOverfull
 
         ' 日締め処理実行中である(and 24時間稼働でない)
         If Dataman.IsDailyClosingFinished AndAlso (Not My.Settings.Open24Hrs) Then
@@ -776,7 +774,7 @@ Public Class MainWindow
         If suspend <> _Suspended Then
 
             ' ボタンを再更新して,発券機の状態をそろえる.
-            If PrinterOverfull Then
+            If printerEnd Then
                 ' 発券できない.皆無効.
                 Logger.WriteTrace("MainCheck", "PaperEnd")
 

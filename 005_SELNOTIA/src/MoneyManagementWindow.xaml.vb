@@ -60,32 +60,32 @@ Public Class MoneyManagementWindow
         If My.Settings.MoneyUnit.ToUpper <> "DEMO" AndAlso My.Settings.MoneyUnit.ToUpper <> "NONE" Then
             ' Counts come as "denomination:count" entries split on "," or ";". Empty entries are
             ' skipped, unknown denominations are ignored, and any denomination not listed stays 0.
-            For Each Execute In _MoneyUnit.GetCounts.Split({","c, ";"c})
-                If Execute = "" Then Continue For
-                Dim elele As String() = Execute.Split(":")
-                Select Case elele(0)
+            For Each entry In _MoneyUnit.GetCounts.Split({","c, ";"c})
+                If entry = "" Then Continue For
+                Dim parts As String() = entry.Split(":")
+                Select Case parts(0)
                     Case "1"
                         ' Integer.Parse throws if a count is not a whole number.
-                        Count1 = Integer.Parse(elele(1))
+                        Count1 = Integer.Parse(parts(1))
                     Case "5"
-                        Count5 = Integer.Parse(elele(1))
+                        Count5 = Integer.Parse(parts(1))
                     Case "10"
-                        Count10 = Integer.Parse(elele(1))
+                        Count10 = Integer.Parse(parts(1))
                     Case "50"
-                        Count50 = Integer.Parse(elele(1))
+                        Count50 = Integer.Parse(parts(1))
                     Case "100"
-                        Count100 = Integer.Parse(elele(1))
+                        Count100 = Integer.Parse(parts(1))
                     Case "500"
-                        Count500 = Integer.Parse(elele(1))
+                        Count500 = Integer.Parse(parts(1))
                     Case "1000"
-                        Count1000 = Integer.Parse(elele(1))
+                        Count1000 = Integer.Parse(parts(1))
 
                     Case "2000"
-                        Count2000 = Integer.Parse(elele(1))
+                        Count2000 = Integer.Parse(parts(1))
                     Case "5000"
-                        Count5000 = Integer.Parse(elele(1))
+                        Count5000 = Integer.Parse(parts(1))
                     Case "10000"
-                        Count10000 = Integer.Parse(elele(1))
+                        Count10000 = Integer.Parse(parts(1))
 
                 End Select
             Next

@@ -89,11 +89,11 @@ Public Class RoomMapWindow
                     ' A Nothing placeholder keeps _TypeRegions in the same order as
                     ' RoomType.GetAll, so Update can pair _Types(i) with _TypeRegions(i). A type
                     ' with bad or empty PathData simply gets no shading.
-                    _TypeRegions.Add(CType(Nothing, Shapes.Path))
+                    _TypeRegions.Add(Nothing)
                 End Try
 
             Else
-                _TypeRegions.Add(CType(Nothing, Shapes.Path))
+                _TypeRegions.Add(Nothing)
             End If
         Next
 
@@ -162,7 +162,7 @@ Public Class RoomMapWindow
                         MD.IsActive = True
                         Button.Background = BRUSHES_SELECTED
                         Button.IsEnabled = True
-                    ElseIf RL.Status = 0 Then
+                    ElseIf RL.Status = ROOMFLAG_VACANT Then
                         Button.Background = BRUSHES_VACANT
                         Button.IsEnabled = True
                     Else
@@ -298,7 +298,7 @@ Public Class RoomMapWindow
 
         ' The rules are checked again here using the last status stored by Update. Capacity and
         ' booking time are enforced only through the button's disabled state.
-        If RL IsNot Nothing AndAlso RL.Status = 0 AndAlso Not MD.HasFlag("D") Then
+        If RL IsNot Nothing AndAlso RL.Status = ROOMFLAG_VACANT AndAlso Not MD.HasFlag("D") Then
             If Not MD.HasFlag("F") OrElse _MemberGen = "F" Then
                 If Not MD.HasFlag("M") OrElse _MemberGen = "M" Then
                     If Not MD.HasFlag("S") OrElse Not _MemberNoSmoke Then
