@@ -1,4 +1,4 @@
-' 機器まわり (課題10): LAN の外付け表示機と、設定による機器の選択
+' 機器まわり: LAN の外付け表示機と、設定による機器の選択
 ' (レシートの書式は Util を通り、Util は WPF の My.Application を読むので Mono では動かない。
 '  CAT の選択も、CatDevice が WPF の型を返すメソッドを持つので Mono では型を読めない)
 Imports System.IO
