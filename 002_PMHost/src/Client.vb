@@ -40,7 +40,7 @@ Public Class Client
     Private Const FID_FINISH As String = "cof"
     Private Const FID_ABORT As String = "coa"
 
-    Private Shared CurrentMember As New Dictionary(Of Integer, Integer)
+    Private Shared CurrentMember As New Dictionary(Of Integer, Long)
 
     Shared Function GetMessageID(ByVal id As Integer) As Integer
         Return id * 100 + Interlocked.Increment(MID) Mod 100
@@ -172,8 +172,8 @@ Public Class Client
     End Sub
 
     Private Sub ProcessCardInfoRequest()
-        Dim memberCD As Integer
-        If Integer.TryParse(_Packet.Data, memberCD) AndAlso memberCD > 10000000 AndAlso memberCD < 9999999999 Then
+        Dim memberCD As Long
+        If Long.TryParse(_Packet.Data, memberCD) AndAlso memberCD > 10000000 AndAlso memberCD < 9999999999 Then
             'OK
         Else
             memberCD = 0
@@ -249,7 +249,7 @@ Public Class Client
 
     Private Sub ProcessCheckoutRequest()
         Dim PaymentMethod As Integer = Integer.Parse(_Packet.Data.Substring(0, 1))
-        Dim memberCD As Integer = Integer.Parse(_Packet.Data.Substring(1, 10).Trim)
+        Dim memberCD As Long = Long.Parse(_Packet.Data.Substring(1, 10).Trim)
         Dim UsePoint As Boolean = (_Packet.Data.Substring(63, 1) = "1")
 
         Dim indic As New Dictionary(Of String, String)

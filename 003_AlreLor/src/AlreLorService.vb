@@ -340,8 +340,8 @@ Public Class AlreLorService
     Private Sub DeleteReceiptFile(terminalID As Integer)
         For Each fi In New IO.DirectoryInfo(My.MySettings.Default.WorkPath).GetFiles
             If (fi.Extension.ToLower = ".txt") Then
-                ' This is the same sweep as DeleteResultFile, applied to .txt files.
-                If (AllTypes.IndexOf(fi.Name.Substring(0, 3).ToLower) >= 0) AndAlso (CType(fi.Name.Substring(3, 3), Integer) = terminalID) Then
+                ' この端末の受付レシート 2 つ
+                If (fi.Name.ToLower = String.Format("receptionreceipt1_{0:000}.txt", terminalID)) OrElse (fi.Name.ToLower = String.Format("receptionreceipt2_{0:000}.txt", terminalID)) Then
                     Dim retry As Integer, retrycount As Integer = 5
                     For retry = 1 To retrycount
                         Try

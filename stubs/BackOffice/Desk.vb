@@ -331,9 +331,9 @@ Public Class Desk
 
     ''' <summary>
     ''' 料金計算: コース料金 + 超過30分ごとの延長料金 + 注文。クーポン値引きとポイント利用を引く。
-    ''' 会員は部屋の会員 (精算時に会員が示されればその会員)。
+    ''' 会員は部屋の会員 (精算時に会員が示されればその会員)。used は同じ精算の先の部屋で使ったポイント。
     ''' </summary>
-    Private Function MakeBill(ByVal rm As Room, ByVal usepoint As Boolean, ByVal pointamount As Integer, ByVal cp As Coupon, Optional ByVal m As Member = Nothing) As Bill
+    Private Function MakeBill(ByVal rm As Room, ByVal usepoint As Boolean, ByVal pointamount As Integer, ByVal cp As Coupon, Optional ByVal m As Member = Nothing, Optional ByVal used As Integer = 0) As Bill
         Dim b As New Bill With {.Room = rm, .Coupon = cp, .Member = If(m, rm.Member)}
         b.Staying = CInt(Math.Floor((DateTime.Now - rm.Checkin).TotalMinutes))
         Dim over As Integer = Math.Max(0, b.Staying - rm.Minutes)
@@ -342,8 +342,8 @@ Public Class Desk
         b.AmountOther = rm.Items.Where(Function(x) x.Item.Kind <> "Food").Sum(Function(x) x.Item.Price * x.Amount)
         b.Discount = If(cp Is Nothing, 0, Math.Min(cp.Discount, b.Total))
         If usepoint AndAlso b.Member IsNot Nothing Then
-            b.PointsToUse = Math.Min(b.Member.Points, b.Total - b.Discount)
-            If pointamount > 0 Then b.PointsToUse = Math.Min(b.PointsToUse, pointamount)
+            b.PointsToUse = Math.Min(b.Member.Points - used, b.Total - b.Discount)
+            If pointamount > 0 Then b.PointsToUse = Math.Min(b.PointsToUse, pointamount - used)
         End If
         Return b
     End Function
@@ -585,7 +585,7 @@ Public Class Desk
         End If
         Dim co As New Checkout
         For Each rm In rooms
-            co.Bills.Add(MakeBill(rm, Bool(Str(f, "UsePoint")), Int(f, "PointUseAmount"), If(rm Is rooms(0), cp, Nothing), If(rm Is rooms(0), m, Nothing)))
+            co.Bills.Add(MakeBill(rm, Bool(Str(f, "UsePoint")), Int(f, "PointUseAmount"), If(rm Is rooms(0), cp, Nothing), If(rm Is rooms(0), m, Nothing), co.Bills.Sum(Function(x) x.PointsToUse)))
         Next
         If Int(f, "ProcType") <> 3 AndAlso Int(f, "ProcType") <> 4 Then Checkouts(term) = co
         If co.Bills.Count = 1 Then Return RoomAnswer(co.Bills(0))

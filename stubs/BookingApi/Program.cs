@@ -299,7 +299,7 @@ namespace BookingApi
             if (p.Length == 2 && p[0] == "entry" && method == "PUT" || p.Length == 3 && v2 && p[1] == "entry" && method == "PUT")
             {
                 JObject o = Body(text);
-                if (o["room_number"] != null) Room((string)o["room_number"]);
+                if (o["room_number"] != null && o["room_number"].Type != JTokenType.Null) Room((string)o["room_number"]);
                 Entry(last).Merge(o);
                 return v2 ? R(204, null) : R(200, new { entry_id = last });
             }
@@ -328,7 +328,7 @@ namespace BookingApi
                 if (method == "PUT")
                 {
                     JObject o = Body(text);
-                    if (o["room_number"] != null) Room((string)o["room_number"]);
+                    if (o["room_number"] != null && o["room_number"].Type != JTokenType.Null) Room((string)o["room_number"]);
                     r.Merge(o);
                     ResUpdated[last] = DateTime.UtcNow;
                 }
@@ -364,7 +364,7 @@ namespace BookingApi
                     }
                     // 会員名は送られていなければ会員情報から
                     JObject m;
-                    if (x["member_name"].Type == JTokenType.Null && r["pos_member_id"] != null && Members.TryGetValue((string)r["pos_member_id"], out m)) x["member_name"] = m["name"];
+                    if (x["member_name"].Type == JTokenType.Null && r["pos_member_id"] != null && r["pos_member_id"].Type != JTokenType.Null && Members.TryGetValue((string)r["pos_member_id"], out m)) x["member_name"] = m["name"];
                     list.Add(x);
                 }
                 updated.Add(new JObject { ["room_number"] = g.Key, ["room_reservations"] = list });

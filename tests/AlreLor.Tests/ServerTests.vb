@@ -100,6 +100,15 @@ Public Class ServerTests
     End Sub
 
     <Fact>
+    Public Sub ReadReceiptFilesAreDeleted()
+        Dim r = F.Send("join", "{""terminalID"":6,""roomNumber"":206,""type1Number"":1,""type2Number"":0,""type3Number"":0,""type4Number"":0}")
+        Assert.NotEqual("", CStr(r.Item2("receptionQR")))
+        ' 読んだ受付票は次の要求の応答に残らない
+        Assert.False(File.Exists(Path.Combine(F.WorkPath, "ReceptionReceipt1_006.txt")))
+        Assert.False(File.Exists(Path.Combine(F.WorkPath, "ReceptionReceipt2_006.txt")))
+    End Sub
+
+    <Fact>
     Public Sub LeaveEmptiesRoom()
         Const body As String = "{""terminalID"":7,""roomNumber"":204,""type1Number"":1,""type2Number"":1,""type3Number"":0,""type4Number"":0}"
         Dim r = F.Send("leave", body)

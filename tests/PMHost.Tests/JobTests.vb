@@ -275,6 +275,16 @@ Public Class JobTests
         End Using
     End Sub
 
+    ' 10 桁の会員コードは Integer を超えても業務システムへ送られ、その結果が返る
+    <Fact>
+    Public Sub TcpTenDigitMemberCode()
+        Using cl As New TcpClient("127.0.0.1", Host.TcpPort), s = cl.GetStream()
+            s.ReadTimeout = 30000
+            Assert.Equal("E001", Tcp(s, 18, "3000000001"))
+            Assert.Equal("E001", Tcp(s, 13, "1" & "3000000001" & New String(" "c, 52) & "0"))
+        End Using
+    End Sub
+
     ' エラー: セッションなし (9), バックオフィスの結果コードはそのまま, 受付なし (3, 30 秒待つ)
     <Fact>
     Public Sub ErrorPaths()

@@ -124,6 +124,13 @@ public class CommandTests : IClassFixture<BookingApiFixture>
     }
 
     [Fact]
+    public void ReservationUsageTimeKeepsWholeDays()
+    {
+        string a = Id(Cmd("{\"room_number\":\"101\",\"entry_at\":\"2026-12-22T18:00:00\",\"usage_time_minutes\":1500,\"num_people\":2,\"reservation_course\":{\"name\":\"パック\",\"number\":\"2\"}}", "ENTRYRESERVATION"));
+        Assert.Contains($",{a},101,,2026-12-22,18:00:00,25:00,", Cmd(null, "QUERYRESERVATIONS", "2000-01-01", "00:00:00", Wrk).Single(l => l.Contains($",{a},")));
+    }
+
+    [Fact]
     public void MasterDataDownloads()
     {
         Assert.Equal("01,カラオケ,1,2024-04-01,10:00:00,2024-05-01,09:30:00", Cmd(null, "GETDIVISIONS")[3]);
@@ -152,8 +159,8 @@ public class CommandTests : IClassFixture<BookingApiFixture>
     public void ApiErrorStatusEndsInErrorResult()
     {
         Assert.Equal(new[] { "403", "2001", "access_denied" }, Run(Wrk, null, "HEALTH", "wrong-key", "1"));
-        // 会員取得のエラーは空行が 11 行
-        Assert.Equal(new[] { "404", "107046", "member not found" }.Concat(Enumerable.Repeat("", 11)), Cmd(null, "RECVMEMBER", "99999999", Wrk));
+        // 会員取得のエラーは空行が 15 行
+        Assert.Equal(new[] { "404", "107046", "member not found" }.Concat(Enumerable.Repeat("", 15)), Cmd(null, "RECVMEMBER", "99999999", Wrk));
     }
 
     [Fact]

@@ -166,7 +166,7 @@ namespace WebRequest2
             else
             {
                 content = SetErrorContent(result);
-                for (int i = 1; i <= 11; i++)
+                for (int i = 1; i <= 15; i++)
                 {
                     content.Add("");
                 }

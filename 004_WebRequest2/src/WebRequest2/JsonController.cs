@@ -790,9 +790,7 @@ namespace WebRequest2
                         // [分]の部分が-00:-01のような形で来てしまわれるため、それを回避するための処理を追加
                         string durationString = (usage_time_minutes.Ticks < 0) ? "-" : "";
                         TimeSpan absDuration = TimeSpan.FromTicks(Math.Abs(usage_time_minutes.Ticks));    // 絶対値を取る
-                        // Only Hours and Minutes are written, so a span of a day or more loses the
-                        // days; 1500 minutes comes out as "01:00", not "25:00".
-                        list.Add($"{durationString}{absDuration.Hours:D2}:{absDuration.Minutes:D2}");
+                        list.Add($"{durationString}{(int)absDuration.TotalHours:D2}:{absDuration.Minutes:D2}");
 
                         list.Add(roomReservations.num_people);
                         list.Add(roomReservations.memo);
