@@ -25,16 +25,18 @@ Public Class InquiringState
         WinCon.ShowProgressWindow()
 
         Dataman.ClearProgressData()
-        ' stateobj is the card code for this inquiry; member, discount, coupon and point data from
-        ' an earlier guest are reset.
+        ' stateobj is the card code for this inquiry; member, discount, coupon and point data and
+        ' the card screen's cancel from an earlier guest are reset.
         Dataman.CardCode = CStr(stateobj)
         Dataman.MemberCode = ""
         DataMan.DiscountCode = 0
         Dataman.CouponData = ""
+        Dataman.CouponID = ""
         Dataman.UsePoint = False
         Dataman.UsePointInput = 0
         Dataman.ProcType = 0
         Dataman.IsMember = False
+        Dataman.TopBack = False
 
         ' Handlers are attached before this request so its result or communication error is
         ' caught.

@@ -467,7 +467,7 @@ Public Class MineRelCatDevice
             Case "ERR_TIMEOUT"
                 ' The receipt is printed only when PayQuery or Revoke asked for the sign-in,
                 ' because by then a charge had already been sent.
-                RaiseMineRelError(ERR_TIMEOUT, "処理が時間切れになりました", printrefund:=_SignInAction <> Status.Pay)
+                RaiseMineRelError(ERR_TIMEOUT, "処理が時間切れになりました", printrefund:=_SignInAction <> Status.Pay, allowretry:=True)
                 _RetryAction = Status.SignIn
                 Return Status.RetriableError
             Case Else
@@ -566,7 +566,7 @@ Public Class MineRelCatDevice
                 RaiseMineRelError(ERR_NOTENOUGHFUNDS, MineRelAPI.ErrorMessage(Result), notenough:=True)
                 Return Status.Terminate
             Case "ERR_TIMEOUT"
-                RaiseMineRelError(ERR_TIMEOUT, "処理が時間切れになりました", printrefund:=True)
+                RaiseMineRelError(ERR_TIMEOUT, "処理が時間切れになりました", printrefund:=True, allowretry:=True)
                 ' The retry resumes polling the same trade instead of sending a new charge.
                 _RetryAction = Status.PayQuery
                 Return Status.RetriableError
@@ -637,7 +637,7 @@ Public Class MineRelCatDevice
         RaiseSalesCompleted(Me, New SalesResultEventArgs With {.Succeeded = True})
     End Sub
 
-    Private Sub RaiseMineRelError(code As String, detail As String, Optional scanagain As Boolean = False, Optional notenough As Boolean = False, Optional printrefund As Boolean = False, Optional retryreason As String = Nothing)
+    Private Sub RaiseMineRelError(code As String, detail As String, Optional scanagain As Boolean = False, Optional notenough As Boolean = False, Optional printrefund As Boolean = False, Optional retryreason As String = Nothing, Optional allowretry As Boolean = False)
         Dim ea As New ErrorEventArgs
         ea.Code = ErrorCodeManager.GetCreditTerminalCode(code)
         ea.DetailedInfo = detail
@@ -646,6 +646,7 @@ Public Class MineRelCatDevice
         ea.NotEnoughFunds = notenough
         ea.PinRetryRequied = scanagain
         ea.RetryReason = retryreason
+        ea.AllowRetry = allowretry
         If printrefund Then
             ea.PrintingErrorMessage =
                 "※決済成否の確認が必要です※" & vbNewLine &

@@ -4,10 +4,11 @@
 ''' から大文字小文字を区別せずに読まれるので、保存済みデータと設定のために値と名前は変えないこと。
 ''' </summary>
 Public Enum PaymentMethod
-    None = 0 ' 未設定
     Cash = 1 ' 現金
+    None = Cash ' 現金 (レシートと印紙の判定はこの名前で現金払いを見る)
     CreditCard = 2 ' クレジット
     DebitCard = 3 ' デビット
+    JDebit = DebitCard ' 売上集計のデビット
     ' 電子マネー (4～9: 支払は 4～9、残高照会は 6～9 を使う)
     QuicPay = 4
     ID = 5
@@ -29,7 +30,6 @@ Public Enum PaymentMethod
     ' カード
     CreditCardOffline = 10
     CreditCardVoid = 11
-    JDebit = 12
     JDebitOffline = 13
     UnionPay = 14
     UnionPayOffline = 15

@@ -38,11 +38,11 @@ Public Class PaymentMethodUtil
     End Function
 
     ''' <summary>
-    ''' 売上票のタイトル。独自のタイトルがない支払方法 (現金、未設定) は Nothing を返す
+    ''' 売上票のタイトル。独自のタイトルがない支払方法 (現金) は Nothing を返す
     ''' </summary>
     Public Shared Function GetSlipHeaderName(pm As PaymentMethod) As String
         Select Case pm
-            Case PaymentMethod.None, PaymentMethod.Cash
+            Case PaymentMethod.Cash
                 Return Nothing
             Case PaymentMethod.CreditCard, PaymentMethod.CreditCardOffline, PaymentMethod.CreditCardVoid, PaymentMethod.MultiIF
                 Return "クレジットカード売上票"

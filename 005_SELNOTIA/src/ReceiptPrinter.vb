@@ -131,9 +131,9 @@ Partial Public MustInherit Class ReceiptPrinter
         If Not _Paper80 Then
             Return Format58(ri, td)
         Else
-            ' On 80 mm paper, receipt text from DataManager's PaymentResult takes priority over
+            ' On 80 mm paper, receipt text from the transaction's PaymentResult takes priority over
             ' the locally built Format80 layout. Only this path saves the receipt.
-            Dim receiptData As String = DataManager.GetInstance().PaymentResult.ReceiptData
+            Dim receiptData As String = If(td.PaymentResult Is Nothing, Nothing, td.PaymentResult.ReceiptData)
             If Not (receiptData Is Nothing) AndAlso receiptData <> "" Then
                 Dim str As String = receiptData
 

@@ -14,7 +14,7 @@ Public Class RoomButton
         DependencyProperty.Register("ImagePath", GetType(String), GetType(RoomButton), New FrameworkPropertyMetadata(AddressOf OnImagePathChanged))
 
     Public Shared ReadOnly RoomStatusProperty As DependencyProperty =
-        DependencyProperty.Register("RoomStatus", GetType(Integer), GetType(RoomButton), New FrameworkPropertyMetadata())
+        DependencyProperty.Register("RoomStatus", GetType(Integer), GetType(RoomButton), New FrameworkPropertyMetadata(AddressOf OnStatusChanged))
 
     Public Property ImagePath As String
         Get

@@ -109,6 +109,19 @@ Public Class KioskJobTests
         Assert.Equal(before.NumOfEmoneyTransOffline, r.NumOfEmoneyTransOffline)
     End Sub
 
+    ' デビットは端末のサービス名 DebitCard で記録され (J_MupsDevice, GCATCOMMDevice)、売上集計のデビットに入る
+    <Fact>
+    Public Sub DebitSaleCountsInTheDebitTotal()
+        SetSetting("SystemType", "STANDALONE")
+        SetSetting("MoneyUnit", "None")
+        ForgetDevice("_MoneyUnit")
+        Dim dm = DataManager.GetInstance()
+        Dim before = dm.GetSalesReport()
+        Store(dm, CType([Enum].Parse(GetType(PaymentMethod), "DebitCard", True), PaymentMethod), 5000)
+        Dim r = dm.GetSalesReport()
+        Assert.Equal({1, 5000}, {r.NumOfJDebitTrans - before.NumOfJDebitTrans, r.TotalJDebitSales - before.TotalJDebitSales})
+    End Sub
+
     ' 中断した決済の確認 (CreditResultCheckWindow): 最後のカード売上の伝票を端末番号で読み戻す
     <Fact>
     Public Sub LastCardSaleIsFoundByItsTerminal()
