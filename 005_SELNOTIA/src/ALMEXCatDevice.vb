@@ -386,21 +386,21 @@ Public Class ALMEXCatDevice
                 args.Code = "CreditAbort"
                 RaiseError(Me, args)
             Case ECODE_CANCELOK_POS, ECODE_CANCELOK_TERMINAL
-                RaiseCancelCompleted(Me, System.EventArgs.Empty)
+                RaiseCancelCompleted(Me, New CancelEventArgs)
             Case ECODE_UNAVAILABLE
                 Dim args As New ErrorEventArgs()
                 args.Code = "CreditAbort"
                 RaiseError(Me, args)
             Case ECODE_TIMEOUT, "L10"
                 '顧客操作確定結果
-                RaiseCancelCompleted(Me, System.EventArgs.Empty)
+                RaiseCancelCompleted(Me, New CancelEventArgs)
             Case ECODE_CENTERERROR
                 Dim args As New ErrorEventArgs()
                 args.Code = ErrorCodeManager.GetCreditTerminalCode(_ResponseCode)
                 args.IsFatal = True
                 RaiseError(Me, args)
             Case ECODE_LOCALERROR
-                RaiseCancelCompleted(Me, System.EventArgs.Empty)
+                RaiseCancelCompleted(Me, New CancelEventArgs)
             Case "L20", "L30"
                 'IC,MSの組み合わせが不正です
                 Dim args As New ErrorEventArgs()
@@ -450,7 +450,7 @@ Public Class ALMEXCatDevice
         ' not left waiting. When it succeeds, nothing is raised here.
         If Not EmvOperationStop(EmvOperationStopData, _cbEmvOperationStop) Then
             Logger.WriteTrace("ALMEXCAT", $"{NameOf(AbortSales)} Failed")
-            RaiseCancelCompleted(Me, System.EventArgs.Empty)
+            RaiseCancelCompleted(Me, New CancelEventArgs)
         End If
     End Sub
 
@@ -483,7 +483,7 @@ Public Class ALMEXCatDevice
     End Sub
 
     Public Overrides Sub AutoCancelSales()
-        RaiseCancelCompleted(Me, System.EventArgs.Empty)
+        RaiseCancelCompleted(Me, New CancelEventArgs)
     End Sub
 
     ''' <summary>

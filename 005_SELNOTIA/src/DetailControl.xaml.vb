@@ -31,7 +31,7 @@ Public Class DetailControl
             .People = summary.NumberOfGuestType1 + summary.NumberOfGuestType2 + summary.NumberOfGuestType3 + summary.NumberOfGuestType4,
             .CheckinHour = summary.CheckIn.Hour,
             .CheckinMinute = summary.CheckIn.Minute,
-            .StayedHour = summary.TimeStayed.Hours,
+            .StayedHour = CInt(Math.Floor(summary.TimeStayed.TotalHours)),
             .StayedMinute = summary.TimeStayed.Minutes,
             .Items = summary.Items}
 

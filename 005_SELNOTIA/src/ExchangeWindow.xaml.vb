@@ -22,7 +22,7 @@ Public Class ExchangeWindow
         Dim c1000 As Integer
         ' Denominations missing from the counts stay 0, unknown keys are skipped, and a repeated
         ' key keeps its last count.
-        For Each m1 In MoneyUnit.GetCounts().Split(",;")
+        For Each m1 In MoneyUnit.GetCounts().Split(","c, ";"c)
             Dim m = m1.Split(":")
             Select Case m(0)
                 Case "1"
@@ -44,7 +44,7 @@ Public Class ExchangeWindow
         Dim requires1000 As Integer
         ' Each deposited piece is turned into the smaller pieces needed to pay it out, e.g. two
         ' 500s need ten 100s. Repeated keys add up.
-        For Each m1 In MoneyUnit.GetDepositCounts().Split(",;")
+        For Each m1 In MoneyUnit.GetDepositCounts().Split(","c, ";"c)
             Dim m = m1.Split(":")
             Select Case m(0)
                 Case "1"

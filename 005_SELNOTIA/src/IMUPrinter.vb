@@ -161,7 +161,7 @@ Public Class IMUPrinter : Inherits ReceiptPrinter
             If _Prn.ResultCode <> OposResult.OPOS_SUCCESS Then
                 Logger.Write(TAG, "Enable Error ({0},{1})", _Prn.ResultCode, _Prn.ResultCodeExtended)
                 RaisePrintError(Me, New PrintErrorEventArgs() With {
-                             .ErrorCode = GetErrorCode(ret, _Prn.ResultCodeExtended)}
+                             .ErrorCode = GetErrorCode(_Prn.ResultCode, _Prn.ResultCodeExtended)}
                              )
                 Exit Sub
             End If

@@ -197,7 +197,7 @@ Public Class Logger
                     msg = msg.Replace(c, " ")
                 Next
                 msg &= vbCrLf
-                stream.WriteLine(String.Format(msg, args))
+                stream.Write(String.Format(msg, args))
             Catch ex As Exception
 
             Finally

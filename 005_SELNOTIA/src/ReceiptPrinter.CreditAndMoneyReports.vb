@@ -80,7 +80,7 @@ Partial Public MustInherit Class ReceiptPrinter
                 report.Add("──────┴─────┴──────")
                 report.Add(Line(0, "銀聯送信日時", 32, ctd.CUP_SEND_DATE))
                 report.Add("────────────────")
-                report.Add(Line(0, "{V2}合計金額{} TOTAL AMOUNT", 44, "{V2}" & ctd.ChargeAmount.ToString("\\#,0")) & "{}")
+                report.Add(Line(0, "{V2}合計金額{} TOTAL AMOUNT", 42, "{V2}" & ctd.ChargeAmount.ToString("\\#,0")) & "{}")
             Case Else
                 If ctd.MerchantName <> "" Then
                     report.Add("────────────────")

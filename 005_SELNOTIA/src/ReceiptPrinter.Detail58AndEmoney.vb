@@ -804,6 +804,9 @@ Partial Public MustInherit Class ReceiptPrinter
             End If
         ElseIf align = "R" Then
             pad = sw - calced
+            If wide Then
+                pad = pad \ 2
+            End If
         End If
         ' Text as wide as the line or wider gets no padding.
         If pad > 0 Then

@@ -292,8 +292,7 @@ Partial Public MustInherit Class ReceiptPrinter
         s.Add(New String("-"c, 48))
 
         If Not CheckinConfig.ExitTimeHidden Then
-            ' Only the Hours component is printed, so a 25-hour stay shows "01時間".
-            s.Add("{H2}" + $"ご利用時間   {cr.StayingTime.Hours:00}時間{cr.StayingTime.Minutes:00}分" + "{}")
+            s.Add("{H2}" + $"ご利用時間   {CInt(Math.Floor(cr.StayingTime.TotalHours)):00}時間{cr.StayingTime.Minutes:00}分" + "{}")
             ' Exit time is check-in time plus staying time, shown as hours and minutes only, so a
             ' stay past midnight shows no date.
             s.Add("{H2}" + $"ご退室予定     {cr.CheckinTime.Add(cr.StayingTime):HH時mm分}" + "{}")
@@ -319,7 +318,7 @@ Partial Public MustInherit Class ReceiptPrinter
         s.Add(New String("-"c, 32))
 
         If Not CheckinConfig.ExitTimeHidden Then
-            s.Add("ご利用時間 {H2}" + $"{cr.StayingTime.Hours:00}時間{cr.StayingTime.Minutes:00}分" + "{}")
+            s.Add("ご利用時間 {H2}" + $"{CInt(Math.Floor(cr.StayingTime.TotalHours)):00}時間{cr.StayingTime.Minutes:00}分" + "{}")
             s.Add("ご退室予定     {H2}" + $"{cr.CheckinTime.Add(cr.StayingTime):HH時mm分}" + "{}")
         End If
         s.Add(New String("-"c, 32))

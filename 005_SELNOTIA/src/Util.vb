@@ -195,7 +195,7 @@ Public Class Util
         If val.Length = 0 Then
             Return TimeSpan.Zero
         ElseIf val.Length = 3 Then
-            h = 3
+            h = 1
         End If
         Return New System.TimeSpan(System.Int32.Parse(val.Substring(0, h)), System.Int32.Parse(val.Substring(h, 2)), 0)
     End Function
