@@ -209,6 +209,7 @@ Public Class APIs
                                                          we = e_.Error
 
                                                          handle.Set()
+                                                         If e_.Cancelled Then handle.Close()
                                                      End Sub
 
             client.UploadStringAsync(requestUri, data)
@@ -225,9 +226,12 @@ Public Class APIs
                 Application.DoEvents()
                 If DateTime.Now.Subtract(dtStart).TotalMilliseconds >= timeout Then
                     client.CancelAsync()
+                    client.Dispose()
                     Throw New TimeoutException
                 End If
             Loop
+            client.Dispose()
+            handle.Close()
 
             ' The WebException is rethrown so that its Status and Response reach the WebException
             ' catch below, which tells HTTP error replies apart from transport failures.
