@@ -50,6 +50,18 @@ Public Class Client
         Return Interlocked.Increment(SEQ) Mod 10000
     End Function
 
+    Private Shared Function GetCurrentMember(ByVal id As Integer) As Long
+        SyncLock CurrentMember
+            Return CurrentMember(id)
+        End SyncLock
+    End Function
+
+    Private Shared Sub SetCurrentMember(ByVal id As Integer, ByVal memberCD As Long)
+        SyncLock CurrentMember
+            CurrentMember(id) = memberCD
+        End SyncLock
+    End Sub
+
     Public Sub New(ByVal id As Integer, ByVal sock As Socket)
         _ID = id
         _Socket = sock
@@ -189,7 +201,7 @@ Public Class Client
             indic.Add("MemberCD", memberCD.ToString)
             indic.Add("TerminalID", _Packet.TerminalNo.ToString)
             WriteXml(FID_CARDINFO, "BeginCheckout", indic)
-            CurrentMember(_ID) = memberCD
+            SetCurrentMember(_ID, memberCD)
 
             If Not WaitForAccept(FID_CARDINFO) Then
                 st = 3
@@ -251,6 +263,7 @@ Public Class Client
         Dim PaymentMethod As Integer = Integer.Parse(_Packet.Data.Substring(0, 1))
         Dim memberCD As Long = Long.Parse(_Packet.Data.Substring(1, 10).Trim)
         Dim UsePoint As Boolean = (_Packet.Data.Substring(63, 1) = "1")
+        SetCurrentMember(_ID, memberCD)
 
         Dim indic As New Dictionary(Of String, String)
         indic.Add("MemberCD", memberCD.ToString)
@@ -428,7 +441,7 @@ Public Class Client
     Private Sub ProcessPaymentRequest()
 
         Dim indic As New Dictionary(Of String, String)
-        indic.Add("MemberCD", CurrentMember(_ID).ToString)
+        indic.Add("MemberCD", GetCurrentMember(_ID).ToString)
         indic.Add("PaymentMethod", _Packet.Data.Substring(4, 1))
         indic.Add("TerminalID", _Packet.TerminalNo.ToString)
         WriteXml(FID_PAYMENT, "Payment", indic)
@@ -479,7 +492,7 @@ Public Class Client
 
     Private Sub ProcessFinishRequest()
         Dim indic As New Dictionary(Of String, String)
-        indic.Add("MemberCD", CurrentMember(_ID).ToString)
+        indic.Add("MemberCD", GetCurrentMember(_ID).ToString)
         indic.Add("TerminalID", _Packet.TerminalNo.ToString)
         WriteXml(FID_FINISH, "FinishCheckout", indic)
 
@@ -504,7 +517,7 @@ Public Class Client
 
     Private Sub ProcessCancelRequest()
         Dim indic As New Dictionary(Of String, String)
-        indic.Add("MemberCD", CurrentMember(_ID).ToString)
+        indic.Add("MemberCD", GetCurrentMember(_ID).ToString)
         indic.Add("TerminalID", _Packet.TerminalNo.ToString)
         WriteXml(FID_ABORT, "AbortCheckout", indic)
 
@@ -530,7 +543,7 @@ Public Class Client
     Private Sub CancelCurrent()
         Try
             Dim indic As New Dictionary(Of String, String)
-            indic.Add("MemberCD", CurrentMember(_ID).ToString)
+            indic.Add("MemberCD", GetCurrentMember(_ID).ToString)
             indic.Add("TerminalID", _Packet.TerminalNo.ToString)
             WriteXml(FID_ABORT, "AbortCheckout", indic)
         Catch ex As Exception
