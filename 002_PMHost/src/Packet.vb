@@ -67,6 +67,7 @@ Public Class Packet
                 DataLength = Convert.ToInt32(New String(sr.ReadChars(4)), 16)
                 Data = Encoding.GetEncoding(932).GetString(sr.ReadBytes(DataLength))
             Catch ex As Exception
+                Throw
             End Try
         End Using
     End Sub
