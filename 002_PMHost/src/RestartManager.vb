@@ -52,6 +52,7 @@ Module RestartManager
                             ' and nothing is yielded.
                             If pnProcInfo > 0 Then
                                 procinfos = rgAffectedApps
+                                ReDim Preserve procinfos(CInt(pnProcInfo) - 1)
                                 For Each pinfo As RM_PROCESS_INFO In procinfos
                                     Dim proc As Process = Nothing
                                     Try
