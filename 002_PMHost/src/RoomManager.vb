@@ -112,7 +112,7 @@ Public Class RoomManager
             End If
 
             ' Atomic Swap
-            RoomList = list
+            If sr IsNot Nothing Then RoomList = list
         Catch ioex As IOException
 
         Catch exp As Exception
@@ -146,6 +146,7 @@ Public Class RoomManager
                     Catch exp As IOException
                     End Try
                 Next
+                If XmlDoc.DocumentElement Is Nothing Then Exit Sub
 
                 Dim list As List(Of GuestInfo) = New List(Of GuestInfo)()
                 Dim dics As Dictionary(Of String, GuestInfo) = New Dictionary(Of String, GuestInfo)
