@@ -18,6 +18,8 @@ Public Class Server
 
     Private _Thread As Thread
 
+    Private _Listener As Socket
+
     Public Sub Start()
         _Thread = New Thread(AddressOf ThreadProc)
         _Thread.Start()
@@ -33,6 +35,9 @@ Public Class Server
         If Not _Thread.Join(1000) Then
             _Thread.Abort()
         End If
+        If _Listener IsNot Nothing Then
+            _Listener.Close()
+        End If
         Logger.Write("PMHost Stopped")
     End Sub
 
@@ -43,6 +48,7 @@ Public Class Server
     Private Sub ThreadProc()
         Try
             Dim lsock As Socket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+            _Listener = lsock
             lsock.Bind(New IPEndPoint(IPAddress.Any, Config.LocalPort))
             lsock.Listen(0)
             lsock.BeginAccept(New AsyncCallback(AddressOf AcceptCallback), lsock)
@@ -51,8 +57,8 @@ Public Class Server
     End Sub
 
     Private Sub AcceptCallback(ByVal ar As IAsyncResult)
+        Dim lsock As Socket = CType(ar.AsyncState, Socket)
         Try
-            Dim lsock As Socket = CType(ar.AsyncState, Socket)
             Dim csock As Socket = lsock.EndAccept(ar)
 
             '--- Multi Instance Support ---
@@ -62,12 +68,15 @@ Public Class Server
             Dim cid As Integer = CInt(addr.Address.GetAddressBytes()(3))
 
             Dim cl As Client = New Client(cid, csock)
-
-            If Not _Abort.WaitOne(0, False) Then
-                lsock.BeginAccept(New AsyncCallback(AddressOf AcceptCallback), lsock)
-            End If
         Catch exp As Exception
         End Try
+
+        If Not _Abort.WaitOne(0, False) Then
+            Try
+                lsock.BeginAccept(New AsyncCallback(AddressOf AcceptCallback), lsock)
+            Catch exp As Exception
+            End Try
+        End If
 
     End Sub
 
