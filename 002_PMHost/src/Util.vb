@@ -11,13 +11,17 @@ Public Class Util
     Public Shared Function SubStrSJIS(ByVal input As String, ByVal start As Integer, ByVal length As Integer) As String
         ' start and length count bytes, and start + length must not exceed the byte count of
         ' input.
-        Dim bytes As Byte() = Encoding.Default.GetBytes(input)
+        Dim bytes As Byte() = SJIS.GetBytes(input)
+        Dim i As Integer = 0
+        Do While i < start + length - 1
+            i += If((bytes(i) >= 129 AndAlso bytes(i) <= 159) OrElse (bytes(i) >= 224 AndAlso bytes(i) <= 252), 2, 1)
+        Loop
         ' The ranges 129–159 and 224–252 are Shift-JIS lead bytes; one at the cut would leave half
         ' a double-byte character, so it becomes a space and the result keeps its byte length.
-        If (bytes(start + length - 1) >= 129 AndAlso bytes(start + length - 1) <= 159) OrElse (bytes(start + length - 1) >= 224 And bytes(start + length - 1) <= 252) Then
+        If i = start + length - 1 AndAlso ((bytes(start + length - 1) >= 129 AndAlso bytes(start + length - 1) <= 159) OrElse (bytes(start + length - 1) >= 224 And bytes(start + length - 1) <= 252)) Then
             bytes(start + length - 1) = 32
         End If
-        Return Encoding.Default.GetString(bytes, start, length)
+        Return SJIS.GetString(bytes, start, length)
     End Function
 
     ''' <summary>
