@@ -75,7 +75,14 @@ Public Class Server
             Logger.WriteTrace("DEBUG", "OnRequested listener.IsListening:" & listener.IsListening)
 
             '次のリクエストが来るまでブロックしない(リスナーを返す)
-            Dim context As HttpListenerContext = listener.EndGetContext(result)
+            Dim context As HttpListenerContext = Nothing
+            Try
+                context = listener.EndGetContext(result)
+            Catch ex As Exception
+                Logger.WriteTrace("ERR", ex.ToString())
+                listener.BeginGetContext(New AsyncCallback(AddressOf OnRequested), listener)
+                Exit Sub
+            End Try
 
             Dim req As HttpListenerRequest = Nothing
             Dim _sr As StreamReader = Nothing
@@ -146,6 +153,7 @@ Public Class Server
                             requestJsonStr = ProcGetItem(reqData)
                         Case Else
                             lNext = False
+                            _response.StatusCode = System.Net.HttpStatusCode.NotFound
                     End Select
                 Else
                     'ボデなし
@@ -184,6 +192,9 @@ Public Class Server
                 End If
             Catch ex As Exception
                 Logger.WriteTrace("ERR", ex.ToString())
+                If Not _response Is Nothing AndAlso _sw Is Nothing Then
+                    _response.StatusCode = System.Net.HttpStatusCode.BadRequest
+                End If
             Finally
                 '終処
                 Try
@@ -248,6 +259,8 @@ Public Class Server
             HttpStatusMessage = "parameter error.パラメータエラー"
         End If
 
+        If HttpStatusCode = 400 Then Return retObj
+
         'クーポン確認処理を実行
         _rc = GHService.CheckCoupon(_info)
 
@@ -257,11 +270,11 @@ Public Class Server
             'エラーコード
             retObj &= """errorCode"":" & _rc.ErrorCode & ","
             'エラーメッセージ
-            retObj &= """errorMessage"":""" & _rc.ErrorMessage & ""","
+            retObj &= """errorMessage"":""" & EscapeJson(_rc.ErrorMessage) & ""","
             'クーポンマスクード
             retObj &= """couponCode"":" & _rc.CouponCode & ","
             'クーポンマスタ名
-            retObj &= """couponName"":""" & _rc.CouponName & """"
+            retObj &= """couponName"":""" & EscapeJson(_rc.CouponName) & """"
         Catch ex As Exception
             'Write時の例外(型変換エラー)
             Logger.WriteTrace("ERR", "ProcValidateCoupon Write json Error:{0}", ex.ToString())
@@ -341,6 +354,7 @@ Public Class Server
         _info.PhoneNumber = If(json.ContainsKey("phoneNumber"), CType(json("phoneNumber"), String), "")
 
         '入室処理を実行
+        If HttpStatusCode = 400 Then Return retObj
         _rc = GHService.Checkin(_info)
 
         'JSON作成
@@ -349,13 +363,13 @@ Public Class Server
             'エラーコード
             retObj &= """errorCode"":" & _rc.ErrorCode & ","
             'エラーメッセージ
-            retObj &= """errorMessage"":""" & _rc.ErrorMessage & ""","
+            retObj &= """errorMessage"":""" & EscapeJson(_rc.ErrorMessage) & ""","
             '入室済み発券データ
-            retObj &= """receptionPrePrintData"":""" & _rc.ReceptionPrePrintData & ""","
+            retObj &= """receptionPrePrintData"":""" & EscapeJson(_rc.ReceptionPrePrintData) & ""","
             '受付後発券データ
-            retObj &= """receptionAfterPrintData"":""" & _rc.ReceptionAfterPrintData & ""","
+            retObj &= """receptionAfterPrintData"":""" & EscapeJson(_rc.ReceptionAfterPrintData) & ""","
             '整理番QR
-            retObj &= """receptionQR"":""" & _rc.ReceptionQR & """"
+            retObj &= """receptionQR"":""" & EscapeJson(_rc.ReceptionQR) & """"
         Catch ex As Exception
             'Write時の例外(型変換エラー)
             Logger.WriteTrace("ERR", "ProcCheckIn:Write json Error:{0}", ex.ToString())
@@ -419,6 +433,7 @@ Public Class Server
         _info.AycdNumber = If(json.ContainsKey("aycdNumber"), CType(json("aycdNumber"), Integer), 0)
 
         '追加処理を実行
+        If HttpStatusCode = 400 Then Return retObj
         _rc = GHService.JoinCheckin(_info)
 
         'JSON作成
@@ -427,13 +442,13 @@ Public Class Server
             'エラーコード
             retObj &= """errorCode"":" & _rc.ErrorCode & ","
             'エラーメッセージ
-            retObj &= """errorMessage"":""" & _rc.ErrorMessage & ""","
+            retObj &= """errorMessage"":""" & EscapeJson(_rc.ErrorMessage) & ""","
             '入室済み発券データ
-            retObj &= """receptionPrePrintData"":""" & _rc.ReceptionPrePrintData & ""","
+            retObj &= """receptionPrePrintData"":""" & EscapeJson(_rc.ReceptionPrePrintData) & ""","
             '受付後発券データ
-            retObj &= """receptionAfterPrintData"":""" & _rc.ReceptionAfterPrintData & ""","
+            retObj &= """receptionAfterPrintData"":""" & EscapeJson(_rc.ReceptionAfterPrintData) & ""","
             '整理番QR
-            retObj &= """receptionQR"":""" & _rc.ReceptionQR & """"
+            retObj &= """receptionQR"":""" & EscapeJson(_rc.ReceptionQR) & """"
         Catch ex As Exception
             'Write時の例外(型変換エラー)
             Logger.WriteTrace("ERR", "ProcJoin:Write Json Error:{0}", ex.ToString())
@@ -492,12 +507,16 @@ Public Class Server
             HttpStatusMessage = "parameter error.パラメータエラー"
         End If
 
+        If HttpStatusCode = 400 Then Return retObj
+
         '退室処理を実行
         Try
             _rc = GHService.LeaveCheckout(_info)
 
         Catch ex As Exception
-
+            Logger.WriteTrace("ERR", "ProcLeave:LeaveCheckout Error:{0}", ex.ToString())
+            HttpStatusCode = 500
+            HttpStatusMessage = "internal error.内部エラー"
         End Try
 
 
@@ -507,7 +526,7 @@ Public Class Server
             'エラーコード
             retObj &= """errorCode"":" & _rc.ErrorCode & ","
             'エラーメッセージ
-            retObj &= """errorMessage"":""" & _rc.ErrorMessage & """"
+            retObj &= """errorMessage"":""" & EscapeJson(_rc.ErrorMessage) & """"
         Catch ex As Exception
             'Write時の例外(型変換エラー)
             Logger.WriteTrace("ERR", "ProcLeave:Write Json Error:{0}", ex.ToString())
@@ -560,6 +579,7 @@ Public Class Server
         _info.RoomNumber = If(json.ContainsKey("roomNumber"), CType(json("roomNumber"), String), "")                '部屋番号
 
         '部屋情報取得処理を実行
+        If HttpStatusCode = 400 Then Return retObj
         _rc = GHService.GetRoomInfo(_info)
 
         'JSON作成
@@ -568,7 +588,7 @@ Public Class Server
             'エラーコード
             retObj &= """errorCode"":" & _rc.ErrorCode & ","
             'エラーメッセージ
-            retObj &= """errorMessage"":""" & _rc.ErrorMessage & ""","
+            retObj &= """errorMessage"":""" & EscapeJson(_rc.ErrorMessage) & ""","
             '部屋状況
             retObj &= """roomStatus"": ["
 
@@ -662,6 +682,7 @@ Public Class Server
         End If
 
         '商品情報取得処理を実行
+        If HttpStatusCode = 400 Then Return retObj
         _rc = GHService.GetItem(_info)
 
         'JSON作成
@@ -670,11 +691,11 @@ Public Class Server
             'エラーコード
             retObj &= """errorCode"":" & _rc.ErrorCode & ","
             'エラーメッセージ
-            retObj &= """errorMessage"":""" & _rc.ErrorMessage & ""","
+            retObj &= """errorMessage"":""" & EscapeJson(_rc.ErrorMessage) & ""","
             '商品コード
-            retObj &= """itemCode"":""" & _rc.ItemCode & ""","
+            retObj &= """itemCode"":""" & EscapeJson(_rc.ItemCode) & ""","
             '商品名称
-            retObj &= """itemName"":""" & _rc.ItemName & ""","
+            retObj &= """itemName"":""" & EscapeJson(_rc.ItemName) & ""","
             '商品価格
             retObj &= """price"":" & _rc.Price
 
@@ -702,10 +723,18 @@ Public Class Server
     Private Function adjustText(ByVal _log As String) As String
         Dim _ret As String = Replace(
                                 Replace(
-                                    Replace(_log, vbTab, String.Empty),
-                                    vbCrLf, String.Empty),
-                                vbCr, String.Empty)
+                                    Replace(
+                                        Replace(_log, vbTab, String.Empty),
+                                        vbCrLf, String.Empty),
+                                    vbCr, String.Empty),
+                                vbLf, String.Empty)
         Return _ret
+    End Function
+
+    ''' <summary>JSON文字列値のエスケープ</summary>
+    Private Function EscapeJson(ByVal s As String) As String
+        If s Is Nothing Then Return ""
+        Return s.Replace("\", "\\").Replace("""", "\""")
     End Function
 
     ''' <summary>nameValueCollectionに入ってぶデークを表示用に作る</summary>

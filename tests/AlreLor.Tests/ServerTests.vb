@@ -150,16 +150,16 @@ Public Class ServerTests
 
     <Fact>
     Public Sub MissingFieldIs400()
-        ' 必須の itemCode がない: 400 のまま、処理は空の商品コードで行われる
+        ' 必須の itemCode がない: 400 で、商品情報の問い合わせは行われない
         Dim r = F.Send("getItem", "{""terminalID"":7}")
         Assert.Equal(400, r.Item1)
-        Assert.Equal(1, CInt(r.Item2("errorCode")))
+        Assert.Null(r.Item2)
     End Sub
 
     <Fact>
     Public Sub UnknownRouteAnswersEmpty()
         Dim r = F.Send("checkout", "{""terminalID"":7}")
-        Assert.Equal(200, r.Item1)
+        Assert.Equal(404, r.Item1)
         Assert.Null(r.Item2)
     End Sub
 
