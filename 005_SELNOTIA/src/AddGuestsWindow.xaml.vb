@@ -306,7 +306,7 @@ Public Class AddGuestsWindow
         _ListViewPage = 0
         ' Pages count from 0; e.g. 17 items gives 16\8 = 2, shown as "1/3". No items gives -1\8 =
         ' 0, shown as "1/1".
-        _ListViewMaxPage = (ri.Items.Count() - 1) \ LISTVIEW_ITEMS_PER_PAGE
+        _ListViewMaxPage = (ri.Items.Count() - If(ri.OutsideTax = 0, 1, 0)) \ LISTVIEW_ITEMS_PER_PAGE
         CurPageLabel.Content = "1"
         MaxPageLabel.Content = (_ListViewMaxPage + 1).ToString()
         If ri.OutsideTax = 0 Then
@@ -316,7 +316,7 @@ Public Class AddGuestsWindow
             _litems.Add(New PMHost.OrderItem With {.Name = "外税", .Price = ri.OutsideTax})
             _Items = _litems.ToArray()
         End If
-        ListBox.DataContext = _Items
+        ListBox.DataContext = _Items.Where(Function(oi, idx) idx < LISTVIEW_ITEMS_PER_PAGE)
         GuestNumber.Content = room.Trim
         BilledAmount.Content = ri.BilledAmount.ToString("#,0")
     End Sub
