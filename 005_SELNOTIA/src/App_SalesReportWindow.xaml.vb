@@ -236,6 +236,7 @@ Public Class SalesReportWindow
 
                 Await Task.Delay(100)
                 Me.CreditMessageGrid.Visibility = Visibility.Hidden
+                Me.CreditMessageText.Text = "クレジット端末処理中です..."
             Else
                 Logger.WriteTrace("DEBUG", "新しい取引はありませんでした...")
                 Me.CreditNotifyMessage("新しい取引はありませんでした...")
