@@ -57,6 +57,7 @@ Public Class CashDifferenceInput
 
         RemoveHandler _MoneyUnit.OnError, AddressOf _MoneyUnit_OnError
         RemoveHandler _Timer.Tick, AddressOf Timer_Tick
+        _Timer.Stop()
     End Sub
 
     Private Sub BackButton_Click(sender As Object, e As RoutedEventArgs)
@@ -121,6 +122,7 @@ Public Class CashDifferenceInput
     End Sub
 
     Private Sub DifferenceDispense()
+        If _Exe IsNot Nothing Then _Exe.Stop()
         _Exe = New DispatcherTimer
         _Exe.Interval = New TimeSpan(0, 0, 0, 0, 100)
         ' The tick stops the timer before dispensing, so each call dispenses only once, 100 ms
