@@ -46,6 +46,7 @@ Public Class CashDifferenceWithdrawal
 
     Private Sub CashDifferenceFixWindow_Closed(sender As Object, e As EventArgs) Handles MyBase.Closed
         RemoveHandler _MoneyUnit.OnError, AddressOf _MoneyUnit_OnError
+        _Timer.Stop()
         RemoveHandler _Timer.Tick, AddressOf Timer_Tick
     End Sub
 
