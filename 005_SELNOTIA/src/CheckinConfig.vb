@@ -189,10 +189,10 @@ OPTIONS:
             checkininfo.Limit = True
             Dim currentTimeStr As String = DateTime.Now.ToShortDateString()
             ' LimitTime is the earliest start among the restrictions that apply, on today's date.
-            ' For example, 2200 and 2300 give 22:00. A start of 2400 or more gives hour 24 or
-            ' more, which DateTime.Parse rejects.
-            Dim timestr As String = st.ToArray().Min().ToString("D4")
-            checkininfo.LimitTime = DateTime.Parse(currentTimeStr & " " & timestr.Substring(0, 2) & ":" & timestr.Substring(2, 2) & ":00")
+            ' For example, 2200 and 2300 give 22:00. A start of 2400 or more falls on the next
+            ' day.
+            Dim timeval As Integer = st.ToArray().Min()
+            checkininfo.LimitTime = DateTime.Parse(currentTimeStr).AddHours(timeval \ 100).AddMinutes(timeval Mod 100)
         Else
             checkininfo.Limit = False
             checkininfo.LimitTime = Nothing
