@@ -385,7 +385,7 @@ Public Class ChooseRoomState
     ''' 部屋選択状態を終了します。
     ''' </summary>
     Public Overrides Sub LeaveState()
-        If (My.Settings.SystemType = "NETCAFE" AndAlso My.Settings.SelectBusinessType = False) OrElse CheckinConfig.RoomMap Then
+        If My.Settings.SystemType = "NETCAFE" OrElse CheckinConfig.RoomMap Then
             WinCon.HideWindow(GetType(RoomMapWindow), False)
         Else
             WinCon.HideWindow(GetType(RoomWindow), False)
