@@ -24,6 +24,7 @@ Public Class ChooseBusinessTypeState
                 RoomCourse.Reload()
                 RoomType.Reload()
             Catch ex As Exception
+                Logger.WriteTrace("ERROR", "Settings reload failed: {0}", ex.ToString())
             End Try
 
             WinCon.ShowWindow(GetType(ChooseBusinessTypeWindow))
