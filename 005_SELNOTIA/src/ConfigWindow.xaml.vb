@@ -318,9 +318,13 @@ Public Class ConfigWindow
 			Me.DutyThreshold.Text = "0"
 		End If
 		' Commas from the N0 display are removed first, e.g. "12,000" becomes 12000. A number
-		' beyond the Integer range makes CInt throw.
+		' beyond the Integer range keeps the stored value, which is shown again in the box.
 		Dim text = Me.DutyThreshold.Text.Replace(",", "")
-		My.Settings.StampDutyThreshold = CInt(text)
+		Try
+			My.Settings.StampDutyThreshold = CInt(text)
+		Catch ex As OverflowException
+			text = My.Settings.StampDutyThreshold.ToString()
+		End Try
 		Dim value As Double
 		If Double.TryParse(text, value) Then
 			Me.DutyThreshold.Text = value.ToString("N0")
@@ -333,7 +337,11 @@ Public Class ConfigWindow
 		End If
 		' This uses the same conversion and range as the stamp-duty threshold.
 		Dim text = Me.MoneyLinkedResidualAmountTextBox.Text.Replace(",", "")
-		My.Settings.MoneyLinkedResidualAmount = CInt(text)
+		Try
+			My.Settings.MoneyLinkedResidualAmount = CInt(text)
+		Catch ex As OverflowException
+			text = My.Settings.MoneyLinkedResidualAmount.ToString()
+		End Try
 		Dim value As Double
 		If Double.TryParse(text, value) Then
 			Me.MoneyLinkedResidualAmountTextBox.Text = value.ToString("N0")
