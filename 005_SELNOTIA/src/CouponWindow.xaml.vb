@@ -79,7 +79,7 @@ Public Class CouponWindow
     End Sub
 
     Private Sub CouponWindow_PreviewKeyDown(sender As Object, e As KeyEventArgs) Handles Me.PreviewKeyDown
-        If BarcodeBox.IsFocused Then
+        If Not BarcodeBox.IsFocused Then
             BarcodeBox.Focus()
         End If
     End Sub
