@@ -79,6 +79,7 @@ Public Class CreditSendingState
         RemoveHandler CAT.ExecutionError, AddressOf CAT_Error
 
         RemoveHandler _Timer.Tick, AddressOf _TimerTick
+        _Timer.Stop()
     End Sub
 
     Private Sub CAT_SalesResult(sender As Object, e As CatDevice.SalesResultEventArgs)
