@@ -59,15 +59,15 @@ Public Class CustomButton
         If l <= 0.5 Then
             s = delta / (max + min)
         Else
-            s = delta / (2.0D - delta)
+            s = delta / (2.0D - max - min)
         End If
 
         If r = max Then
             h = (g - b) / delta
         ElseIf g = max Then
-            h = (b - r) / delta
+            h = 2.0F + (b - r) / delta
         Else
-            h = (r - g) / delta
+            h = 4.0F + (r - g) / delta
         End If
 
         ' The brightness change adds to lightness and is clamped to 0..1: 0.9 plus 0.3 gives 1.
@@ -94,7 +94,7 @@ Public Class CustomButton
         min = Math.Min(Math.Min(r, g), b)
         delta = max - min
         Dim l As Single = (min + max) / 2.0F
-        Dim s As Single = If((l > 0.5), (delta / (2.0F - delta)), (delta / (max + min)))
+        Dim s As Single = If((l > 0.5), (delta / (2.0F - max - min)), (delta / (max + min)))
         Dim h As Single = 0.0F
         If (r = max) Then
             h = (g - b) / delta
