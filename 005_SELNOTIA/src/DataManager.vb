@@ -348,6 +348,7 @@ Public Class DataManager
                     If _TestMode Then
                         Me.ClearProgressData()
                         RaiseEvent CheckoutCancelled(Me, EventArgs.Empty)
+                        Continue While
                     End If
                     Try
                         Logger.WriteTrace("DATAMAN", "CancelCheckout")
@@ -367,6 +368,7 @@ Public Class DataManager
                 If _DoRoomListRequest.WaitOne(0, False) Then
                     If _TestMode Then
                         RaiseEvent RoomListUpdated(Me, EventArgs.Empty)
+                        Continue While
                     End If
 
                     If Not VersionChecked OrElse c Is Nothing OrElse c.State = ServiceModel.CommunicationState.Faulted Then
@@ -391,6 +393,7 @@ Public Class DataManager
                 If _DoVerifyMember.WaitOne(0, False) Then
                     If _TestMode Then
                         RaiseEvent MemberCheckResult(Me, New MemberCheckResultEventArgs() With {.IsValid = True})
+                        Continue While
                     End If
                     If Not VersionChecked OrElse c Is Nothing OrElse c.State = ServiceModel.CommunicationState.Faulted Then
                         c = New PMHostServiceClient()
@@ -416,6 +419,7 @@ Public Class DataManager
                 If _DoRequestCheckinRequest.WaitOne(0, False) Then
                     If _TestMode Then
                         RaiseEvent CheckinStarted(Me, EventArgs.Empty)
+                        Continue While
                     End If
                     If Not VersionChecked OrElse c Is Nothing OrElse c.State = ServiceModel.CommunicationState.Faulted Then
                         c = New PMHostServiceClient()
@@ -443,6 +447,7 @@ Public Class DataManager
                 If _DoCommitCheckinRequest.WaitOne(0, False) Then
                     If _TestMode Then
                         RaiseEvent CheckinCompleted(Me, EventArgs.Empty)
+                        Continue While
                     End If
                     Try
                         Logger.WriteTrace("DATAMAN", "CommitCheckinC({0})", CheckinInfo.RoomNumber)
@@ -819,6 +824,7 @@ Public Class DataManager
             v.PaymentMethod = PaymentMethodUtil.GetName(CType(ReadDBInt(d("paymenttype")), PaymentMethod))
             l.Add(v)
         End While
+        d.Close()
 
         Return l.ToArray
     End Function
@@ -908,6 +914,7 @@ Public Class DataManager
             ret.TotalOutput = ReadDBInt(d("changed"))
             ret.TotalShortage = ReadDBInt(d("shortage"))
         End If
+        d.Close()
 
         cmd = New SQLiteCommand("SELECT COUNT(*) AS numshortage FROM transactions WHERE enddate>=@datefrom AND enddate<=@dateto AND paymenttype=@paymenttype AND status=1 AND changeshortage > 0", _SQL)
         cmd.Parameters.Add(New SQLiteParameter("@datefrom", GetCurrentDate()))
@@ -917,6 +924,7 @@ Public Class DataManager
         If d.Read Then
             ret.NumOfShortage = ReadDBInt(d("numshortage"))
         End If
+        d.Close()
 
         cmd = New SQLiteCommand("SELECT paymenttype AS type, COUNT(*) AS ctrans, SUM(billedamount) as csales FROM transactions WHERE enddate>=@datefrom AND enddate<=@dateto AND billedamount>0 AND status=1 GROUP BY paymenttype", _SQL)
         cmd.Parameters.Add(New SQLiteParameter("@datefrom", GetCurrentDate()))
@@ -958,6 +966,7 @@ Public Class DataManager
                 ret.TotalCodePaySalesOffline += csales
             End If
         Loop
+        d.Close()
 
         Dim dicx As New SQLiteCommand("SELECT type, COUNT(*) AS counts, SUM(amount) as summary FROM deposits WHERE date>=@datefrom AND date<=@dateto GROUP BY type", _SQL)
         dicx.Parameters.Add(New SQLiteParameter("@datefrom", GetCurrentDate()))
@@ -982,7 +991,8 @@ Public Class DataManager
                     ret.NumOfErrorDeposit += num
             End Select
         End While
-        Dim dic As New SQLiteCommand("SELECT counts, COUNT(*) AS counts FROM closing WHERE date>=@datefrom AND date<=@dateto", _SQL)
+        dx.Close()
+        Dim dic As New SQLiteCommand("SELECT counts FROM closing WHERE date>=@datefrom AND date<=@dateto", _SQL)
         dic.Parameters.Add(New SQLiteParameter("@datefrom", GetCurrentDate()))
         dic.Parameters.Add(New SQLiteParameter("@dateto", Date.Now))
         Dim dx2 As SQLiteDataReader = dic.ExecuteReader
@@ -994,6 +1004,7 @@ Public Class DataManager
                 ret.NumOfCollect += 1
             End If
         End While
+        dx2.Close()
 
         ret.CarryOver = DataManager.GetInstance.GetCarryover
         ret.ExpectedCash = ret.TotalDeposit - ret.TotalWithdraw + ret.TotalInput - ret.TotalOutput - ret.TotalCollect + ret.CarryOver
@@ -1409,7 +1420,8 @@ Public Class DataManager
             If stat.Booking Then
                 Dim span As New TimeSpan(CInt(My.Settings.BookingLeaveMargin.Substring(0, 2)), CInt(My.Settings.BookingLeaveMargin.Substring(2, 2)), 0)
                 Dim t As TimeSpan = stat.BookingTime - Date.Now - span
-                Return CInt(String.Format("{0:00}{1:00}", t.Hours, t.Minutes))
+                If t < TimeSpan.Zero Then t = TimeSpan.Zero
+                Return CInt(String.Format("{0:00}{1:00}", Math.Min(99, Math.Floor(t.TotalHours)), t.Minutes))
             Else
                 Return 9959
             End If
@@ -1419,6 +1431,7 @@ Public Class DataManager
     Public Function GetRestrictionTime() As Integer
         If CheckinInfo.Limit Then
             Dim t As TimeSpan = CheckinInfo.LimitTime - Date.Now + New TimeSpan(0, 1, 0)
+            If t < TimeSpan.Zero Then t = TimeSpan.Zero
             Return CInt(String.Format("{0:00}{1:00}", t.Hours, t.Minutes))
         Else
             Return 9959
@@ -1518,8 +1531,10 @@ Public Class DataManager
             Dim d As SQLiteDataReader = cmd.ExecuteReader
             While d.Read
                 Dim Amount As Integer = ReadDBInt(d("amount"))
+                d.Close()
                 Return Amount
             End While
+            d.Close()
             Return 0
         Else
             '夜オペ
@@ -1528,8 +1543,10 @@ Public Class DataManager
             Dim d As SQLiteDataReader = cmd.ExecuteReader
             While d.Read
                 Dim Amount As Integer = ReadDBInt(d("amount"))
+                d.Close()
                 Return Amount
             End While
+            d.Close()
             Return 0
 
         End If

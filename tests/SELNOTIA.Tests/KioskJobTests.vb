@@ -122,6 +122,20 @@ Public Class KioskJobTests
         Assert.Equal({1, 5000}, {r.NumOfJDebitTrans - before.NumOfJDebitTrans, r.TotalJDebitSales - before.TotalJDebitSales})
     End Sub
 
+    ' 締め処理で回収した金種は、その日の締めごとに回収合計に入る
+    <Fact>
+    Public Sub EveryClosingCountsInTheCollectTotal()
+        SetSetting("SystemType", "STANDALONE")
+        SetSetting("MoneyUnit", "None")
+        ForgetDevice("_MoneyUnit")
+        Dim dm = DataManager.GetInstance()
+        Dim before = dm.GetSalesReport()
+        dm.DailyClosing(New PMHost.DailyClosingInfo With {.CollectCounts = "1000:2,500:1"})
+        dm.DailyClosing(New PMHost.DailyClosingInfo With {.CollectCounts = "100:3"})
+        Dim r = dm.GetSalesReport()
+        Assert.Equal({2, 2800}, {r.NumOfCollect - before.NumOfCollect, r.TotalCollect - before.TotalCollect})
+    End Sub
+
     ' 中断した決済の確認 (CreditResultCheckWindow): 最後のカード売上の伝票を端末番号で読み戻す
     <Fact>
     Public Sub LastCardSaleIsFoundByItsTerminal()
