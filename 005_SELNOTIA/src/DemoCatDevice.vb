@@ -678,13 +678,13 @@ Public Class DemoCatDevice
 
     ''' <summary>
     ''' Returns an empty array when there is no print data, no FAILURE_INFO entry, or the entry
-    ''' cannot be cast to a string array.
+    ''' is not an array.
     ''' </summary>
     Public Overrides ReadOnly Property FAILURE_INFO As String()
         Get
             Dim result() As String = {}
             Try
-                result = _PrintData("FAILURE_INFO")
+                result = Array.ConvertAll(CType(_PrintData("FAILURE_INFO"), Object()), Function(o) Convert.ToString(o))
             Catch ex As Exception
                 'Not found => None
             End Try
