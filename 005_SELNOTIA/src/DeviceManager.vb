@@ -139,8 +139,8 @@ Public Class DeviceManager
     End Function
 
     Public Shared Sub Shutdown()
-        _Printer.TerminateLibrary()
-        _MoneyUnit.TerminateLibrary()
+        _Printer?.TerminateLibrary()
+        _MoneyUnit?.TerminateLibrary()
         If TypeOf _ICReader Is IDisposable Then
             DirectCast(_ICReader, IDisposable).Dispose()
         End If
