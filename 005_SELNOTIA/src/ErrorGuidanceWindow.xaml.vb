@@ -77,8 +77,9 @@ Public Class ErrorGuidanceWindow
             End Using
 
         Catch ex As Exception
-
+            Logger.WriteTrace("ERROR", "Guidance load failed: {0}", ex.ToString())
         End Try
+        If _GuidanceDic.Count = 0 Then _GuidanceDic(1) = ErrorCodeManager.GetErrorMessage(code)
 
         Me._GuidanceDic = _GuidanceDic
         Me._ImageDic = _ImageDic
@@ -88,7 +89,7 @@ Public Class ErrorGuidanceWindow
     Private Sub ChangePage(n As Integer)
         _Page += n
         PageLabel.Content = _Page.ToString & " / " & _MaxPage.ToString
-        If System.IO.File.Exists(_Path + _Page.ToString + ".png") Then
+        If _ImageDic.ContainsKey(_Page) Then
             GuidanceImage.Source = _ImageDic(_Page)
             GuidanceText2.Text = _GuidanceDic(_Page)
             Guidance2.Visibility = Visibility.Visible
