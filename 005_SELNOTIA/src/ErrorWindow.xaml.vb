@@ -158,6 +158,7 @@ Public Class ErrorWindow
         Else
             PrintReceiptButton.Visibility = Windows.Visibility.Collapsed
         End If
+        _NonMoneyUnitGuidance = Not _MoneyUnit.CanUseErrorGuidance()
         If Not _NonMoneyUnitGuidance Then
             ErrorGuidanceButton.Visibility = Windows.Visibility.Visible
         End If
