@@ -120,6 +120,12 @@ Public Class ExchangeWindow
         MoneyUnit.TimerUpdate()
     End Sub
 
+    Private Sub ExchangeWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        If Timer IsNot Nothing Then Timer.Stop()
+        If MoneyUnit IsNot Nothing Then RemoveHandler MoneyUnit.DepositAmountChanged, AddressOf MoneyUnit_DepositAmountChanged
+        _WinCon = Nothing
+    End Sub
+
     Private Sub _WinCon_WindowAction(sender As Object, e As WindowController.WindowActionEventArgs) Handles _WinCon.WindowAction
         ' Other action names are ignored.
         If e.ActionName = "Completed" Then
