@@ -37,6 +37,7 @@ Public Class FujitsuScanner
             Logger.WriteTrace("Scanner", "Claim(0)={0}", ret)
             If Not ret = 0 Then
                 Logger.Write("Scanner", "Claim Error ({0},{1})", ret, _Scanner.ResultCodeExtended)
+                _Scanner.Close()
                 Return
             End If
             _Scanner.DeviceEnabled = True
