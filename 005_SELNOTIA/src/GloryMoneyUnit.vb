@@ -711,7 +711,8 @@ Public Class GloryMoneyUnit
         AddHandler timer.Tick, Sub()
                                    Dim plug As String = ""
                                    Dim ret As Integer = _CC.DirectIO(CHAN_DI_ENQ, 0, plug)
-                                   If CInt(plug) <> 12 Then
+                                   Dim plugValue As Integer
+                                   If ret = 0 AndAlso Integer.TryParse(plug, plugValue) AndAlso plugValue <> 12 Then
                                        timer.Stop()
                                        Logger.LogMoneyUnitActivity(LOGNAME, "貨幣抜取検知")
                                        _OutBillExist = False
