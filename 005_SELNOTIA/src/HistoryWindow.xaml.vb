@@ -77,7 +77,7 @@ Public Class HistoryWindow
                     Dim thisTime As Date = Nothing
                     ' Drops the first and last character of the first field, the brackets around
                     ' the timestamp. Lines whose timestamp does not parse are skipped.
-                    If Date.TryParse(items(0).Substring(1, items(0).Length - 2), thisTime) Then
+                    If items(0).Length >= 2 AndAlso Date.TryParse(items(0).Substring(1, items(0).Length - 2), thisTime) Then
                         LogLine.TimeStamp = thisTime.ToString("yyyy/MM/dd HH:mm:ss")
                         LogLine.ErrorCode = ""
                         If items.Length > 1 Then
