@@ -69,7 +69,7 @@ Public Class InputOptionsState
             If e.ButtonName = "Cancel" Then
                 If My.Settings.ChooseInputOption Then
                     WinCon.ShowWindow(GetType(ChooseOptionWindow))
-
+                    WinCon.HideWindow(GetType(OptionAmountWindow), False)
                 Else
                     TransitState(ControlState.InputTime, True)
                 End If
