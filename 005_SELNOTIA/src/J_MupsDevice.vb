@@ -1578,8 +1578,9 @@ Public Class J_MupsDevice
         Dim json As New System.Web.Script.Serialization.JavaScriptSerializer
         Dim data As Dictionary(Of String, Object)
         Dim prdata As DataManager.CATSalesReportData
-        Dim sr As New System.IO.StreamReader(file, System.Text.Encoding.GetEncoding("Shift_JIS"))
+        Dim sr As System.IO.StreamReader = Nothing
         Try
+            sr = New System.IO.StreamReader(file, System.Text.Encoding.GetEncoding("Shift_JIS"))
             Dim text As String = sr.ReadToEnd
             data = json.DeserializeObject(text)
             Dim printInfo As Dictionary(Of String, Object)
@@ -1793,7 +1794,9 @@ Public Class J_MupsDevice
 
         Finally
             ' The reader is closed even when parsing fails.
-            sr.Close()
+            If sr IsNot Nothing Then
+                sr.Close()
+            End If
         End Try
 
         Return list.ToArray()
