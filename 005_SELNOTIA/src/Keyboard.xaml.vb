@@ -8,13 +8,13 @@ Public Class Keyboard
     Const SMALL_CHARS As String = "あいうえおつやゆよわ"
     ''' <summary>入力中のテキスト</summary>
     Public Event TextChanged(sender As Object, e As EventArgs)
-    Private _Text As String
+    Private _Text As String = ""
     Public Property Text() As String
         Get
             Return _Text
         End Get
         Set(value As String)
-            _Text = value
+            _Text = If(value, "")
             RaiseEvent TextChanged(Me, EventArgs.Empty)
         End Set
     End Property
