@@ -87,7 +87,7 @@ Public Class Logger
                 End If
 				stream = New IO.StreamWriter(logfile, True, System.Text.Encoding.GetEncoding("Shift_JIS"))
                 If NeedCRLF Then
-                    stream.Write(vbCr)
+                    stream.Write(vbCrLf)
                 End If
                 stream.Write(Date.Now.ToString("[yyyy-MM-dd HH:mm:ss.fff],"))
 				stream.Write("[" & tag & "],")
@@ -133,7 +133,7 @@ Public Class Logger
                             End Using
                         End If
                         If NeedCRLF Then
-                            stream.Write(vbCr)
+                            stream.Write(vbCrLf)
                         End If
                         stream.Write(Date.Now.ToString("[yyyy-MM-dd HH:mm:ss.fff],"))
                         stream.Write("[" & tag & "],")
