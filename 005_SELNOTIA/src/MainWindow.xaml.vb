@@ -301,6 +301,13 @@ Public Class MainWindow
         End If
     End Sub
 
+    Private Sub CodeArea_PreviewKeyDown(sender As Object, e As System.Windows.Input.KeyEventArgs) Handles CodeArea.PreviewKeyDown
+        'Dentalsysのタブ対策
+        If SystemType.IsSTANDALONE AndAlso My.Settings.NonPLUParams = "DENTALSYS" AndAlso e.Key = Key.J Then
+            e.Handled = True
+        End If
+    End Sub
+
     Private Sub CodeArea_KeyDown(sender As System.Object, e As System.Windows.Input.KeyEventArgs) Handles CodeArea.KeyUp
         '人の操作を検知した時刻を更新する
         _LastOperated = DateTime.Now
@@ -487,7 +494,7 @@ Public Class MainWindow
 
     Private Sub MoneyUnit_ProximitySensorStatus(ByVal sender As Object, ByVal e As MoneyUnit.SensorStatusEventArgs) Handles MoneyUnit.ProximitySensorStatus
         ' 前回の反応からの経過秒数
-        Dim timeSpend As Long = (DateTime.Now.Ticks - _LastProximited.Ticks) / 10000000
+        Dim timeSpend As Long = (DateTime.Now.Ticks - _LastProximited.Ticks) \ 10000000
         _LastProximited = DateTime.Now
 
         If e.Detected Then
@@ -596,7 +603,7 @@ Public Class MainWindow
         End If
 
         ' 9999が入力されたら表示言語を日本語モード強制的にする
-        If code = "9999" Then
+        If code = "9999" AndAlso My.Settings.UseMaintenanceCode Then
             If My.Settings.EnableI18N Then
                 WindowController.SetUILanguage("ja-JP", Me)
             End If
@@ -974,7 +981,7 @@ Public Class MainWindow
                 If Dataman.StoreInfo.RoomsOccupied Then
                     ButtonChange(1, False)
                 Else
-                    ButtonChange(1, True)
+                    ButtonChange(1, Not (_Suspended AndAlso Printer.PaperEnd))
                 End If
             End Sub
         )
