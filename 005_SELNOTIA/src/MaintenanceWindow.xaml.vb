@@ -134,8 +134,8 @@ Public Class MaintenanceWindow
         KeylockMonitor.ManagementMode()
 
         Dim win As HistoryWindow = New HistoryWindow
-        ' Show returns at once, so Disable runs while the history window is still open.
-        win.Show()
+        ' ShowDialog waits until the history window closes, so Disable runs after it.
+        win.ShowDialog()
 
         KeylockMonitor.Disable()
     End Sub
