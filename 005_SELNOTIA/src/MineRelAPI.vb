@@ -263,14 +263,14 @@ Public Class MineRelAPI
             ' Turns off the Expect: 100-continue handshake, so the JSON body is sent with the
             ' headers instead of after an interim reply.
             sp.Expect100Continue = False
-            Dim wc = New Net.WebClient()
+            Using wc = New Net.WebClient()
             wc.Encoding = System.Text.Encoding.UTF8
 
             Dim err As Exception = Nothing
             Dim resString As String = Nothing
 
             'RESTインターフェースを渲染処理し、結果を待機する
-            Dim evt = New Threading.ManualResetEvent(False)
+            Using evt = New Threading.ManualResetEvent(False)
             ' Runs on completion, cancellation or failure. resString stays Nothing unless the
             ' upload finished without error and was not cancelled.
             AddHandler wc.UploadStringCompleted, Sub(sender_, e_)
@@ -278,7 +278,11 @@ Public Class MineRelAPI
                                                          resString = e_.Result
                                                      End If
                                                      err = e_.Error
-                                                     evt.Set()
+                                                     ' The wait may already have timed out and released the handle.
+                                                     Try
+                                                         evt.Set()
+                                                     Catch odEx As ObjectDisposedException
+                                                     End Try
                                                  End Sub
             wc.UploadStringAsync(url_, jString)
 
@@ -302,6 +306,8 @@ Public Class MineRelAPI
             Result = jsObject("Result")
             ResultDesc = jsObject("ResultDesc")
             Return Result
+            End Using
+            End Using
         Catch ex As WebException
             ' An HTTP error status: the response body becomes ResultDesc and ERR_SERVER is
             ' returned.
