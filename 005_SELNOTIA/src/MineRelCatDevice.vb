@@ -415,8 +415,9 @@ Public Class MineRelCatDevice
             While _Exit.WaitOne(100, False) = False
                 ' NextStatus defaults to the current state, so Idle, RetriableError and FatalError
                 ' hold until SendSales, RetrySales or InitMachine changes _WorkerStatus.
-                Dim NextStatus As Status = _WorkerStatus
-                Select Case _WorkerStatus
+                Dim CurrentStatus As Status = _WorkerStatus
+                Dim NextStatus As Status = CurrentStatus
+                Select Case CurrentStatus
                     Case Status.Idle
                         ' Clearing _Signed on every idle pass allows one sign-in per sale; a
                         ' second sign-in request in the same sale is treated as fatal rather than
@@ -443,8 +444,8 @@ Public Class MineRelCatDevice
                         ' SendSales is accepted again.
                         NextStatus = Status.Idle
                 End Select
-                If _WorkerStatus <> NextStatus Then
-                    Logger.WriteTrace(LOGNAME, "state {0}->{1}", _WorkerStatus, NextStatus)
+                If CurrentStatus <> NextStatus AndAlso _WorkerStatus = CurrentStatus Then
+                    Logger.WriteTrace(LOGNAME, "state {0}->{1}", CurrentStatus, NextStatus)
                     _WorkerStatus = NextStatus
                 End If
             End While
