@@ -66,7 +66,8 @@ Public Class MobileCodeInputState
         ' An idle timeout here returns to PaymentSelect instead of aborting.
         If Not _DisableTimeout AndAlso _CancelCount.Ticks <= 0 Then
             Logger.WriteTrace("DEBUG", "MobileCodeInputState Idle Timeout")
-            TransitState(ControlState.PaymentSelect, Nothing)
+            _ToState = ControlState.PaymentSelect
+            TransitState(_ToState, Nothing)
         End If
     End Sub
 End Class
