@@ -51,6 +51,7 @@ Public Class MobileInputWindow
         RemoveHandler _Scanner.ScanData, AddressOf Scanner_ScanData
 
         RemoveHandler _Timer.Tick, AddressOf Timer_Tick
+        _Timer.Stop()
         Scanner_Stop()
 
         _Scanner = Nothing
