@@ -48,6 +48,7 @@ Public Class MoneyDepositWindow
         RemoveHandler _MoneyUnit.DepositAmountChanged, AddressOf _MoneyUnit_DepositAmountChanged
         RemoveHandler _MoneyUnit.OnError, AddressOf _MoneyUnit_OnError
         RemoveHandler Timer.Tick, AddressOf Timer_Tick
+        Timer.Stop()
     End Sub
 
     Private Sub Timer_Tick(sender As Object, e As EventArgs)
@@ -101,16 +102,16 @@ Public Class MoneyDepositWindow
 
             _Counts = _MoneyUnit.GetCounts()                ' 枚数取得
 
-            StartButton.IsEnabled = False
             ' The OnError handler sets _MoneyUnitError, so an error raised during Hoju or
             ' GetCounts keeps the session from being marked started.
             If Not _MoneyUnit.ResetRequired And Not _MoneyUnitError Then
+                StartButton.IsEnabled = False
                 _Started = True
                 StopButton.IsEnabled = True
                 CancelButton.IsEnabled = False
-            End If
 
-            ProgressMessage.Visibility = Visibility.Visible
+                ProgressMessage.Visibility = Visibility.Visible
+            End If
         End If
     End Sub
 
