@@ -110,9 +110,13 @@ Namespace My
                     ' until the stack overflows. Add throws on a duplicate key, but the
                     ' ContainsKey check above means Add only ever sees a type not yet present.
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    ' The New constraint on T is what allows this call, so every screen class
-                    ' needs a public parameterless constructor.
-                    Return New T()
+                    Try
+                        ' The New constraint on T is what allows this call, so every screen class
+                        ' needs a public parameterless constructor.
+                        Return New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     ' Every later Get returns this same object, which keeps one shared window per
                     ' class.
