@@ -86,7 +86,7 @@ Public Class NECCatDevice
 
         Dim itemCode As String = "0000"
         ' D4 pads to four digits, for example 12 becomes "0012".
-        itemCode = My.Settings.CreditItemCode.ToString("D4")
+        If _ItemCodeRequired Then itemCode = My.Settings.CreditItemCode.ToString("D4")
 
         Dim amount As Integer
         Dim Atax As Integer
@@ -167,7 +167,7 @@ Public Class NECCatDevice
         If _CAT.pIDCardError = 0 Then
             RaiseCardEnabled(Me, System.EventArgs.Empty)
         Else
-            RaiseError(Me, New CatDevice.ErrorEventArgs With {.IsFatal = IsReaderAlarm(_CAT.pIDCardError), .Code = ErrorCodeManager.GetCreditReaderCode(_CAT.pIDCardError.ToString())})
+            RaiseError(Me, New CatDevice.ErrorEventArgs With {.IsFatal = IsReaderAlarm(_CAT.pIDCardError), .Code = ErrorCodeManager.GetCreditReaderCode(_CAT.pIDCardError.ToString("X4"))})
         End If
 
     End Sub
@@ -239,6 +239,7 @@ Public Class NECCatDevice
 
         ' This is taken from the reply even when the reply carries an error.
         _ItemCodeRequired = (e.itemCodeYo = 1)
+        _TaxRequired = (e.taxYo = 1)
         If _CAT.pSendError <> 0 Then
             TerminalError(ECODE_SENDERROR)
         ElseIf _CAT.pErrorCode.Trim <> "" Then
