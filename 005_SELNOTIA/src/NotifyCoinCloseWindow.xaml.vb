@@ -11,6 +11,7 @@ Imports System.Windows.Threading
 ''' </summary>
 Public Class NotifyCoinCloseWindow
     Private _GloryMoneyUnit As GloryMoneyUnit
+    Private _CoinPictureBox As Global.System.Windows.Forms.PictureBox
 
     ''' <summary>
     ''' Show returns at once, and the caller is not told which event closed the window.
@@ -28,6 +29,7 @@ Public Class NotifyCoinCloseWindow
         Dim host As WindowsFormsHost = CType(sender, WindowsFormsHost)
         Dim pb As Global.System.Windows.Forms.PictureBox = CType(host.Child, Global.System.Windows.Forms.PictureBox)
         pb.Image = System.Drawing.Image.FromFile(Util.AppPath & "res\s1000_coin_open.gif")
+        _CoinPictureBox = pb
     End Sub
 
     Private Sub NotifyCoinOpenWindow_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
@@ -40,6 +42,11 @@ Public Class NotifyCoinCloseWindow
     Private Sub NotifyCoinOpenWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
         RemoveHandler _GloryMoneyUnit.CloseCoinCover, AddressOf _MoneyUnit_CloseCoinCover
         RemoveHandler _GloryMoneyUnit.OnError, AddressOf _MoneyUnit_OnError
+        If _CoinPictureBox IsNot Nothing AndAlso _CoinPictureBox.Image IsNot Nothing Then
+            Dim img As System.Drawing.Image = _CoinPictureBox.Image
+            _CoinPictureBox.Image = Nothing
+            img.Dispose()
+        End If
     End Sub
     Private Sub _MoneyUnit_CloseCoinCover(sender As Object, e As EventArgs)
         Me.Close()
