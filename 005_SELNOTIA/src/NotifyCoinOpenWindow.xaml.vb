@@ -12,6 +12,7 @@ Imports System.Windows.Threading
 Public Class NotifyCoinOpenWindow
     Private _MoneyUnit As GloryMoneyUnit
     Private _Timer As New System.Windows.Threading.DispatcherTimer
+    Private _CoinPictureBox As Global.System.Windows.Forms.PictureBox
 
     Public Shared Sub ShowNotifyCoinOpenWindow()
         Dim dialog As NotifyCoinOpenWindow = New NotifyCoinOpenWindow()
@@ -23,6 +24,7 @@ Public Class NotifyCoinOpenWindow
         Dim host As WindowsFormsHost = CType(sender, WindowsFormsHost)
         Dim pb As Global.System.Windows.Forms.PictureBox = CType(host.Child, Global.System.Windows.Forms.PictureBox)
         pb.Image = System.Drawing.Image.FromFile(Util.AppPath & "res\s1000_coin_open.gif")
+        _CoinPictureBox = pb
     End Sub
 
     Private Sub NotifyCoinOpenWindow_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
@@ -49,6 +51,12 @@ Public Class NotifyCoinOpenWindow
         ' window.
         RemoveHandler _MoneyUnit.DepositAmountChanged, AddressOf _MoneyUnit_DepositAmountChanged
         RemoveHandler _MoneyUnit.OnError, AddressOf _MoneyUnit_OnError
+
+        If _CoinPictureBox IsNot Nothing AndAlso _CoinPictureBox.Image IsNot Nothing Then
+            Dim img As System.Drawing.Image = _CoinPictureBox.Image
+            _CoinPictureBox.Image = Nothing
+            img.Dispose()
+        End If
     End Sub
     Private Sub _MoneyUnit_DepositAmountChanged(sender As Object, e As MoneyUnit.MoneyEventArgs)
         Me.Close()
