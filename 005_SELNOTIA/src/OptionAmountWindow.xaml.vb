@@ -165,16 +165,16 @@ Public Class OptionAmountWindow
                 ' The Num properties do not notify by themselves, so each change must raise
                 ' PropertyChanged with the matching name or the count shown on screen stays the
                 ' same.
-                Me.Num1 += amount
+                Me.Num1 = Math.Max(0, Me.Num1 + amount)
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Num1"))
             Case 2
-                Me.Num2 += amount
+                Me.Num2 = Math.Max(0, Me.Num2 + amount)
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Num2"))
             Case 3
-                Me.Num3 += amount
+                Me.Num3 = Math.Max(0, Me.Num3 + amount)
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Num3"))
             Case 4
-                Me.Num4 += amount
+                Me.Num4 = Math.Max(0, Me.Num4 + amount)
                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Num4"))
             Case Else
                 Exit Sub
