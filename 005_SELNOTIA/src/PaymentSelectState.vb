@@ -21,6 +21,7 @@ Public Class PaymentSelectState
         _CancelCount = TimeSpan.FromSeconds(My.Settings.NonOperationTimeout)
         ' _SelectPayment blocks repeated clicks until the state is entered again.
         _SelectPayment = False
+        _NotHide = False
 
         AddHandler WinCon.ButtonClicked, AddressOf WinCon_ButtonClicked
 
