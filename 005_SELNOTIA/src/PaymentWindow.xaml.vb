@@ -35,7 +35,7 @@ Partial Public Class PaymentWindow
     End Sub
 
     Private Sub UpdateData(Optional isFirst As Boolean = False, Optional PlayGuidance As Boolean = False)
-        ' Any exception is swallowed, so a failed read leaves the previous figures on screen.
+        ' Any exception is logged, and a failed read leaves the previous figures on screen.
         Try
             Dim summary = Dataman.SummaryRoomInfo
             Dim TransactionData = Dataman.TransactionData
@@ -83,6 +83,7 @@ Partial Public Class PaymentWindow
                 _LastAmountSatisfied = satisfied
             End If
         Catch ex As Exception
+            Logger.WriteTrace("ERROR", "PaymentWindow.UpdateData failed: {0}", ex.ToString())
         End Try
     End Sub
 
