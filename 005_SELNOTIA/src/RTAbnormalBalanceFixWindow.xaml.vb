@@ -55,6 +55,7 @@ Partial Public Class RTAbnormalBalanceFixWindow
         RemoveHandler _MoneyUnit.DepositAmountChanged, AddressOf _MoneyUnit_DepositAmountChanged
         RemoveHandler _MoneyUnit.OnError, AddressOf _MoneyUnit_OnError
         RemoveHandler _Timer.Tick, AddressOf Timer_Tick
+        _Timer.Stop()
 
     End Sub
 
@@ -209,6 +210,8 @@ Partial Public Class RTAbnormalBalanceFixWindow
 
     ' 預かりの精算
     Private Sub DispenseExcessNextButton_Click(sender As Object, e As RoutedEventArgs) Handles DispenseExcessNextButton.Click
+
+        DispenseExcessNextButton.IsEnabled = False
 
         DifferenceDispense()
 
