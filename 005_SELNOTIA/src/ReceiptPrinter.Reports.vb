@@ -334,10 +334,15 @@ Partial Public MustInherit Class ReceiptPrinter
         If My.Settings.RequireCheckDigit Then
             Const code39Code As String = "0123456789ABCDEFGHIJKLMNOPQRSTUVWXYZ-. $/+%"
             ' Code 39 mod-43 check. The 58 equals the values of the "TT" prefix, since T sits at
-            ' position 29 of the table. Only the four lowest digits are summed. For example, gid
+            ' position 29 of the table. Every digit of the id is summed. For example, gid
             ' 123 gives 58+0+1+2+3 = 64, and 64 mod 43 = 21, which is "L", so the result is
             ' "0123L".
-            Dim check As Integer = 58 + (gid Mod 10) + ((gid \ 10) Mod 10) + ((gid \ 100) Mod 10) + ((gid \ 1000) Mod 10)
+            Dim check As Integer = 58
+            Dim rest As Integer = gid
+            Do While rest <> 0
+                check += rest Mod 10
+                rest \= 10
+            Loop
             check = check Mod 43
             ' D4 pads short ids, so 7 becomes "0007".
             result = gid.ToString("D4") + code39Code(check)
