@@ -94,7 +94,7 @@ Partial Public MustInherit Class ReceiptPrinter
                     reportLines.Add(String.Format("            {0,3:0}件 {1,10:#,0}円", it.SalesCount, it.SalesTotal))
                 ElseIf it.CardName = "" Then
                     reportLines.Add("")
-                ElseIf it.CardName.IndexOf("ポイント") > 0 OrElse it.CardName.IndexOf("ﾎﾟｲﾝﾄ") > 0 Then
+                ElseIf it.CardName.IndexOf("ポイント") >= 0 OrElse it.CardName.IndexOf("ﾎﾟｲﾝﾄ") >= 0 Then
                     reportLines.Add(it.CardName)
                     ' For point rows, SalesCount is shown as points and SalesTotal as points in
                     ' parentheses.
@@ -234,11 +234,11 @@ Partial Public MustInherit Class ReceiptPrinter
                 Dim msgs As String() = Split(.ErrorMsg, Constants.vbCrLf)
                 For Each msg As String In msgs
                     ' Each message line is cut into chunks of Util.SubStrSJIS(msg, 0, 32), and
-                    ' every chunk is removed from msg until only whitespace is left. A blank or
+                    ' each chunk is removed from the front of msg until only whitespace is left. A blank or
                     ' whitespace-only line prints nothing.
                     While (Util.LenBSJIS(msg.Trim()) > 0)
                         Dim subMsg As String = Util.SubStrSJIS(msg, 0, 32)
-                        msg = msg.Replace(subMsg, "")
+                        msg = msg.Substring(subMsg.Length)
                         ret.Add(subMsg)
                     End While
                 Next
@@ -292,7 +292,7 @@ Partial Public MustInherit Class ReceiptPrinter
                         ' Same chunking as the 58 mm slip, but 38 wide, because each chunk gets
                         ' the five-space indent.
                         Dim subMsg As String = Util.SubStrSJIS(msg, 0, 38)
-                        msg = msg.Replace(subMsg, "")
+                        msg = msg.Substring(subMsg.Length)
                         ret.Add(spaces & subMsg)
                     End While
                 Next
