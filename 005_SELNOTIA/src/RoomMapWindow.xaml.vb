@@ -216,6 +216,11 @@ Public Class RoomMapWindow
                             Button.IsEnabled = False
                         End If
                     End If
+
+                    If _SelectedRoomNo = MD.Number AndAlso Not Button.IsEnabled Then
+                        _SelectedRoomNo = 0
+                        MD.IsActive = False
+                    End If
                 Else
                     Button.Background = BRUSHES_GRAYED
                     Button.IsEnabled = False
@@ -266,6 +271,7 @@ Public Class RoomMapWindow
         If _TypeViewMode Then
             _SelectedRoomType = 0
             SetTypeViewMode(False)
+            Update()
         Else
             _WinCon.NotifyClick(Me, "Cancel")
         End If
@@ -282,7 +288,7 @@ Public Class RoomMapWindow
             DM.CheckinInfo.RoomNumber = _SelectedRoomNo.ToString
             ' If the guest declines the booking warning, the room number is cleared so no room is
             ' passed on.
-            If Not RL.Booking OrElse BookingWarning.ShowBookingWaring() Then
+            If RL IsNot Nothing AndAlso (Not RL.Booking OrElse BookingWarning.ShowBookingWaring()) Then
                 DM.RoomTypeCode = _MapData.FirstOrDefault(Function(md) md.Number = _SelectedRoomNo).RoomType
                 _WinCon.NotifyClick(Me, "Room")
             Else
