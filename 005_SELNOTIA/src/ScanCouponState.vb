@@ -117,6 +117,7 @@ Public Class ScanCouponState
         ' Clears the discount and coupon data so a rejected coupon is not carried forward.
         Dataman.DiscountCode = 0
         Dataman.CouponData = ""
+        Dataman.ProcType = 4
         _CancelCount = TimeSpan.FromSeconds(My.Settings.NonOperationTimeout)
         _DisableTimeout = False
         _Enable = True
