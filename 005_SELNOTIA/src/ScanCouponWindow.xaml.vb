@@ -31,6 +31,7 @@ Public Class ScanCouponWindow
     End Sub
 
     Private Sub ScanCouponWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        Me._Timer.Stop()
         RemoveHandler Me._Timer.Tick, AddressOf Me.Timer_Tick
         RemoveHandler Me._WinCon.WindowAction, AddressOf Me.WinCon_WindowAction
         RemoveHandler Me.Modal.ModalButtonClick, AddressOf Me.Modal_ButtonClick
