@@ -26,6 +26,7 @@ Public Class ScanMemberWindow
     End Sub
 
     Private Sub ScanMemberWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+        _Timer.Stop()
         RemoveHandler _Timer.Tick, AddressOf Timer_Tick
         RemoveHandler _WinCon.WindowAction, AddressOf WinCon_WindowAction
         RemoveHandler Modal.ModalButtonClick, AddressOf Modal_ButtonClick
