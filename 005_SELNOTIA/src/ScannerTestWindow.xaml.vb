@@ -16,6 +16,7 @@ Public Class ScannerTestWindow
 
   Private Sub ScannerTestWindow_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
     _S.Stop()
+    _S = Nothing
   End Sub
 
   Private Sub _S_ScanData(sender As Object, e As BarcodeScanner.ScanDataEventArgs) Handles _S.ScanData
