@@ -163,6 +163,7 @@ Public Class TcpStatusDisplay
                     lastpoll = Date.Now
 
                 ElseIf _Conn Is Nothing OrElse Not _Conn.Connected Then
+                    If _Conn IsNot Nothing Then _Conn.Close()
                     _Conn = New TcpClient
                     _Conn.Connect(_Addr, _Port)
 
@@ -189,9 +190,9 @@ Public Class TcpStatusDisplay
                     End If
                 End If
 
-                If _ClearTimer > 0 Then
-                    _ClearTimer -= 10
-                    If _ClearTimer <= 0 Then
+                Dim ct As Integer = _ClearTimer
+                If ct > 0 AndAlso Interlocked.CompareExchange(_ClearTimer, ct - 10, ct) = ct Then
+                    If ct - 10 <= 0 Then
                         ' A timestamp is certain to differ from the empty _Text, so the next step
                         ' sends "C".
                         _LastText = Date.Now.ToString
