@@ -91,6 +91,7 @@ Public Class TecPrinter
             Logger.WriteTrace("Printer", "Claim(1000)={0}", err)
             If err Then
                 Logger.Write("Printer", "Claim Error ({0},{1})", err, _Prn.ResultCodeExtended)
+                Release()
                 RaisePrintError(Me, New PrintErrorEventArgs With {
                     .ErrorCode = GetErrorCode(err, _Prn.ResultCodeExtended)
                     })
