@@ -32,6 +32,7 @@ Public Class TecScanner
             Logger.WriteTrace("Scanner", "Claim(0)={0}", err)
             If err Then
                 Logger.Write("Scanner", "Claim Error ({0},{1})", err, _Scanner.ResultCodeExtended)
+                _Scanner.Close()
                 Exit Sub
             End If
             _Scanner.DeviceEnabled = True
