@@ -26,6 +26,9 @@ Public Class UsePointState
 
         _LastTick = New TimeSpan
         _CancelCount = TimeSpan.FromSeconds(My.MySettings.Default.NonOperationTimeout)
+        _DisableTimeout = False
+        _Enable = True
+        _NotHide = False
 
     End Sub
 
@@ -50,6 +53,7 @@ Public Class UsePointState
                 ElseIf e.ButtonName = "Enter" Then
                     ' The idle timeout is held until a reply or a communication error arrives.
                     _DisableTimeout = True
+                    _Enable = False
                     Dataman.UpdateCardInfo()
                 End If
             Else
