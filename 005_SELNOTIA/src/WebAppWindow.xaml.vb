@@ -67,7 +67,7 @@ Partial Public Class WebAppWindow
                 WebView2.CoreWebView2.Settings.IsPinchZoomEnabled = False
 
                 'テキスト選択できないよう指定
-                WebView2.CoreWebView2.ExecuteScriptAsync("document.body.style.userSelect = 'none';")
+                WebView2.CoreWebView2.AddScriptToExecuteOnDocumentCreatedAsync("document.addEventListener('DOMContentLoaded', function() { document.body.style.userSelect = 'none'; });")
             Else
                 Logger.WriteTrace("WEBAPP", "CoreWebView2 Initialize Error")
             End If
@@ -168,6 +168,7 @@ Partial Public Class WebAppWindow
 
         Public Sub AdminClose()
             Logger.WriteTrace("WEBAPP", "Call AdminClose")
+            If wincon Is Nothing Then Return
             wincon.NotifyClick(win, "WindowClose")
         End Sub
 
