@@ -161,7 +161,7 @@ Public Class WindowController
 
                 Dim chk = Application.Current.Windows.OfType(Of PaymentWindow).Any
                 Logger.WriteTrace("DEBUG", "PaymentWindow is Open={0}", chk)
-                If _PayWin IsNot Nothing OrElse chk Then
+                If _PayWin IsNot Nothing AndAlso chk Then
                     Logger.WriteTrace("DEBUG", "PaymentWindow Hide")
                     _PayWin.Close()
                 End If
@@ -397,7 +397,9 @@ Public Class WindowController
         Else
             ' Windows opened by the Show<Name>Window methods are not in _WindowDic, so queuing
             ' their type closes nothing.
-            HideWindowQueue.Enqueue(type)
+            SyncLock HideWindowQueue.SyncRoot
+                HideWindowQueue.Enqueue(type)
+            End SyncLock
         End If
     End Sub
 
@@ -406,17 +408,19 @@ Public Class WindowController
     ''' without a stored window is dropped.
     ''' </summary>
     Private Sub ExecHideQueue()
-        While HideWindowQueue.Count > 0
-            Dim t = HideWindowQueue.Dequeue
-            _BaseWin.Dispatcher.BeginInvoke(
-                Sub()
-                    Dim wt = DirectCast(t, Type)
-                    If _WindowDic.ContainsKey(wt) Then
-                        _WindowDic(wt).Close()
-                        _WindowDic.Remove(wt)
-                    End If
-                End Sub)
-        End While
+        SyncLock HideWindowQueue.SyncRoot
+            While HideWindowQueue.Count > 0
+                Dim t = HideWindowQueue.Dequeue
+                _BaseWin.Dispatcher.BeginInvoke(
+                    Sub()
+                        Dim wt = DirectCast(t, Type)
+                        If _WindowDic.ContainsKey(wt) Then
+                            _WindowDic(wt).Close()
+                            _WindowDic.Remove(wt)
+                        End If
+                    End Sub)
+            End While
+        End SyncLock
     End Sub
 
     Public Sub ShowExchangeWindow()
