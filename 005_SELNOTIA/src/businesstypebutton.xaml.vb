@@ -30,6 +30,7 @@ Public Class BusinessTypeButton
         Catch ex As Exception
             ' Any failure while checking, such as a config or room lookup, leaves the button
             ' disabled with the occupied image.
+            Logger.WriteTrace("ERROR", "BusinessTypeButton {0}: {1}", typenum, ex.ToString())
             _Disabled = True
             ButtonImage.Source = New BitmapImage(New System.Uri("pack://application:,,,/res/obj_ci_business_" + typenum.ToString("D1") + "_occupied.png"))
         End Try
