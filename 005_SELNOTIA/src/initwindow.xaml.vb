@@ -110,10 +110,14 @@ Public Class InitWindow
     End Sub
 
     Private Sub InitWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
-        RemoveHandler _MoneyUnit.InitializeCompleted, AddressOf MoneyUnit_InitializeCompleted
-        RemoveHandler _MoneyUnit.OnError, AddressOf MoneyUnit_OnError
-        RemoveHandler _CAT.Initialized, AddressOf CAT_Initialized
-        RemoveHandler _CAT.ExecutionError, AddressOf CAT_ExecutionError
+        If _MoneyUnit Is Nothing = False Then
+            RemoveHandler _MoneyUnit.InitializeCompleted, AddressOf MoneyUnit_InitializeCompleted
+            RemoveHandler _MoneyUnit.OnError, AddressOf MoneyUnit_OnError
+        End If
+        If _CAT Is Nothing = False Then
+            RemoveHandler _CAT.Initialized, AddressOf CAT_Initialized
+            RemoveHandler _CAT.ExecutionError, AddressOf CAT_ExecutionError
+        End If
         If _Mobile Is Nothing = False Then
             RemoveHandler _Mobile.Initialized, AddressOf Mobile_Initialized
             RemoveHandler _Mobile.ExecutionError, AddressOf Mobile_ExecutionError
