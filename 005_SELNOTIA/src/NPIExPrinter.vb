@@ -293,7 +293,7 @@ Public Class NPIExPrinter
     End Class
 
     Public Overrides Sub CATPrintSalesReport(report As DataManager.CATSalesReportData(), Optional reprint As Boolean = False)
-        PrintText(CATFormatSalesReport(report, False))
+        PrintText(CATFormatSalesReport(report, reprint))
     End Sub
 
     Public Overrides Sub CATPrintReadValue(td As TransactionData)

@@ -288,7 +288,7 @@ Public Class TecPrinter
 #End Region
 
     Public Overrides Sub CATPrintSalesReport(report() As DataManager.CATSalesReportData, Optional reprint As Boolean = False)
-        PrintText(CATFormatSalesReport(report, False))
+        PrintText(CATFormatSalesReport(report, reprint))
     End Sub
 
     Public Overrides Sub CATPrintReadValue(td As TransactionData)
