@@ -110,13 +110,13 @@ Public Class NumberOfGuestWindow
             ' レシート印字時間設定
             checkinInfo.Limit = False
             checkinInfo.LimitTime = Nothing
-            ' D4 pads to four digits as HHmm, so 930 becomes "0930" and is parsed below as
-            ' 09:30:00 on today's date.
+            ' D4 pads to four digits as HHmm, so 930 becomes "0930" and gives 09:30:00 on today's
+            ' date; a start of 2400 or more falls on the next day.
             Dim limittime As String = CheckTimeLimit().ToString("D4")
             checkinInfo.Limit = (limittime <> "9959")
             If (checkinInfo.Limit) Then
                 Dim WK_DATE As Date = DateTime.Now
-                checkinInfo.LimitTime = Date.Parse(WK_DATE.ToShortDateString + " " + limittime.Substring(0, 2) + ":" + limittime.Substring(2, 2) + ":00")
+                checkinInfo.LimitTime = Date.Parse(WK_DATE.ToShortDateString).AddHours(CInt(limittime.Substring(0, 2))).AddMinutes(CInt(limittime.Substring(2, 2)))
             End If
         End If
 
