@@ -14,6 +14,7 @@ Public Class InputCardMemberState
     Private _NotHide As Boolean = False
 
     Public Overrides Sub EnterState(stateobj As Object)
+        _NotHide = False
         '階層情報を取得する
         Dataman.ProcType = 3
         WinCon.ShowWindow(GetType(InputCardMemberWindow))

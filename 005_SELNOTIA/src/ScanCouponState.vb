@@ -16,6 +16,7 @@ Public Class ScanCouponState
 
     Public Overrides Sub EnterState(stateobj As Object)
 
+        _NotHide = False
         WinCon.ShowWindow(GetType(ScanCouponWindow))
         ' Coupon fields are reset on every entry, so a lookup starts with no coupon.
         Dataman.DiscountCode = 0

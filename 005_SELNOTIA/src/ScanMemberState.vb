@@ -17,6 +17,7 @@ Public Class ScanMemberState
 
     Public Overrides Sub EnterState(stateobj As Object)
 
+        _NotHide = False
         WinCon.ShowWindow(GetType(ScanMemberWindow))
         Dataman.MemberCode = ""
         Dataman.ProcType = 2
