@@ -222,7 +222,7 @@ Public Class CompletedState
         If _CanPrintRyoshusho Then
             Dim tran As TransactionData = StateBase.Dataman.TransactionData
             With tran
-                Dim paymentMethod = PaymentMethodUtil.IsCardPayment(.PaymentMethod)
+                Dim isCardPayment = PaymentMethodUtil.IsCardPayment(.PaymentMethod)
                 Dim signRequired = (Not .CreditTran Is Nothing AndAlso .CreditTran.SignRequired)
 
                 ' With PrintGateTicketFirst the gate ticket prints before the credit slip and
@@ -233,7 +233,7 @@ Public Class CompletedState
                 End If
 
                 '自動印刷の場合印刷する・「領収書」ボタンを押して印刷をキャンセルした場合も印刷する
-                If paymentMethod AndAlso Not signRequired Then
+                If isCardPayment AndAlso Not signRequired Then
                     StateBase.Printer.PrintCreditReceipt(.CreditTran)
                 End If
 
@@ -325,22 +325,22 @@ Public Class CompletedState
                 Dim printstamp As Boolean = False
                 If My.Settings.PrintStampDutyMarking Then
                     With Dataman.SummaryRoomInfo
-                        Dim ntaxExceptE = 0
+                        Dim totalBathTax = 0
                         Dim tran As TransactionData = Dataman.TransactionData
                         '電子マネー決済の場合印紙税の計算から除外する
                         For Each oi In .Items
-                            ntaxExceptE += oi.BathTax
+                            totalBathTax += oi.BathTax
                         Next
                         ' Stamp marking is considered only for PaymentMethod.none, and all other
                         ' methods leave printstamp False.
                         Select Case tran.PaymentMethod
                             Case PaymentMethod.none
                                 If .EnabledReducedTax Then
-                                    If .BilledAmount - .NormalOutsideTax - .NormalInsideTax - .ReducedOutsideTax - .ReducedInsideTax - ntaxExceptE >= My.Settings.StampDutyThreshold Then
+                                    If .BilledAmount - .NormalOutsideTax - .NormalInsideTax - .ReducedOutsideTax - .ReducedInsideTax - totalBathTax >= My.Settings.StampDutyThreshold Then
                                         printstamp = True
                                     End If
                                 Else
-                                    If .BilledAmount - .OutsideTax - .InsideTax - ntaxExceptE >= My.Settings.StampDutyThreshold Then
+                                    If .BilledAmount - .OutsideTax - .InsideTax - totalBathTax >= My.Settings.StampDutyThreshold Then
                                         printstamp = True
                                     End If
                                 End If
@@ -420,7 +420,7 @@ Public Class CompletedState
 
         Dim tran As TransactionData = StateBase.Dataman.TransactionData
         With tran
-            Dim paymentMethod = PaymentMethodUtil.IsCardPayment(.PaymentMethod)
+            Dim isCardPayment = PaymentMethodUtil.IsCardPayment(.PaymentMethod)
             Dim signRequired = (Not .CreditTran Is Nothing AndAlso .CreditTran.SignRequired)
 
             If My.Settings.PrintGateTicketFirst Then
@@ -429,7 +429,7 @@ Public Class CompletedState
             End If
 
             '自動印刷の場合印刷する・「領収書」ボタンを押して印刷をキャンセルした場合も印刷する
-            If paymentMethod AndAlso Not signRequired Then
+            If isCardPayment AndAlso Not signRequired Then
                 StateBase.Printer.PrintCreditReceipt(.CreditTran)
             End If
 
@@ -472,11 +472,11 @@ Public Class CompletedState
 
         Dim revenueStamp As Boolean = False
         With Dataman.SummaryRoomInfo
-            Dim ntaxExceptE = 0
+            Dim totalBathTax = 0
             Dim tran As TransactionData = Dataman.TransactionData
             '電子マネー決済の場合印紙税の計算から除外する
             For Each oi In .Items
-                ntaxExceptE += oi.BathTax
+                totalBathTax += oi.BathTax
             Next
 
             ' A physical stamp is asked for only when stamp-duty marking is off, and only for
@@ -489,11 +489,11 @@ Public Class CompletedState
                             ' The amount net of taxes and BathTax is compared with the threshold.
                             ' For example, 55000 billed, 5000 inside tax, 0 outside tax and 300
                             ' bath tax gives 49700, which is below a 50000 threshold, so no stamp.
-                            If .BilledAmount - .NormalOutsideTax - .NormalInsideTax - .ReducedOutsideTax - .ReducedInsideTax - ntaxExceptE >= My.Settings.StampDutyThreshold Then
+                            If .BilledAmount - .NormalOutsideTax - .NormalInsideTax - .ReducedOutsideTax - .ReducedInsideTax - totalBathTax >= My.Settings.StampDutyThreshold Then
                                 revenueStamp = True
                             End If
                         Else
-                            If .BilledAmount - .OutsideTax - .InsideTax - ntaxExceptE >= My.Settings.StampDutyThreshold Then
+                            If .BilledAmount - .OutsideTax - .InsideTax - totalBathTax >= My.Settings.StampDutyThreshold Then
                                 revenueStamp = True
                             End If
                         End If

@@ -165,10 +165,10 @@ Public Class GloryMoneyUnit
                 WriteRetLog("DirectIO(Reset)={0}", dioRet)
 
                 If IsN300 Then
-                    SSWWrite_BIIL("24,03")
+                    SSWWrite_BILL("24,03")
                     ' 100.ToString("X") is "64" and 200.ToString("X") is "C8", so the two unit
                     ' types write different values to register 45.
-                    SSWWrite_BIIL("45," & 100.ToString("X"))
+                    SSWWrite_BILL("45," & 100.ToString("X"))
                 End If
                 If IsS1000 Then
                     Dim s1000param As String = "156,0"
@@ -179,7 +179,7 @@ Public Class GloryMoneyUnit
                         s1000param = "156,1"
                     End If
                     SSWWrite_COIN(s1000param)
-                    SSWWrite_BIIL("45," & 200.ToString("X"))
+                    SSWWrite_BILL("45," & 200.ToString("X"))
                 End If
 
                 _CC.DeviceEnabled = True
@@ -367,7 +367,7 @@ Public Class GloryMoneyUnit
 
         ' The collected amounts are the cassette counts before the collect minus the counts after
         ' it. Both reads are logged with forcewrite so the pair always appears in the trace.
-        SSWWrite_BIIL("11,41")
+        SSWWrite_BILL("11,41")
         Logger.LogMoneyUnitActivity(LOGNAME, "残置回収 ")
         Dim cc1 As String = Nothing
         Dim cc2 As String = Nothing
@@ -394,7 +394,7 @@ Public Class GloryMoneyUnit
 
     Public Overrides Sub Collect(cnt1 As Integer, cnt5 As Integer, cnt10 As Integer, cnt50 As Integer, cnt100 As Integer, cnt500 As Integer, cnt1000 As Integer, cnt2000 As Integer, cnt5000 As Integer, cnt10000 As Integer)
 
-        SSWWrite_BIIL("11,1")
+        SSWWrite_BILL("11,1")
         Dim cc1 As String = Nothing
         Dim _null As Boolean
         Dim ret As Integer
@@ -1032,7 +1032,7 @@ Public Class GloryMoneyUnit
     ''' 残置設定書き込みコマンド（流通釣銭機用）
     ''' </summary>
     ''' <returns></returns>
-    Private Function SSWWrite_BIIL(ByVal data As String) As Integer
+    Private Function SSWWrite_BILL(ByVal data As String) As Integer
         ' lparam 1 addresses the bill side and lparam 0 the coin side (SSWWrite_COIN).
         Dim ret As Integer = _CC.DirectIO(CHAN_DI_SSWSET, 1, data)
         Logger.WriteTrace(LOGNAME, "WriteSSW_BILL {0}", data)
@@ -1075,7 +1075,7 @@ Public Class GloryMoneyUnit
         Else
             registerValue = 0
         End If
-        SSWWrite_BIIL("14," & registerValue.ToString("X"))
+        SSWWrite_BILL("14," & registerValue.ToString("X"))
         Dim amountText As String = residualAmount.ToString()
         If amountText.Length >= 2 Then
             registerValue = CInt(amountText.Substring(amountText.Length - 2, 2))
@@ -1102,22 +1102,22 @@ Public Class GloryMoneyUnit
                                     End Select
                                 End Function
 
-        checkResult(SSWWrite_BIIL("15," & registerValue.ToString("X")))
+        checkResult(SSWWrite_BILL("15," & registerValue.ToString("X")))
 
         '釣銭最小寄枚数設定
-        checkResult(SSWWrite_BIIL("51," & My.Settings.MoneyLinkedResidualPriority10000.ToString("X")))
-        checkResult(SSWWrite_BIIL("52," & My.Settings.MoneyLinkedResidualPriority5000.ToString("X")))
-        checkResult(SSWWrite_BIIL("54," & My.Settings.MoneyLinkedResidualPriority1000.ToString("X")))
-        checkResult(SSWWrite_BIIL("57," & My.Settings.MoneyLinkedResidualThreshold10000.ToString("X")))
+        checkResult(SSWWrite_BILL("51," & My.Settings.MoneyLinkedResidualPriority10000.ToString("X")))
+        checkResult(SSWWrite_BILL("52," & My.Settings.MoneyLinkedResidualPriority5000.ToString("X")))
+        checkResult(SSWWrite_BILL("54," & My.Settings.MoneyLinkedResidualPriority1000.ToString("X")))
+        checkResult(SSWWrite_BILL("57," & My.Settings.MoneyLinkedResidualThreshold10000.ToString("X")))
 
-        checkResult(SSWWrite_BIIL("58," & My.Settings.MoneyLinkedResidualThreshold5000.ToString("X")))
+        checkResult(SSWWrite_BILL("58," & My.Settings.MoneyLinkedResidualThreshold5000.ToString("X")))
         If IsS1000 Then
             ' The S1000 takes the 1000-yen, 100-yen and 10-yen thresholds as two registers each.
             ' The N300 takes the whole value in one register.
-            checkResult(SSWWrite_BIIL("60," & SplitThreshold(My.Settings.MoneyLinkedResidualThreshold1000, 0).ToString("X")))
-            checkResult(SSWWrite_BIIL("99," & SplitThreshold(My.Settings.MoneyLinkedResidualThreshold1000, 1).ToString("X")))
+            checkResult(SSWWrite_BILL("60," & SplitThreshold(My.Settings.MoneyLinkedResidualThreshold1000, 0).ToString("X")))
+            checkResult(SSWWrite_BILL("99," & SplitThreshold(My.Settings.MoneyLinkedResidualThreshold1000, 1).ToString("X")))
         Else
-            checkResult(SSWWrite_BIIL("60," & My.Settings.MoneyLinkedResidualThreshold1000.ToString("X")))
+            checkResult(SSWWrite_BILL("60," & My.Settings.MoneyLinkedResidualThreshold1000.ToString("X")))
         End If
 
         checkResult(SSWWrite_COIN("38," & My.Settings.MoneyLinkedResidualPriority500.ToString("X")))

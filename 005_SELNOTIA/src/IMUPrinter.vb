@@ -633,12 +633,12 @@ Public Class IMUPrinter : Inherits ReceiptPrinter
 
         Dim ret As Integer = _Prn.CheckHealth(OPOS_CH_INTERNAL)
         Dim resultcode As Integer = _Prn.ResultCode
-        Dim externd As Integer = _Prn.ResultCodeExtended
-        Logger.WriteTrace(TAG, "CheckHealth={0}(ResultCode={1},ResultCodeExtended={2})", ret, resultcode, externd)
+        Dim resultCodeExtended As Integer = _Prn.ResultCodeExtended
+        Logger.WriteTrace(TAG, "CheckHealth={0}(ResultCode={1},ResultCodeExtended={2})", ret, resultcode, resultCodeExtended)
 
         ' Paper end is set only for an extended result of REC_EMPTY. Any other failure, cover open
         ' included, leaves it False.
-        _PaperEnd = (resultcode = OPOS_E_EXTENDED AndAlso externd = OPOS_EPTR_REC_EMPTY)
+        _PaperEnd = (resultcode = OPOS_E_EXTENDED AndAlso resultCodeExtended = OPOS_EPTR_REC_EMPTY)
     End Sub
 
     Public Sub CheckHealthAndRaiseError()

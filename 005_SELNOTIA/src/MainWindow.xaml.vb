@@ -136,7 +136,7 @@ Public Class MainWindow
             LangButtons.Visibility = Windows.Visibility.Collapsed
         End If
 
-        Claer()
+        Clear()
 
         If My.Settings.EnableExchange Then
             MoneyExchange.Visibility = Windows.Visibility.Visible
@@ -377,7 +377,7 @@ Public Class MainWindow
                 Dim mainte As New MaintenanceWindow()
                 mainte.Show()
 
-                Claer()
+                Clear()
 
             ElseIf CodeArea.Text <> "" Then
 
@@ -396,7 +396,7 @@ Public Class MainWindow
                             ' 入力されたデータから客伝票の状態を判別して各処理に移行する
                             TransactionController.GetInstance().Start(code)
                             'CodeAreaを削除
-                            Claer()
+                            Clear()
 
                         ElseIf CheckQR(code) = True Then
                             If TransactionController.GetInstance().StateIsInitOrNothing Then
@@ -411,7 +411,7 @@ Public Class MainWindow
 
                             End If
                             'CodeAreaを削除
-                            Claer()
+                            Clear()
 
                         Else
                             'QRの誤認識
@@ -624,7 +624,7 @@ Public Class MainWindow
                     mainteWindow.Show()
                 End Sub
 
-            Claer()
+            Clear()
             Exit Sub
 
         End If
@@ -640,7 +640,7 @@ Public Class MainWindow
             TransactionController.GetInstance().Start(code)
 
 
-            Claer()
+            Clear()
 
         End If
     End Sub
@@ -689,7 +689,7 @@ Public Class MainWindow
         TransactionController.GetInstance().Start(key)
 
         ' CodeAreaのクリア.
-        Claer()
+        Clear()
 
     End Sub
 
@@ -724,7 +724,7 @@ Public Class MainWindow
                 ChangeLang("ja-JP")
             End If
 
-            Claer()
+            Clear()
 
         End If
 
@@ -968,7 +968,7 @@ Public Class MainWindow
             ChangeLang("ja-JP")
         End If
 
-        Claer()
+        Clear()
 
     End Sub
 
@@ -999,7 +999,7 @@ Public Class MainWindow
         TransactionController.GetInstance().StartMoneyExchage()
     End Sub
 
-    Private Sub Claer()
+    Private Sub Clear()
         CodeArea.Text = ""
         _ScannerInput = False
         _AltEnterCounter = 1
@@ -1061,7 +1061,7 @@ Public Class MainWindow
             Exit Sub
         End If
 
-        Claer()
+        Clear()
     End Sub
 
     Private Sub ButtonChange(type As Integer, enable As Boolean)
@@ -1132,7 +1132,7 @@ Public Class MainWindow
 
     Private Sub Modal_ModalButtonClick(sender As Object, e As ModalControl.ModalButtonEventArgs) Handles Modal.ModalButtonClick
         If e.ButtonType = "Close" Then
-            Claer()
+            Clear()
         End If
     End Sub
 End Class

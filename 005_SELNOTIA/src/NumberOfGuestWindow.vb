@@ -141,17 +141,17 @@ Public Class NumberOfGuestWindow
 
 
     Private Sub UpDownCommand_CanExecute(sender As Object, e As CanExecuteRoutedEventArgs)
-        Dim ToV As String = CType(e.Parameter, String)
-        If (ToV = "") Then
+        Dim paramstr As String = CType(e.Parameter, String)
+        If (paramstr = "") Then
             e.CanExecute = False
             Return
         End If
 
         ' The last character of the parameter picks the guest type, so it must be 1 to 4. "Up3"
         ' gives 3.
-        Dim NumType As Integer = Integer.Parse(ToV.Substring(ToV.Length - 1, 1))
+        Dim NumType As Integer = Integer.Parse(paramstr.Substring(paramstr.Length - 1, 1))
         Dim prevNum As Integer = {Num1, Num2, Num3, Num4}(NumType - 1)
-        If ToV.StartsWith("Up") Then
+        If paramstr.StartsWith("Up") Then
             ' Each count is kept within 0 to 99. Executed adds Dif without its own bounds check
             ' and relies on this.
             e.CanExecute = (prevNum < 99)
@@ -165,13 +165,13 @@ Public Class NumberOfGuestWindow
         ' 例)"Down2" の場合は、Down を除いた残りの部分"2"から、変更対象は引数2のName2と推定される。
         If e.Parameter = "" Then Return
 
-        Dim ToV As String = CType(e.Parameter, String)
-        Dim NumType As Integer = Integer.Parse(ToV.Substring(ToV.Length - 1, 1))
+        Dim paramstr As String = CType(e.Parameter, String)
+        Dim NumType As Integer = Integer.Parse(paramstr.Substring(paramstr.Length - 1, 1))
         Dim Dif As Integer = 0
         ' 数を変える対象に応じて分岐する
-        If ToV.StartsWith("Up") Then
+        If paramstr.StartsWith("Up") Then
             Dif = 1
-        ElseIf ToV.StartsWith("Down") Then
+        ElseIf paramstr.StartsWith("Down") Then
             Dif = -1
         End If
         ' The restriction is checked before any change, for both up and down. When it fails, the

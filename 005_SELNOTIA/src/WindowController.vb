@@ -19,7 +19,7 @@ Public Class WindowController
     Private WithEvents _PayWin As PaymentWindow
     Private WithEvents _CredWin As CreditcardWindow
     Private WithEvents _ErrWin As ErrorWindow
-    Private WithEvents _Err2Win As RoomErrorWindow
+    Private WithEvents _RoomErrWin As RoomErrorWindow
     Private WithEvents _ErrMobWin As MobileErrorWindow
     Private WithEvents _ComWin As CompletedWindow
     Private WithEvents _ChkWin As CheckWindow
@@ -195,10 +195,10 @@ Public Class WindowController
     Public Sub ShowRoomErrorWindow(code As String)
         _BaseWin.Dispatcher.BeginInvoke(
             Sub()
-                _Err2Win = New RoomErrorWindow(Me, code)
-                ApplyOverrides(_Err2Win)
-                AddHandler _Err2Win.Loaded, _Localization
-                _Err2Win.Show()
+                _RoomErrWin = New RoomErrorWindow(Me, code)
+                ApplyOverrides(_RoomErrWin)
+                AddHandler _RoomErrWin.Loaded, _Localization
+                _RoomErrWin.Show()
                 ExecHideQueue()
             End Sub)
     End Sub
@@ -206,8 +206,8 @@ Public Class WindowController
     Public Sub HideRoomErrorWindow()
         _BaseWin.Dispatcher.BeginInvoke(
             Sub()
-                If _Err2Win IsNot Nothing AndAlso _Err2Win.IsVisible Then
-                    _Err2Win.Close()
+                If _RoomErrWin IsNot Nothing AndAlso _RoomErrWin.IsVisible Then
+                    _RoomErrWin.Close()
                 End If
             End Sub)
     End Sub
@@ -537,15 +537,15 @@ Public Class WindowController
             Logger.WriteTrace("WinCon", "_AltInput=True")
         End If
 
-        Dim alt9 As Boolean = False
-        Dim alt3 As Boolean = False
+        Dim altNine As Boolean = False
+        Dim altEnter As Boolean = False
         'Alt+Enter is DIY.(KeyboardWindow)
         If e.SystemKey = Key.None Then
             If _AltNineCounter = 3 Then
-                alt9 = True
+                altNine = True
                 Logger.WriteTrace("WinCon", "AltMode Input None _AltNineCounter=3->1 9Press")
             ElseIf _AltEnterCounter = 3 Then
-                alt3 = True
+                altEnter = True
                 Logger.WriteTrace("WinCon", "AltMode Input None _AltEnterCounter=3->1 EnterPress")
             End If
             _AltNineCounter = 1
@@ -571,7 +571,7 @@ Public Class WindowController
 
         ' In plain mode the Enter key-down has already compared and cleared the buffer, so this
         ' check mainly serves input collected in Alt mode.
-        If e.Key = Key.Enter OrElse alt3 Then
+        If e.Key = Key.Enter OrElse altEnter Then
             Logger.WriteTrace("WinCon", "_AltInput=False")
             _AltInput = False
             _AltNineCounter = 1
@@ -581,7 +581,7 @@ Public Class WindowController
             If x = "9999" Then
                 NotifyAction("Admin")
             End If
-        ElseIf alt9 Then
+        ElseIf altNine Then
             _InputKey.Append("9")
             Logger.WriteTrace("DEBUG", "WinCon _InputKey={0}", _InputKey)
         End If
