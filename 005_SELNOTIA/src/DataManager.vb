@@ -968,14 +968,14 @@ Public Class DataManager
         Loop
         d.Close()
 
-        Dim dicx As New SQLiteCommand("SELECT type, COUNT(*) AS counts, SUM(amount) as summary FROM deposits WHERE date>=@datefrom AND date<=@dateto GROUP BY type", _SQL)
-        dicx.Parameters.Add(New SQLiteParameter("@datefrom", GetCurrentDate()))
-        dicx.Parameters.Add(New SQLiteParameter("@dateto", Date.Now))
-        Dim dx As SQLiteDataReader = dicx.ExecuteReader
-        While dx.Read
-            Dim type As Integer = ReadDBInt(dx("type"))
-            Dim num As Integer = ReadDBInt(dx("counts"))
-            Dim summary As Integer = ReadDBInt(dx("summary"))
+        Dim depositCmd As New SQLiteCommand("SELECT type, COUNT(*) AS counts, SUM(amount) as summary FROM deposits WHERE date>=@datefrom AND date<=@dateto GROUP BY type", _SQL)
+        depositCmd.Parameters.Add(New SQLiteParameter("@datefrom", GetCurrentDate()))
+        depositCmd.Parameters.Add(New SQLiteParameter("@dateto", Date.Now))
+        Dim depositReader As SQLiteDataReader = depositCmd.ExecuteReader
+        While depositReader.Read
+            Dim type As Integer = ReadDBInt(depositReader("type"))
+            Dim num As Integer = ReadDBInt(depositReader("counts"))
+            Dim summary As Integer = ReadDBInt(depositReader("summary"))
             Select Case type
                 Case DEPOSITLOG_DEPOSIT
                     ret.TotalDeposit += summary
@@ -991,20 +991,20 @@ Public Class DataManager
                     ret.NumOfErrorDeposit += num
             End Select
         End While
-        dx.Close()
-        Dim dic As New SQLiteCommand("SELECT counts FROM closing WHERE date>=@datefrom AND date<=@dateto", _SQL)
-        dic.Parameters.Add(New SQLiteParameter("@datefrom", GetCurrentDate()))
-        dic.Parameters.Add(New SQLiteParameter("@dateto", Date.Now))
-        Dim dx2 As SQLiteDataReader = dic.ExecuteReader
-        While dx2.Read
-            Dim counts As String = ReadDBStr(dx2("counts"))
+        depositReader.Close()
+        Dim closingCmd As New SQLiteCommand("SELECT counts FROM closing WHERE date>=@datefrom AND date<=@dateto", _SQL)
+        closingCmd.Parameters.Add(New SQLiteParameter("@datefrom", GetCurrentDate()))
+        closingCmd.Parameters.Add(New SQLiteParameter("@dateto", Date.Now))
+        Dim closingReader As SQLiteDataReader = closingCmd.ExecuteReader
+        While closingReader.Read
+            Dim counts As String = ReadDBStr(closingReader("counts"))
             If Not String.IsNullOrWhiteSpace(counts) Then
                 Dim data As New MoneyUnit.MoneyCountData(counts)
                 ret.TotalCollect += data.GetValue
                 ret.NumOfCollect += 1
             End If
         End While
-        dx2.Close()
+        closingReader.Close()
 
         ret.CarryOver = DataManager.GetInstance.GetCarryover
         ret.ExpectedCash = ret.TotalDeposit - ret.TotalWithdraw + ret.TotalInput - ret.TotalOutput - ret.TotalCollect + ret.CarryOver
@@ -1268,11 +1268,11 @@ Public Class DataManager
         _DoCheckUpdate.Set()
     End Sub
     Private Sub MasterUpdateSub(ByVal c As PMHostServiceClient)
-        Dim M As String() = {"ROOMCORS", "DISCOUNT", "CHECKIN", "CHECKIN_EX", "CIROOMS", "TANTO"}
-        Dim F As String() = {".\MAS\ROOMCOURSE.LST", ".\MAS\DISCOUNT.LST", ".\MAS\CHECKIN.LST", ".\MAS\CHECKIN_EX.LST", ".\MAS\CHECKINROOMS.LST", ".\MAS\TANTO.LST"}
-        For i As Integer = 0 To M.Length - 1
-            Dim name As String = M(i)
-            Dim fullpath As String = F(i)
+        Dim masterNames As String() = {"ROOMCORS", "DISCOUNT", "CHECKIN", "CHECKIN_EX", "CIROOMS", "TANTO"}
+        Dim masterFiles As String() = {".\MAS\ROOMCOURSE.LST", ".\MAS\DISCOUNT.LST", ".\MAS\CHECKIN.LST", ".\MAS\CHECKIN_EX.LST", ".\MAS\CHECKINROOMS.LST", ".\MAS\TANTO.LST"}
+        For i As Integer = 0 To masterNames.Length - 1
+            Dim name As String = masterNames(i)
+            Dim fullpath As String = masterFiles(i)
             Dim ft As PMHost.FileTransfer = c.GetMaster(name, False)
             If ft.ResultCode = 0 AndAlso
                File.GetLastWriteTime(fullpath) < ft.LastWriteTime Then
@@ -1499,8 +1499,7 @@ Public Class DataManager
 
         Dim d As SQLiteDataReader = cmd.ExecuteReader
         While d.Read
-            Dim Amount As Integer = ReadDBInt(d("amount"))
-            Return Amount
+            Return ReadDBInt(d("amount"))
 
         End While
         Return Nothing
@@ -1630,12 +1629,12 @@ Public Class DataManager
         Dim ct As CreditTransactionData = Nothing
 
         '前回取引伝票取得
-        Dim I As List(Of TransactionData) = GetTransactions(String.Format("WHERE status={0} AND paymenttype={1} ORDER BY id DESC LIMIT 1", "1", CInt(p)))
-        If (I.Count = 1) Then
-            Logger.WriteTrace("SELNOTIA", "GetCreditTransactions TargetID={0}", I(0).ID)
-            Dim L As List(Of CreditTransactionData) = GetCreditTransactions(String.Format("WHERE tranid={0} AND termno='{1}'", I(0).ID, If(tid, "").Replace("'", "''")))
-            If (L.Count = 1) Then
-                ct = L(0)
+        Dim transactions As List(Of TransactionData) = GetTransactions(String.Format("WHERE status={0} AND paymenttype={1} ORDER BY id DESC LIMIT 1", CInt(TransactionResult.Completed), CInt(p)))
+        If (transactions.Count = 1) Then
+            Logger.WriteTrace("SELNOTIA", "GetCreditTransactions TargetID={0}", transactions(0).ID)
+            Dim creditTransactions As List(Of CreditTransactionData) = GetCreditTransactions(String.Format("WHERE tranid={0} AND termno='{1}'", transactions(0).ID, If(tid, "").Replace("'", "''")))
+            If (creditTransactions.Count = 1) Then
+                ct = creditTransactions(0)
             End If
         End If
 

@@ -794,8 +794,8 @@ Public Class J_MupsDevice
         ' On success (0) or OPOS_E_ILLEGAL (106) nothing is raised here. Any other result raises
         ' the cancel at once, so the caller is not left waiting.
         Select Case ret
-            Case 0
-            Case 106
+            Case OPOS_SUCCESS
+            Case OPOS_E_ILLEGAL
             Case Else
                 Logger.WriteTrace(LOGNAME, "AbortSales Res:" & OposErrorMessage(ret, 0))
                 RaiseCancelCompleted(Me, New CancelEventArgs With {.IsCredit = Service = PaymentService.CreditCard})

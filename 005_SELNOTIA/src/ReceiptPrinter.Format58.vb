@@ -356,18 +356,18 @@ Partial Public MustInherit Class ReceiptPrinter
         sa.Add("")
         If sum.EnabledReducedTax Then
             '軽減税率対応
-            Dim NormalTaxRateAmount As String = String.Format("(   {0})", sum.NormalTaxTargetAmount.ToString("#,0").PadLeft(9))
+            Dim NormalTaxTargetAmountString As String = String.Format("(   {0})", sum.NormalTaxTargetAmount.ToString("#,0").PadLeft(9))
             ' The standard-rate base line always prints, even at zero. The reduced-rate base
             ' prints only when its target amount is positive.
-            sa.Add(Line(0, String.Format("{0,2}%対象額", sum.NormalTaxRate), 32, NormalTaxRateAmount))
+            sa.Add(Line(0, String.Format("{0,2}%対象額", sum.NormalTaxRate), 32, NormalTaxTargetAmountString))
             ' Outside and inside tax lines need a positive target amount and then each prints
             ' only if nonzero.
             If sum.NormalTaxTargetAmount > 0 Then
                 Dim NormalTaxRateString As String = String.Format("{0,2}%消費税", sum.NormalTaxRate)
-                Dim NormalTaxTargetAmountString As String = String.Format(" 外 {0} ", sum.NormalOutsideTax.ToString("#,0").PadLeft(9))
+                Dim NormalOutsideTaxAmountString As String = String.Format(" 外 {0} ", sum.NormalOutsideTax.ToString("#,0").PadLeft(9))
                 Dim NormalInsideTaxAmountString As String = String.Format("(内 {0})", sum.NormalInsideTax.ToString("#,0").PadLeft(9))
                 If sum.NormalOutsideTax <> 0 Then
-                    sa.Add(Line(0, NormalTaxRateString, 32, NormalTaxTargetAmountString))
+                    sa.Add(Line(0, NormalTaxRateString, 32, NormalOutsideTaxAmountString))
                 End If
                 If sum.NormalInsideTax <> 0 Then
                     sa.Add(Line(0, NormalTaxRateString, 32, NormalInsideTaxAmountString))
@@ -375,12 +375,12 @@ Partial Public MustInherit Class ReceiptPrinter
             End If
             If sum.ReducedTaxTargetAmount > 0 Then
                 Dim ReducedTaxRateString As String = String.Format("{0,2}%消費税", sum.ReducedTaxRate)
-                Dim ReducedTaxRateAmount As String = String.Format("(   {0})", sum.ReducedTaxTargetAmount.ToString("#,0").PadLeft(9))
-                Dim ReducedTaxTargetAmountString As String = String.Format(" 外 {0} ", sum.ReducedOutsideTax.ToString("#,0").PadLeft(9))
+                Dim ReducedTaxTargetAmountString As String = String.Format("(   {0})", sum.ReducedTaxTargetAmount.ToString("#,0").PadLeft(9))
+                Dim ReducedOutsideTaxAmountString As String = String.Format(" 外 {0} ", sum.ReducedOutsideTax.ToString("#,0").PadLeft(9))
                 Dim ReducedInsideTaxAmountString As String = String.Format("(内 {0})", sum.ReducedInsideTax.ToString("#,0").PadLeft(9))
-                sa.Add(Line(0, String.Format("{0,2}%対象額", sum.ReducedTaxRate), 32, ReducedTaxRateAmount))
+                sa.Add(Line(0, String.Format("{0,2}%対象額", sum.ReducedTaxRate), 32, ReducedTaxTargetAmountString))
                 If sum.ReducedOutsideTax <> 0 Then
-                    sa.Add(Line(0, ReducedTaxRateString, 32, ReducedTaxTargetAmountString))
+                    sa.Add(Line(0, ReducedTaxRateString, 32, ReducedOutsideTaxAmountString))
                 End If
                 If sum.ReducedInsideTax <> 0 Then
                     sa.Add(Line(0, ReducedTaxRateString, 32, ReducedInsideTaxAmountString))

@@ -41,7 +41,7 @@ Public Class BusinessTypeButton
         ' configured rooms counts as occupied. An exception here is caught in New.
         For Each rc As RoomConfig In RoomConfig.GetAll.Where(Function(x) x.BusinessType = b)
             Dim roomstat = _Dataman.RoomList.FirstOrDefault(Function(c) c.Number = CType(rc.Number, Integer))
-            If roomstat.Status = 0 Then
+            If roomstat.Status = RoomStatus.Vacant Then
                 Return False
             End If
         Next
