@@ -241,15 +241,15 @@ Public Class AddGuestsWindow
                 If .LatestRoomInfo.RoomInfoList IsNot Nothing Then
                     'As AddGuestsWindow's already added guests add already shown guests' codes of room group information screen.
                     'Remove self from previous guest information.
-                    Dim _largs As New List(Of PMHost.RoomInfo)
+                    Dim otherRooms As New List(Of PMHost.RoomInfo)
                     ' A group list from the host replaces the local list of bands, minus the
                     ' latest room, which AddWristband appends next.
                     For Each ri As PMHost.RoomInfo In .LatestRoomInfo.RoomInfoList
                         If ri.RoomNumber <> .LatestRoomInfo.RoomNumber Then
-                            _largs.Add(ri)
+                            otherRooms.Add(ri)
                         End If
                     Next
-                    _UsedCodesRoomInfo = _largs
+                    _UsedCodesRoomInfo = otherRooms
                 End If
                 AddWristband(.LatestRoomInfo)
             End If
@@ -312,9 +312,9 @@ Public Class AddGuestsWindow
         If ri.OutsideTax = 0 Then
             _Items = ri.Items
         Else
-            Dim _litems As New List(Of PMHost.OrderItem)(ri.Items)
-            _litems.Add(New PMHost.OrderItem With {.Name = "外税", .Price = ri.OutsideTax})
-            _Items = _litems.ToArray()
+            Dim itemsWithTax As New List(Of PMHost.OrderItem)(ri.Items)
+            itemsWithTax.Add(New PMHost.OrderItem With {.Name = "外税", .Price = ri.OutsideTax})
+            _Items = itemsWithTax.ToArray()
         End If
         ListBox.DataContext = _Items.Where(Function(oi, idx) idx < LISTVIEW_ITEMS_PER_PAGE)
         GuestNumber.Content = room.Trim
@@ -445,9 +445,9 @@ Public Class AddGuestsWindow
         For Each rin As PMHost.RoomInfo In _UsedCodesRoomInfo
             rin.RoomCourseID = 0
         Next
-        Dim o_ri As PMHost.RoomInfo = WristbandListBox.SelectedItem
-        o_ri.RoomCourseID = 1
-        UpdateListView(o_ri.RoomNumber, o_ri)
+        Dim selectedRoomInfo As PMHost.RoomInfo = WristbandListBox.SelectedItem
+        selectedRoomInfo.RoomCourseID = 1
+        UpdateListView(selectedRoomInfo.RoomNumber, selectedRoomInfo)
         _Wait = False
         _ICReader.Start()
     End Sub

@@ -42,15 +42,15 @@ Public Class CashInsertEndState
     End Sub
 
     Private Sub UpdateChange()
-        Dim todopaydata As TransactionData = Dataman.TransactionData
+        Dim tran As TransactionData = Dataman.TransactionData
         Dim cash As Integer = If(Dataman.CashAvailable, MoneyUnit.GetDepositAmount(), 0)
         ' For example, a deposit of 5000 against a bill of 3200 gives change of 1800. Without cash
         ' the deposit counts as 0, so the change is negative and nothing is paid out.
-        Dim change As Integer = cash - todopaydata.BilledAmount
-        todopaydata.PaymentMethod = PaymentMethod.Cash
-        todopaydata.CreditTran = Nothing
-        todopaydata.ChangedCash = change
-        todopaydata.InsertedCash = If(Dataman.CashAvailable, MoneyUnit.GetDepositAmount(), 0)
+        Dim change As Integer = cash - tran.BilledAmount
+        tran.PaymentMethod = PaymentMethod.Cash
+        tran.CreditTran = Nothing
+        tran.ChangedCash = change
+        tran.InsertedCash = If(Dataman.CashAvailable, MoneyUnit.GetDepositAmount(), 0)
         Dataman.SaveTransaction()
     End Sub
 

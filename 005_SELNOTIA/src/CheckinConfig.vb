@@ -85,12 +85,12 @@ Public Class CheckinConfig
             While csv.Read()
                 '<Parameter Name>,<Available="1" | Unavailable="0">,<Restriction>
 
-                Dim en As String = csv.GetAt(0)
-                Dim il As String = csv.GetAt(1)
+                Dim paramName As String = csv.GetAt(0)
+                Dim available As String = csv.GetAt(1)
 
                 ' Each pair of names shares one handler. Unknown names fall through to Continue
                 ' While and are ignored.
-                Select Case en.ToUpper()
+                Select Case paramName.ToUpper()
                     Case "KKUBUN" : GoTo KKUBUN
                     Case "GTYPES" : GoTo KKUBUN
                     Case "NINZUU" : GoTo NINZUU
@@ -121,19 +121,19 @@ KKUBUN:         GuestTypeName1 = csv.GetAt(1).Trim
 
 ' Only an exact "1" in column 1 enables the flag. Anything else, including a missing column,
 ' disables it.
-NINZUU:         InputNumOfGuest = (il = "1")
+NINZUU:         InputNumOfGuest = (available = "1")
                 Continue While
 
-WARIBIKI:       InputCoupon = (il = "1")
+WARIBIKI:       InputCoupon = (available = "1")
                 Continue While
 
-KAIIN:          InputMember = (il = "1")
+KAIIN:          InputMember = (available = "1")
                 Continue While
 
-COURSE:         InputCourse = (il = "1")
+COURSE:         InputCourse = (available = "1")
                 Continue While
 
-GNAME:          InputGuestName = (il = "1")
+GNAME:          InputGuestName = (available = "1")
                 Continue While
 
 ' A failed parse leaves 0, and an age of 0 turns that restriction off.

@@ -177,11 +177,11 @@ Public Class DemoMoneyUnit
   ''' returned.
   ''' </summary>
   Public Overrides Function GetStatus() As String
-    Dim cse As String
+    Dim status As String
     If _Status.Contains("1") Then  ' Full
-      cse = "FULL"
+      status = "FULL"
     ElseIf _Status.Contains("2") Then ' NotFull
-      cse = "NFUL"
+      status = "NFUL"
     Else
       'warn replace
       Dim s() As String = _Status.Split(","c)
@@ -207,9 +207,9 @@ Public Class DemoMoneyUnit
           End If
         Next
       End If
-      cse = ""
+      status = ""
     End If
-    Return cse
+    Return status
 
   End Function
 

@@ -369,21 +369,21 @@ Public Class GloryMoneyUnit
         ' it. Both reads are logged with forcewrite so the pair always appears in the trace.
         SSWWrite_BILL("11,41")
         Logger.LogMoneyUnitActivity(LOGNAME, "残置回収 ")
-        Dim cc1 As String = Nothing
-        Dim cc2 As String = Nothing
-        Dim _null As Boolean
+        Dim countsBefore As String = Nothing
+        Dim countsAfter As String = Nothing
+        Dim discrepancy As Boolean
         Dim ret As Integer
         Dim lparam As Integer
 
         lparam = 4
-        _CC.ReadCashCounts(cc1, _null)
-        LogCashCounts(cc1, True)
+        _CC.ReadCashCounts(countsBefore, discrepancy)
+        LogCashCounts(countsBefore, True)
         ret = _CC.DirectIO(CHAN_DI_COLLECT, lparam, Nothing)
         WriteRetLog("DirectIO(CHAN_DI_COLLECT)={0}", ret)
         If ret = 0 Then
-            _CC.ReadCashCounts(cc2, _null)
-            LogCashCounts(cc2, True)
-            Dim data As MoneyCountData = New MoneyCountData(cc1) - New MoneyCountData(cc2)
+            _CC.ReadCashCounts(countsAfter, discrepancy)
+            LogCashCounts(countsAfter, True)
+            Dim data As MoneyCountData = New MoneyCountData(countsBefore) - New MoneyCountData(countsAfter)
             RaiseCollectCompleted(Me, New MoneyEventArgs(data.C1, data.C5, data.C10, data.C50, data.C100, data.C500, data.C1000, data.C2000, data.C5000, data.C10000))
 
         Else
@@ -396,7 +396,7 @@ Public Class GloryMoneyUnit
 
         SSWWrite_BILL("11,1")
         Dim cc1 As String = Nothing
-        Dim _null As Boolean
+        Dim discrepancy As Boolean
         Dim ret As Integer
         Dim lparam As Integer
         '最後の回収用に硬貨カセットを直接アクセスって場合に利用するために追記
@@ -411,7 +411,7 @@ Public Class GloryMoneyUnit
             Logger.LogMoneyUnitActivity(LOGNAME, "紙幣全回収 ")
         End If
 
-        _CC.ReadCashCounts(cc1, _null)
+        _CC.ReadCashCounts(cc1, discrepancy)
         LogCashCounts(cc1, True)
         ' Every count still at 9999 is replaced by the current cassette count. Counts come as
         ' "denom:count" pairs separated by commas, with a semicolon between coins and bills. For
@@ -496,8 +496,8 @@ Public Class GloryMoneyUnit
 
     Public Overrides Function GetCounts() As String
         Dim counts As String = Nothing
-        Dim _null As Boolean
-        _CC.ReadCashCounts(counts, _null)
+        Dim discrepancy As Boolean
+        _CC.ReadCashCounts(counts, discrepancy)
         LogCashCounts(counts, False)
         ' A missing count string is returned as "".
         If counts Is Nothing Then
@@ -511,8 +511,8 @@ Public Class GloryMoneyUnit
 
     Public Overrides Sub WithdrawInput(cnt1 As Integer, cnt5 As Integer, cnt10 As Integer, cnt50 As Integer, cnt100 As Integer, cnt500 As Integer, cnt1000 As Integer, cnt2000 As Integer, cnt5000 As Integer, cnt10000 As Integer)
         Dim cc As String = Nothing
-        Dim _null As Boolean
-        _CC.ReadCashCounts(cc, _null)
+        Dim discrepancy As Boolean
+        _CC.ReadCashCounts(cc, discrepancy)
         LogCashCounts(cc, True)
         ' As in Collect, 9999 is replaced by the current cassette count. The cash goes out through
         ' exit 1, and success is reported with CollectCompleted.

@@ -164,8 +164,7 @@ Public Class HistoryWindow
         Util.ExeTimer(3000, Sub()
                                 Me.RePrintButton.IsEnabled = If(Me._ReceiptData.Date <> Nothing, Me._ReceiptData.Date >= Date.Today.AddMonths(-1), False)
                             End Sub)
-        Dim rslttoprint As List(Of String) = DataManager.GetReceiptData(Me._ReceiptData.ID)
-        DeviceManager.GetPrinter().PrintReReceipt(rslttoprint)
+        DeviceManager.GetPrinter().PrintReReceipt(DataManager.GetReceiptData(Me._ReceiptData.ID))
     End Sub
 
     Private Sub TranList_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles TranList.SelectionChanged

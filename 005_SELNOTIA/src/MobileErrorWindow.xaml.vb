@@ -119,11 +119,11 @@ Public Class MobileErrorWindow
             .UpdateNow()
         End With
 
-        Dim oclsTran = _Dataman.TransactionData
+        Dim tran = _Dataman.TransactionData
 
-        If oclsTran?.CreditTran?.ErrorMsg <> "" Then
+        If tran?.CreditTran?.ErrorMsg <> "" Then
             'エラーレシート印字
-            _Printer.CATPrintError(oclsTran)
+            _Printer.CATPrintError(tran)
         End If
 
 

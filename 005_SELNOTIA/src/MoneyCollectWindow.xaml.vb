@@ -27,7 +27,7 @@ Public Class MoneyCollectWindow
     Dim _TenkeyValue As Integer = 0
     Dim _TenkeyAction As Action(Of Integer)
     Dim _DailyClosing As Boolean
-    Dim _CollectBeforCount As MoneyUnit.MoneyCountData
+    Dim _CountsBeforeCollect As MoneyUnit.MoneyCountData
     Dim _CollectCount As New MoneyUnit.MoneyCountData
     Dim _CollectError As Boolean
     Dim _ClosingAndResidual As Boolean
@@ -120,7 +120,7 @@ Public Class MoneyCollectWindow
     Private Sub MoneyCollectWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         MoneyUnit = DeviceManager.GetMoneyUnit
         _SalesReport = DataManager.GetInstance.GetSalesReport
-        _CollectBeforCount = New MoneyUnit.MoneyCountData(MoneyUnit.GetCounts)
+        _CountsBeforeCollect = New MoneyUnit.MoneyCountData(MoneyUnit.GetCounts)
         Dim defCount = 9999
         Dim defText = "全回収"
         Dim coinDefCount = defCount
@@ -487,7 +487,7 @@ Public Class MoneyCollectWindow
             .TotalSales = _SalesReport.TotalSales,
             .ExpectedCashAmount = _SalesReport.ExpectedCash,
             .ActualCashAmount = _SalesReport.Cash,
-            .CollectCounts = (_CollectBeforCount - New MoneyUnit.MoneyCountData(MoneyUnit.GetCounts)).GetCountsString(1, False),
+            .CollectCounts = (_CountsBeforeCollect - New MoneyUnit.MoneyCountData(MoneyUnit.GetCounts)).GetCountsString(1, False),
             .ClerkID = clerkID
         }
         ' Order: print the report, close the day on the device, record it in the data, then save

@@ -82,8 +82,8 @@ Partial Public Class MoneyDepositInputWindow
     End Sub
 
     Private Sub UpdateCounts()
-        Dim _cnt As String = _MoneyUnit.GetCounts()
-        Dim _cntlist = New Dictionary(Of Integer, String) From {
+        Dim counts As String = _MoneyUnit.GetCounts()
+        Dim countTexts = New Dictionary(Of Integer, String) From {
             {1, ""},
             {5, ""},
             {10, ""},
@@ -97,42 +97,42 @@ Partial Public Class MoneyDepositInputWindow
         }
         ' If the string is empty, every holding shows blank and every cap stays at its previous
         ' value.
-        If _cnt <> "" Then
+        If counts <> "" Then
             ' The expected format is "value:count" pairs separated by commas or semicolons, e.g.
             ' "1000:12;500:40". A pair without a colon or with a non-numeric part throws here.
-            Dim _cntarr As String() = _cnt.Split(New Char() {","c, ";"c})
-            For Each _cntset As String In _cntarr
-                Dim _key = _cntset.Split(":"c)
-                Dim _value = _key.Select(Function(s, i) Integer.Parse(s)).ToArray()
-                _cntlist(_value(0)) = _value(1) & "枚"
+            Dim countPairs As String() = counts.Split(New Char() {","c, ";"c})
+            For Each pairText As String In countPairs
+                Dim parts = pairText.Split(":"c)
+                Dim nums = parts.Select(Function(s, i) Integer.Parse(s)).ToArray()
+                countTexts(nums(0)) = nums(1) & "枚"
                 ' カセット内の枚数をセット
-                Dim _setcnt = _cntset.Split(":"c)
-                Select Case _setcnt(0)
+                Dim denomCount = pairText.Split(":"c)
+                Select Case denomCount(0)
                     Case "1"
-                        _R1 = Integer.Parse(_setcnt(1))
+                        _R1 = Integer.Parse(denomCount(1))
                     Case "5"
-                        _R5 = Integer.Parse(_setcnt(1))
+                        _R5 = Integer.Parse(denomCount(1))
                     Case "10"
-                        _R10 = Integer.Parse(_setcnt(1))
+                        _R10 = Integer.Parse(denomCount(1))
                     Case "50"
-                        _R50 = Integer.Parse(_setcnt(1))
+                        _R50 = Integer.Parse(denomCount(1))
                     Case "100"
-                        _R100 = Integer.Parse(_setcnt(1))
+                        _R100 = Integer.Parse(denomCount(1))
                     Case "500"
-                        _R500 = Integer.Parse(_setcnt(1))
+                        _R500 = Integer.Parse(denomCount(1))
                     Case "1000"
-                        _R1000 = Integer.Parse(_setcnt(1))
+                        _R1000 = Integer.Parse(denomCount(1))
                     Case "2000"
-                        _R2000 = Integer.Parse(_setcnt(1))
+                        _R2000 = Integer.Parse(denomCount(1))
                     Case "5000"
-                        _R5000 = Integer.Parse(_setcnt(1))
+                        _R5000 = Integer.Parse(denomCount(1))
                     Case "10000"
-                        _R10000 = Integer.Parse(_setcnt(1))
+                        _R10000 = Integer.Parse(denomCount(1))
                 End Select
             Next
         End If
         ' These property names must match the Binding paths in the XAML, X1 through X10000.
-        DataContext = New With {.X1 = _cntlist(1), .X5 = _cntlist(5), .X10 = _cntlist(10), .X50 = _cntlist(50), .X100 = _cntlist(100), .X500 = _cntlist(500), .X1000 = _cntlist(1000), .X2000 = _cntlist(2000), .X5000 = _cntlist(5000), .X10000 = _cntlist(10000)}
+        DataContext = New With {.X1 = countTexts(1), .X5 = countTexts(5), .X10 = countTexts(10), .X50 = countTexts(50), .X100 = countTexts(100), .X500 = countTexts(500), .X1000 = countTexts(1000), .X2000 = countTexts(2000), .X5000 = countTexts(5000), .X10000 = countTexts(10000)}
     End Sub
 
     Private Sub UpdateTotal()

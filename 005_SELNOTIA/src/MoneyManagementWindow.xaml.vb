@@ -13,21 +13,21 @@ Public Class MoneyManagementWindow
         _MoneyUnit = DeviceManager.GetMoneyUnit
 
         ' These three arrays are parallel, so index i must name the same denomination in each.
-        Dim BDV() As String = {"1", "5", "10", "50", "100", "500", "1000", "2000", "5000", "10000"}
-        Dim BDF() As Controls.Label = {P1, P5, P10, P50, P100, P500, P1000, P2000, P5000, P10000}
-        Dim BDC() As Controls.Label = {C1, C5, C10, C50, C100, C500, C1000, C2000, C5000, C10000}
+        Dim denominations() As String = {"1", "5", "10", "50", "100", "500", "1000", "2000", "5000", "10000"}
+        Dim amountLabels() As Controls.Label = {P1, P5, P10, P50, P100, P500, P1000, P2000, P5000, P10000}
+        Dim countLabels() As Controls.Label = {C1, C5, C10, C50, C100, C500, C1000, C2000, C5000, C10000}
 
         ' HandleMoneyCaps is a comma-separated list of denominations. A row is enabled only when
         ' its value string matches an entry exactly.
         Dim handledMoneyStrings() As String = _MoneyUnit.HandleMoneyCaps.Split(",")
 
-        For i = 0 To BDF.Length - 1
-            If Array.IndexOf(handledMoneyStrings, BDV(i)) >= 0 Then
-                BDF(i).IsEnabled = True
-                BDC(i).IsEnabled = True
+        For i = 0 To amountLabels.Length - 1
+            If Array.IndexOf(handledMoneyStrings, denominations(i)) >= 0 Then
+                amountLabels(i).IsEnabled = True
+                countLabels(i).IsEnabled = True
             Else
-                BDF(i).IsEnabled = False
-                BDC(i).IsEnabled = False
+                amountLabels(i).IsEnabled = False
+                countLabels(i).IsEnabled = False
             End If
         Next
 

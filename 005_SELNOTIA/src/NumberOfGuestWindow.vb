@@ -115,8 +115,7 @@ Public Class NumberOfGuestWindow
             Dim limittime As String = CheckTimeLimit().ToString("D4")
             checkinInfo.Limit = (limittime <> "9959")
             If (checkinInfo.Limit) Then
-                Dim WK_DATE As Date = DateTime.Now
-                checkinInfo.LimitTime = Date.Parse(WK_DATE.ToShortDateString).AddHours(CInt(limittime.Substring(0, 2))).AddMinutes(CInt(limittime.Substring(2, 2)))
+                checkinInfo.LimitTime = Date.Parse(DateTime.Now.ToShortDateString).AddHours(CInt(limittime.Substring(0, 2))).AddMinutes(CInt(limittime.Substring(2, 2)))
             End If
         End If
 

@@ -188,31 +188,31 @@ Partial Public MustInherit Class ReceiptPrinter
             buf.Add(Line(0, String.Format("{0,2}%対象額", ri.NormalTaxRate), 42, s))
 
             If ri.NormalTaxTargetAmount > 0 Then
-                Dim n10 As String = String.Format("{0,2}%消費税", ri.NormalTaxRate)
-                Dim n1 As String = String.Format(" 外 {0} ", ri.NormalOutsideTax.ToString("\\#,0").PadLeft(9))
-                Dim n2 As String = String.Format("(内 {0})", ri.NormalInsideTax.ToString("\\#,0").PadLeft(9))
+                Dim normalTaxLabel As String = String.Format("{0,2}%消費税", ri.NormalTaxRate)
+                Dim normalOutsideTaxText As String = String.Format(" 外 {0} ", ri.NormalOutsideTax.ToString("\\#,0").PadLeft(9))
+                Dim normalInsideTaxText As String = String.Format("(内 {0})", ri.NormalInsideTax.ToString("\\#,0").PadLeft(9))
 
                 If ri.NormalOutsideTax <> 0 Then
-                    buf.Add(Line(0, n10, 42, n1))
+                    buf.Add(Line(0, normalTaxLabel, 42, normalOutsideTaxText))
                 End If
                 If ri.NormalInsideTax <> 0 Then
-                    buf.Add(Line(0, n10, 42, n2))
+                    buf.Add(Line(0, normalTaxLabel, 42, normalInsideTaxText))
                 End If
             End If
 
             If ri.ReducedTaxTargetAmount > 0 Then
 
-                Dim n20 As String = String.Format("{0,2}%消費税", ri.ReducedTaxRate)
-                Dim r1 As String = String.Format("(   {0})", ri.ReducedTaxTargetAmount.ToString("\\#,0").PadLeft(9))
-                Dim r2 As String = String.Format(" 外 {0} ", ri.ReducedOutsideTax.ToString("\\#,0").PadLeft(9))
-                Dim r3 As String = String.Format("(内 {0})", ri.ReducedInsideTax.ToString("\\#,0").PadLeft(9))
+                Dim reducedTaxLabel As String = String.Format("{0,2}%消費税", ri.ReducedTaxRate)
+                Dim reducedTargetText As String = String.Format("(   {0})", ri.ReducedTaxTargetAmount.ToString("\\#,0").PadLeft(9))
+                Dim reducedOutsideTaxText As String = String.Format(" 外 {0} ", ri.ReducedOutsideTax.ToString("\\#,0").PadLeft(9))
+                Dim reducedInsideTaxText As String = String.Format("(内 {0})", ri.ReducedInsideTax.ToString("\\#,0").PadLeft(9))
 
-                buf.Add(Line(0, String.Format("{0,2}%対象額", ri.ReducedTaxRate), 42, r1))
+                buf.Add(Line(0, String.Format("{0,2}%対象額", ri.ReducedTaxRate), 42, reducedTargetText))
                 If ri.ReducedOutsideTax <> 0 Then
-                    buf.Add(Line(0, n20, 42, r2))
+                    buf.Add(Line(0, reducedTaxLabel, 42, reducedOutsideTaxText))
                 End If
                 If ri.ReducedInsideTax <> 0 Then
-                    buf.Add(Line(0, n20, 42, r3))
+                    buf.Add(Line(0, reducedTaxLabel, 42, reducedInsideTaxText))
                 End If
 
             End If

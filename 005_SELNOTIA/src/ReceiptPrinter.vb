@@ -137,9 +137,9 @@ Partial Public MustInherit Class ReceiptPrinter
             If Not (receiptData Is Nothing) AndAlso receiptData <> "" Then
                 Dim str As String = receiptData
 
-                Dim incomplete1 As String = ""  '処理未了の場合 on|off
-                Dim incomplete2 As String = ""
-                Dim incomplete3 As String = ""
+                Dim miryoText As String = ""  '処理未了の場合 on|off
+                Dim billedAmountText As String = ""
+                Dim emoneyInfoLines As String = ""
                 ' CreditTran can be Nothing, for example for cash. Later reads of ChargeAmount and
                 ' SequenceNo assume that an online non-cash payment carries one.
                 Dim isProcessingIncomplete As Boolean =
@@ -148,15 +148,15 @@ Partial Public MustInherit Class ReceiptPrinter
                 Dim isEdyPayment As Boolean = (td.PaymentMethod = PaymentMethod.Edy)
 
                 If isProcessingIncomplete Then
-                    incomplete1 = "      {VH2}加盟店控え{}" & vbCrLf
+                    miryoText = "      {VH2}加盟店控え{}" & vbCrLf
                     If isEdyPayment Then
-                        incomplete1 &= vbCrLf & " {VH2}Edyアラームﾚｼｰﾄ{}" & vbCrLf
+                        miryoText &= vbCrLf & " {VH2}Edyアラームﾚｼｰﾄ{}" & vbCrLf
                     ElseIf td.CreditTran.IsProcessingIncomplete Then
-                        incomplete1 &= vbCrLf & "{VH2}処理未了レシート{}" & vbCrLf
+                        miryoText &= vbCrLf & "{VH2}処理未了レシート{}" & vbCrLf
                     ElseIf td.CreditTran.IsSettlementIncomplete Then
-                        incomplete1 &= vbCrLf & "  {VH2}決済未完了ﾚｼｰﾄ{}" & vbCrLf
+                        miryoText &= vbCrLf & "  {VH2}決済未完了ﾚｼｰﾄ{}" & vbCrLf
                     End If
-                    incomplete1 &= vbCrLf
+                    miryoText &= vbCrLf
                 End If
 
                 '支払い情報
@@ -169,40 +169,40 @@ Partial Public MustInherit Class ReceiptPrinter
                 If (td.PaymentMethod <> PaymentMethod.None) Then
 
                     If td.CreditOffline Then
-                        incomplete2 = paymentMethodText.PadLeft(leftPad, " "c) &
+                        billedAmountText = paymentMethodText.PadLeft(leftPad, " "c) &
                             td.BilledAmount.ToString("#,0").PadLeft(14, " "c) & vbCrLf
                     Else
                         ' For Edy with an incomplete transaction, the billed amount is shown
                         ' instead of the card charge amount.
                         If (isProcessingIncomplete AndAlso (td.PaymentMethod = PaymentMethod.Edy)) Then
-                            incomplete2 = paymentMethodText.PadLeft(leftPad, " "c) &
+                            billedAmountText = paymentMethodText.PadLeft(leftPad, " "c) &
                             td.BilledAmount.ToString("#,0").PadLeft(14, " "c) & vbCrLf
                         Else
-                            incomplete2 = paymentMethodText.PadLeft(leftPad, " "c) &
+                            billedAmountText = paymentMethodText.PadLeft(leftPad, " "c) &
                             td.CreditTran.ChargeAmount.ToString("#,0").PadLeft(14, " "c) & vbCrLf
                         End If
 
                         If PaymentMethodUtil.IsMobileCodePayment(td.PaymentMethod) Then
-                            incomplete2 &= String.Format("(No.{0})", td.CreditTran.SequenceNo) & vbCrLf
+                            billedAmountText &= String.Format("(No.{0})", td.CreditTran.SequenceNo) & vbCrLf
                         End If
                     End If
                 End If
 
                 If PaymentMethodUtil.IsContactlessEmoneyPayment(td.PaymentMethod) Then
-                    incomplete3 = EmoneyInfoText(td.CreditTran, td.PaymentMethod)
+                    emoneyInfoLines = EmoneyInfoText(td.CreditTran, td.PaymentMethod)
                 End If
 
                 If str.Contains("{MIRYO}") Then
                     ' The placeholder is replaced together with its trailing CRLF, so an empty
                     ' replacement removes the whole line. A placeholder not followed by CRLF is
                     ' left in the text.
-                    str = str.Replace("{MIRYO}" & vbCrLf, incomplete1)
+                    str = str.Replace("{MIRYO}" & vbCrLf, miryoText)
                 End If
                 If str.Contains("{BILLEDAMOUNT}") Then
-                    str = str.Replace("{BILLEDAMOUNT}" & vbCrLf, incomplete2)
+                    str = str.Replace("{BILLEDAMOUNT}" & vbCrLf, billedAmountText)
                 End If
                 If str.Contains("{EMONEYINFO}") Then
-                    str = str.Replace("{EMONEYINFO}" & vbCrLf, incomplete3)
+                    str = str.Replace("{EMONEYINFO}" & vbCrLf, emoneyInfoLines)
                 End If
 
                 ' Incomplete transactions are headed as the merchant copy instead, so the

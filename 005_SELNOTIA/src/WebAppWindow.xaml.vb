@@ -38,7 +38,7 @@ Partial Public Class WebAppWindow
     ''' </summary>
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
-    Private Sub webAppWindow_Closeing(sender As Object, e As CancelEventArgs) Handles Me.Closing
+    Private Sub WebAppWindow_Closing(sender As Object, e As CancelEventArgs) Handles Me.Closing
         RemoveHandler _WinCon.WindowAction, AddressOf WinCon_WindowAction
         If WebView2.CoreWebView2 IsNot Nothing Then
             RemoveHandler WebView2.CoreWebView2.WindowCloseRequested, AddressOf WebView2_WindowClosingRequested
