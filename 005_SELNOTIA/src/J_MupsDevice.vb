@@ -501,9 +501,7 @@ Public Class J_MupsDevice
                             WAON_Fusoku, WAON_Timeout, nanaco_Fusoku, nanaco_Fusoku2, nanaco_Timeout, Suica_Timeout
                             RaiseCancelCompleted(Me, New CancelEventArgs With {.IsCredit = False, .Indicate = False})
                         Case E_EX_PIN_TIMEOUT, E_EX_TIMEOUT
-                            '2022/05/25 15000連続送信対応：追加 start---------------------------------->>
                             RaiseCancelCompleted(Me, New CancelEventArgs With {.IsCredit = False, .CancelType = CancelType.TimeOut})
-                            '2022/05/25 15000連続送信対応：追加 end<<----------------------------------
 
                         Case E_EX_SERVER_ERROR
                             RaiseCancelCompleted(Me, New CancelEventArgs With {.IsCredit = False, .CancelType = CancelType.ServerError})
@@ -563,9 +561,7 @@ Public Class J_MupsDevice
                             ' ICカードライター　パミュ―統合のため30秒タイムアウト時の内部ダイログ非表示
                             RaiseCancelCompleted(Me, New CancelEventArgs With {.ReadValue = True, .IsCredit = False, .Indicate = False})
                         Case E_EX_TIMEOUT
-                            '2022/05/25 15000連続送信対応：追加 start---------------------------------->>
                             RaiseCancelCompleted(Me, New CancelEventArgs With {.IsCredit = False, .CancelType = CancelType.TimeOut})
-                            '2022/05/25 15000連続送信対応：追加 end<<----------------------------------
 
                         Case E_EX_SERVER_ERROR
                             RaiseCancelCompleted(Me, New CancelEventArgs With {.IsCredit = False, .CancelType = CancelType.ServerError})

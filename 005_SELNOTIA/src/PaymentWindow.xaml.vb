@@ -103,13 +103,11 @@ Partial Public Class PaymentWindow
 
         AddHandler MoneyUnit.DepositAmountChanged, AddressOf MoneyUnit_DepositAmountChanged
         AddHandler MoneyUnit.InsertCash, AddressOf MoneyUnit_InsertCash
-        'ADD START 2019/07/23 料金表示バグ修正
         Timer = New DispatcherTimer()
         ' 5,000,000 ticks of 100 ns each equals a 0.5-second poll interval.
         Timer.Interval = New TimeSpan(5000000)
         AddHandler Timer.Tick, AddressOf Timer_Tick
         Timer.Start()
-        'ADD E N D 2019/07/23 料金表示バグ修正
     End Sub
 
     Private Sub RoomInfoUpdated(sender As Object, e As EventArgs)
@@ -139,10 +137,8 @@ Partial Public Class PaymentWindow
 
         RemoveHandler MoneyUnit.DepositAmountChanged, AddressOf MoneyUnit_DepositAmountChanged
         RemoveHandler MoneyUnit.InsertCash, AddressOf MoneyUnit_InsertCash
-        'ADD START 2019/07/23 料金表示バグ修正
         Timer.Stop()
         RemoveHandler Timer.Tick, AddressOf Timer_Tick
-        'ADD E N D 2019/07/23 料金表示バグ修正
 
         Dataman.DiscountCode = 0
     End Sub

@@ -102,7 +102,6 @@ Partial Public MustInherit Class ReceiptPrinter
                 If ri.PointUse <> 0 OrElse ri.PointGain <> 0 OrElse ri.PointBalance <> 0 Then buf.Add(Line(0, "現在残りポイント", 31, ri.PointBalance.ToString("#,0")))
             End If
 
-            ' ########## Ver1.0.5 ##########
             Dim total_bath_tax As Integer = 0 ' 入湯税対象額
 
             ' 入湯税対象額を集計する
@@ -126,7 +125,6 @@ Partial Public MustInherit Class ReceiptPrinter
                     buf.AddRange(PrintRevenueStampColumn())
                 End If
             End If
-            ' ##############################
 
             If td.PaymentResult.ReceiptAd2Messages.Count + _
                 td.PaymentResult.ReceiptFooterMessages.Count + _

@@ -63,7 +63,7 @@ Partial Public MustInherit Class ReceiptPrinter
         ' This is true only when a card transaction exists and is still processing or unsettled.
         ' Such slips get the merchant-copy heading.
         Dim retryPrint As Boolean = td.CreditTran IsNot Nothing AndAlso (td.CreditTran.IsProcessingIncomplete OrElse td.CreditTran.IsSettlementIncomplete)
-        Dim retryPrintEdy As Boolean = (td.PaymentMethod = PaymentMethod.Edy) '### EDY未了対応
+        Dim retryPrintEdy As Boolean = (td.PaymentMethod = PaymentMethod.Edy)
 
         If retryPrint Then
             res.Add("")

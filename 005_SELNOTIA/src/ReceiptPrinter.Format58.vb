@@ -423,18 +423,15 @@ Partial Public MustInherit Class ReceiptPrinter
                 '障害時支払い金額不一致対応
                 sa.Add(Line(0, PaymentMethodUtil.GetName(td.PaymentMethod), 31, td.BilledAmount.ToString("#,0")))
             Else
-                '2021.9.1 不一致NGで処理未了のストアドにEdyを利用していたので財産分離
-                '2019.11.12
+                '不一致NGで処理未了のストアドにEdyを利用していたので財産分離
                 Dim Edyone As Boolean = (NitttsuKenyomessage AndAlso td.PaymentMethod = PaymentMethod.Edy)
                 If Edyone Then
                     sa.Add(Line(0, PaymentMethodUtil.GetName(td.PaymentMethod), 31, td.BilledAmount.ToString("#,0")))
 
                 Else
-                    '2021.9.1 障害時は決済結果が無いため
-                    '2020年2月6日
+                    '障害時は決済結果が無いため
                     sa.Add(Line(0, PaymentMethodUtil.GetName(td.PaymentMethod), 31, td.CreditTran.ChargeAmount.ToString("#,0")))
                 End If
-                '2019.10.10
                 If PaymentMethodUtil.IsMobileCodePayment(td.PaymentMethod) Then
                     sa.Add(Line(0, "(No." & td.CreditTran.SequenceNo & ")", 31, ""))
                 End If
@@ -489,7 +486,6 @@ Partial Public MustInherit Class ReceiptPrinter
                 End If
             End If
             ' --------------------
-            '2021.9.1
             If td.PaymentResult.ReceiptAd2Messages.Count() +
                     td.PaymentResult.ReceiptFooterMessages.Count() +
                     td.PaymentResult.ReceiptAd3Messages.Count() <> 0 Then
