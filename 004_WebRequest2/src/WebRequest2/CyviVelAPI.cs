@@ -29,7 +29,7 @@ namespace WebRequest2
         private const string URL_PROVCANCELROOM = "/v2/provisional-entries?room_number={0}";
         private const string URL_SENDSALES2 = "/v2/sales";
         private const string URL_CANCELSALES2 = "/v2/sales/cancel";
-        private const string URL_GETDIVISONS = "/v2/divisions";
+        private const string URL_GETDIVISIONS = "/v2/divisions";
         private const string URL_GETROOMTYPES = "/v2/room-types";
         private const string URL_GETROOMS = "/v2/rooms";
         private const string URL_GETPRICELABELS = "/v2/price-labels";
@@ -407,7 +407,7 @@ namespace WebRequest2
 
         public WebResult ReqGetDivisions()
         {
-            ResultData result = HTTPRequest("GETDIVISIONS", URL_GETDIVISONS, GET, false);
+            ResultData result = HTTPRequest("GETDIVISIONS", URL_GETDIVISIONS, GET, false);
             List<string> content = new List<string>();
             if (IsError(result.StatusCode))
             {
@@ -719,7 +719,7 @@ namespace WebRequest2
                         {
                             request.Abort();
                             Logger.Write(log, "WriteAsync Timeout", new object[0]);
-                            return new ResultData(-1, null, MSG_TIMEOUT);
+                            return new ResultData(ErrorCode.WEB_ERROR, null, MSG_TIMEOUT);
                         }
                     }
                 }
@@ -730,7 +730,7 @@ namespace WebRequest2
                     {
                         request.Abort();
                         Logger.Write(log, "ReadAsync Timeout", new object[0]);
-                        return new ResultData(-1, null, MSG_TIMEOUT);
+                        return new ResultData(ErrorCode.WEB_ERROR, null, MSG_TIMEOUT);
                     }
                 }
 
@@ -749,11 +749,11 @@ namespace WebRequest2
                 }
 
                 Logger.Write(log, "Response={0},{1}", new object[] { _StatusCode, _ErrorMessage });
-                if (_StatusCode == -999)
+                if (_StatusCode == ErrorCode.GENERIC_EXC)
                 {
                     return new ResultData(_StatusCode, null, MSG_INTERNALERROR);
                 }
-                if (_StatusCode == -1)
+                if (_StatusCode == ErrorCode.WEB_ERROR)
                 {
                     return new ResultData(_StatusCode, null, _ErrorMessage);
                 }
@@ -769,7 +769,7 @@ namespace WebRequest2
                 if (ex.Status == WebExceptionStatus.ConnectFailure)
                 {
                     Logger.Write(log, "ConnectFailure：{0}", new object[] { ex.ToString() });
-                    return new ResultData(-1, null, MSG_CONNECTFAILURE);
+                    return new ResultData(ErrorCode.WEB_ERROR, null, MSG_CONNECTFAILURE);
                 }
                 if (ex.Status == WebExceptionStatus.ProtocolError)
                 {
@@ -781,16 +781,16 @@ namespace WebRequest2
                     return new ResultData(statusCode, body, null);
                 }
                 Logger.Write(log, ex.ToString(), new object[0]);
-                return new ResultData(-1, null, ex.Message);
+                return new ResultData(ErrorCode.WEB_ERROR, null, ex.Message);
             }
             catch (TimeoutException)
             {
-                return new ResultData(-1, null, MSG_CONNECTFAILURE);
+                return new ResultData(ErrorCode.WEB_ERROR, null, MSG_CONNECTFAILURE);
             }
             catch (Exception ex)
             {
                 Logger.Write(log, ex.ToString(), new object[0]);
-                return new ResultData(-999, null, MSG_INTERNALERROR);
+                return new ResultData(ErrorCode.GENERIC_EXC, null, MSG_INTERNALERROR);
             }
         }
 
@@ -810,14 +810,14 @@ namespace WebRequest2
                 {
                     request.Abort();
                     Logger.Write("WriteAsync", "ReadAsync Timeout", new object[0]);
-                    _StatusCode = -1;
+                    _StatusCode = ErrorCode.WEB_ERROR;
                     _ErrorMessage = MSG_TIMEOUT;
                     _Complete = true;
                 }
             }
             catch (WebException ex)
             {
-                _StatusCode = -1;
+                _StatusCode = ErrorCode.WEB_ERROR;
                 switch (ex.Status)
                 {
                     case WebExceptionStatus.ConnectFailure:
@@ -840,7 +840,7 @@ namespace WebRequest2
             catch (Exception ex)
             {
                 Logger.Write("WriteAsync", ex.ToString(), new object[0]);
-                _StatusCode = -999;
+                _StatusCode = ErrorCode.GENERIC_EXC;
                 _Complete = true;
             }
             Logger.Write("WriteAsync", "End", new object[0]);
@@ -861,7 +861,7 @@ namespace WebRequest2
             }
             catch (WebException ex)
             {
-                _StatusCode = -1;
+                _StatusCode = ErrorCode.WEB_ERROR;
                 switch (ex.Status)
                 {
                     case WebExceptionStatus.ConnectFailure:
@@ -884,14 +884,14 @@ namespace WebRequest2
             catch (Exception ex)
             {
                 Logger.Write("ReadAsync", ex.ToString(), new object[0]);
-                _StatusCode = -999;
+                _StatusCode = ErrorCode.GENERIC_EXC;
                 _Complete = true;
             }
         }
 
         private bool IsError(int code)
         {
-            return code == -1 || code == -999;
+            return code == ErrorCode.WEB_ERROR || code == ErrorCode.GENERIC_EXC;
         }
 
         private List<string> SetContent(ResultData rd, bool error)
@@ -923,12 +923,11 @@ namespace WebRequest2
             lookup.Done = new ManualResetEvent(false);
             Thread thread = new Thread(new ParameterizedThreadStart(lookup.Run));
             thread.Start(host);
-            int timeout = REQ_TIMEOUT;
             DateTime start = DateTime.Now;
             while (!lookup.Done.WaitOne(10, true))
             {
                 Application.DoEvents();
-                if (DateTime.Now.Subtract(start).TotalMilliseconds >= timeout)
+                if (DateTime.Now.Subtract(start).TotalMilliseconds >= REQ_TIMEOUT)
                 {
                     thread.Abort();
                     Logger.Write("DNS", "GetHostAddresses({0}) Timeout", new object[] { host });

@@ -385,32 +385,32 @@ namespace WebRequest2
         public List<string> GetMemberInformation(String json)
         {
             List<string> ret = new List<string>();
-            ResGetMember GetMemberInfo = JsonConvert.DeserializeObject<ResGetMember>(json);
-            ret.Add(GetMemberInfo.member_info.pos_member_id);
-            ret.Add(GetMemberInfo.member_info.member_type);
-            ret.Add(GetMemberInfo.member_info.name);
-            ret.Add(GetMemberInfo.member_info.name_kana);
+            ResGetMember response = JsonConvert.DeserializeObject<ResGetMember>(json);
+            ret.Add(response.member_info.pos_member_id);
+            ret.Add(response.member_info.member_type);
+            ret.Add(response.member_info.name);
+            ret.Add(response.member_info.name_kana);
 
             // 1 / 1 / 0001 12:00:00 AM 型の日付は、"0000-00-00" とする
-            string birthdate = GetMemberInfo.member_info.birth_date.ToString("yyyy-MM-dd");
+            string birthdate = response.member_info.birth_date.ToString("yyyy-MM-dd");
             if (birthdate == "0001-01-01")
             {
                 birthdate = "0000-00-00";
             }
             ret.Add(birthdate);
 
-            ret.Add(GetMemberInfo.member_info.sex);
-            ret.Add(GetMemberInfo.member_info.phone_number);
-            ret.Add(GetMemberInfo.member_info.email);
+            ret.Add(response.member_info.sex);
+            ret.Add(response.member_info.phone_number);
+            ret.Add(response.member_info.email);
 
             // A missing note or ban reason still produces three empty fields, so the positions of
             // the later fields stay fixed. The result always has 15 entries.
-            if (GetMemberInfo.member_note != null)
+            if (response.member_note != null)
             {
-                ret.Add(GetMemberInfo.member_note.description);
+                ret.Add(response.member_note.description);
                 // Member dates here use "/" separators, while the other methods use "-".
-                ret.Add(GetMemberInfo.member_note.updated_at.ToString("yyyy/MM/dd"));
-                ret.Add(GetMemberInfo.member_note.updated_at.ToString("HH:mm:ss"));
+                ret.Add(response.member_note.updated_at.ToString("yyyy/MM/dd"));
+                ret.Add(response.member_note.updated_at.ToString("HH:mm:ss"));
             }
             else
             {
@@ -419,13 +419,13 @@ namespace WebRequest2
                 ret.Add("");
             }
 
-            if (GetMemberInfo.member_ban_reason != null)
+            if (response.member_ban_reason != null)
             {
-                ret.Add(GetMemberInfo.member_ban_reason.description);
+                ret.Add(response.member_ban_reason.description);
                 // Only updated_at is sent for the ban reason. created_at is deserialized but never
                 // output.
-                ret.Add(GetMemberInfo.member_ban_reason.updated_at.ToString("yyyy/MM/dd"));
-                ret.Add(GetMemberInfo.member_ban_reason.updated_at.ToString("HH:mm:ss"));
+                ret.Add(response.member_ban_reason.updated_at.ToString("yyyy/MM/dd"));
+                ret.Add(response.member_ban_reason.updated_at.ToString("HH:mm:ss"));
             }
             else
             {
@@ -434,7 +434,7 @@ namespace WebRequest2
                 ret.Add("");
             }
 
-            ret.Add(GetMemberInfo.usable_points.ToString());
+            ret.Add(response.usable_points.ToString());
             return (ret);
         }
 
@@ -442,30 +442,30 @@ namespace WebRequest2
         public List<string> GetMemberList(String json)
         {
             List<string> ret = new List<string>();
-            ResFindMember FindMember = JsonConvert.DeserializeObject<ResFindMember>(json);
+            ResFindMember response = JsonConvert.DeserializeObject<ResFindMember>(json);
 
             // Every list getter except GetOperatingDays returns a single "" line for an empty
             // list, so the terminal always receives at least one line. A missing array (null)
             // throws instead.
-            if (FindMember.results.Count > 0)
+            if (response.results.Count > 0)
             {
-                foreach (FindMemberResults results in FindMember.results)
+                foreach (FindMemberResults member in response.results)
                 {
                     List<string> list = new List<string>();
 
-                    list.Add(results.pos_member_id);
-                    list.Add(results.member_type);
-                    list.Add(results.name);
-                    list.Add(results.name_kana);
-                    string birth_date = results.birth_date.ToString("yyyy-MM-dd");
+                    list.Add(member.pos_member_id);
+                    list.Add(member.member_type);
+                    list.Add(member.name);
+                    list.Add(member.name_kana);
+                    string birth_date = member.birth_date.ToString("yyyy-MM-dd");
                     if (birth_date == "0001-01-01")
                     {
                         birth_date = "0000-00-00";
                     }
                     list.Add(birth_date);
-                    list.Add(results.sex);
-                    list.Add(results.phone_number);
-                    list.Add(results.email);
+                    list.Add(member.sex);
+                    list.Add(member.phone_number);
+                    list.Add(member.email);
                     ret.Add(Util.CreateLine(list));
                 }
             }
@@ -486,11 +486,11 @@ namespace WebRequest2
         public List<string> GetDivisions(String json)
         {
             List<string> ret = new List<string>();
-            ResGetDivisions GetDivisions = JsonConvert.DeserializeObject<ResGetDivisions>(json);
+            ResGetDivisions response = JsonConvert.DeserializeObject<ResGetDivisions>(json);
 
-            if (GetDivisions.divisions.Count > 0)
+            if (response.divisions.Count > 0)
             {
-                foreach (Division division in GetDivisions.divisions)
+                foreach (Division division in response.divisions)
                 {
                     List<string> list = new List<string>();
                     list.Add(division.division_code);
@@ -516,11 +516,11 @@ namespace WebRequest2
         public List<string> GetRoomTypes(String json)
         {
             List<string> ret = new List<string>();
-            ResGetRoomTypes GetRoomTypes = JsonConvert.DeserializeObject<ResGetRoomTypes>(json);
+            ResGetRoomTypes response = JsonConvert.DeserializeObject<ResGetRoomTypes>(json);
 
-            if (GetRoomTypes.room_types.Count > 0)
+            if (response.room_types.Count > 0)
             {
-                foreach (RoomType room_type in GetRoomTypes.room_types)
+                foreach (RoomType room_type in response.room_types)
                 {
                     List<string> list = new List<string>();
                     // room_type_code is output first and division_code fifth, regardless of their
@@ -551,11 +551,11 @@ namespace WebRequest2
         public List<String> GetRooms(String json)
         {
             List<string> ret = new List<string>();
-            ResGetRooms GetRooms = JsonConvert.DeserializeObject<ResGetRooms>(json);
+            ResGetRooms response = JsonConvert.DeserializeObject<ResGetRooms>(json);
 
-            if (GetRooms.rooms.Count > 0)
+            if (response.rooms.Count > 0)
             {
-                foreach (Room room in GetRooms.rooms)
+                foreach (Room room in response.rooms)
                 {
                     List<string> list = new List<string>();
                     list.Add(room.room_code);
@@ -591,11 +591,11 @@ namespace WebRequest2
         public List<string> GetPriceLabels(string json)
         {
             List<string> ret = new List<string>();
-            ResGetPriceLabels PriceLabels = JsonConvert.DeserializeObject<ResGetPriceLabels>(json);
+            ResGetPriceLabels response = JsonConvert.DeserializeObject<ResGetPriceLabels>(json);
 
-            if (PriceLabels.price_labels.Count > 0)
+            if (response.price_labels.Count > 0)
             {
-                foreach (PriceLabel priceLabel in PriceLabels.price_labels)
+                foreach (PriceLabel priceLabel in response.price_labels)
                 {
                     List<string> list = new List<string>();
                     list.Add(priceLabel.price_label_code);
@@ -617,21 +617,21 @@ namespace WebRequest2
         public List<string> GetShopSettings(string json)
         {
             List<string> ret = new List<string>();
-            ResGetShopSettings GetShopSettings = JsonConvert.DeserializeObject<ResGetShopSettings>(json);
+            ResGetShopSettings response = JsonConvert.DeserializeObject<ResGetShopSettings>(json);
 
             // The seven weekday lines always come first, Sunday through Saturday, and are not
             // joined into one line. A missing price_label_weekdays object throws here.
-            ret.Add(GetShopSettings.price_label_weekdays.sunday);
-            ret.Add(GetShopSettings.price_label_weekdays.monday);
-            ret.Add(GetShopSettings.price_label_weekdays.tuesday);
-            ret.Add(GetShopSettings.price_label_weekdays.wednesday);
-            ret.Add(GetShopSettings.price_label_weekdays.thursday);
-            ret.Add(GetShopSettings.price_label_weekdays.friday);
-            ret.Add(GetShopSettings.price_label_weekdays.saturday);
+            ret.Add(response.price_label_weekdays.sunday);
+            ret.Add(response.price_label_weekdays.monday);
+            ret.Add(response.price_label_weekdays.tuesday);
+            ret.Add(response.price_label_weekdays.wednesday);
+            ret.Add(response.price_label_weekdays.thursday);
+            ret.Add(response.price_label_weekdays.friday);
+            ret.Add(response.price_label_weekdays.saturday);
 
-            if (GetShopSettings.courses.Count > 0)
+            if (response.courses.Count > 0)
             {
-                foreach (Course course in GetShopSettings.courses)
+                foreach (Course course in response.courses)
                 {
                     List<string> list = new List<string>();
                     list.Add(course.id);
@@ -645,10 +645,10 @@ namespace WebRequest2
                 }
                 // The course block is padded to exactly 10 lines. With 3 courses, i runs from 3 to
                 // 9, giving 7 filler lines.
-                if (GetShopSettings.courses.Count < 10)
+                if (response.courses.Count < 10)
                 {
                     // 店舗設定取得で返却されるコース設定が10個未満の場合は、不足分を空行で返す
-                    for (int i = GetShopSettings.courses.Count; i <= 9; i++)
+                    for (int i = response.courses.Count; i <= 9; i++)
                     {
                         // The filler has the same 7 fields as a course row, with the flags and
                         // numbers set to 0. It must stay in step with the fields added above.
@@ -677,11 +677,11 @@ namespace WebRequest2
         public List<string> GetOperatingDays(string json)
         {
             List<string> ret = new List<string>();
-            ResGetOperatingDays GetOperatingDays = JsonConvert.DeserializeObject<ResGetOperatingDays>(json);
+            ResGetOperatingDays response = JsonConvert.DeserializeObject<ResGetOperatingDays>(json);
 
             // Unlike the other list getters, no "" line is added when the list is empty, so an
             // empty reply returns an empty list.
-            foreach (PriceLabelOperatingDays operatingday in GetOperatingDays.price_label_operating_days)
+            foreach (PriceLabelOperatingDays operatingday in response.price_label_operating_days)
             {
                 List<string> list = new List<string>();
                 // The date comes before the code here, the reverse of the JSON field order.
@@ -697,50 +697,50 @@ namespace WebRequest2
         public List<string> GetRoomPrices(string json)
         {
             List<string> ret = new List<string>();
-            ResGetRoomPrices GetRoomPrices = JsonConvert.DeserializeObject<ResGetRoomPrices>(json);
+            ResGetRoomPrices response = JsonConvert.DeserializeObject<ResGetRoomPrices>(json);
 
             //取得データがあればPDAに渡す形に整形する
-            if (GetRoomPrices.room_prices.Count > 0)
+            if (response.room_prices.Count > 0)
             {
                 // Each RoomPrice can yield zero, one or two rows, one per non-null price type. The
                 // row count can therefore differ from room_prices.Count.
-                GetRoomPrices._RoomPrices = new List<RoomPriceData>();  //受取完了表示用の部屋価格数のカウントに使用
+                response._RoomPrices = new List<RoomPriceData>();  //受取完了表示用の部屋価格数のカウントに使用
                 //jsonデータを整形（price_type_1,price_type_2でデータを分けているため）
-                foreach (RoomPrice rp in GetRoomPrices.room_prices)
+                foreach (RoomPrice rp in response.room_prices)
                 {
                     if (rp.price_type_1 != null)
-                        GetRoomPrices._RoomPrices.Add(rp.CreateRoomPriceData(1));
+                        response._RoomPrices.Add(rp.CreateRoomPriceData(1));
                     if (rp.price_type_2 != null)
-                        GetRoomPrices._RoomPrices.Add(rp.CreateRoomPriceData(2));
+                        response._RoomPrices.Add(rp.CreateRoomPriceData(2));
                 }
 
 
                 //データを料金コード 料金ラベルコード 部屋ﾀｲﾌﾟｺｰﾄﾞ ｺｰｽNo.の順にソート
-                GetRoomPrices.RoomPricesSort();
+                response.RoomPricesSort();
 
-                foreach (RoomPriceData RoomPrice in GetRoomPrices._RoomPrices)
+                foreach (RoomPriceData row in response._RoomPrices)
                 {
                     List<string> list = new List<string>();
-                    list.Add(RoomPrice.price_type);
-                    list.Add(RoomPrice.price_table_number);     //価格表No.
-                    list.Add(RoomPrice.price_label_code);
-                    list.Add(RoomPrice.room_type_code);
-                    list.Add(RoomPrice.course_priority);
-                    list.Add(RoomPrice.start_at);
-                    list.Add(RoomPrice.end_at);
-                    list.Add(RoomPrice.max_people);
-                    list.Add(RoomPrice.is_free_time);   //フリータイム区分
-                    list.Add(RoomPrice.applicable_end_at);          //適用終了時刻
-                    list.Add(RoomPrice.time_unit);
+                    list.Add(row.price_type);
+                    list.Add(row.price_table_number);     //価格表No.
+                    list.Add(row.price_label_code);
+                    list.Add(row.room_type_code);
+                    list.Add(row.course_priority);
+                    list.Add(row.start_at);
+                    list.Add(row.end_at);
+                    list.Add(row.max_people);
+                    list.Add(row.is_free_time);   //フリータイム区分
+                    list.Add(row.applicable_end_at);          //適用終了時刻
+                    list.Add(row.time_unit);
                     // A null price is sent as the literal text "null", not as an empty field, so
                     // the terminal can tell it apart from an empty value. Other null fields pass
                     // through to CreateLine unchanged.
-                    list.Add(RoomPrice.price == null? "null": RoomPrice.price);
-                    list.Add(RoomPrice.extended_price == null? "null": RoomPrice.extended_price);
-                    list.Add(RoomPrice.method);
-                    list.Add(RoomPrice.is_carry_over_disabled);     //前日繰り越し禁止
-                    list.Add(RoomPrice.is_no_extension);            //延長不可
-                    list.Add(RoomPrice.is_one_drink_required);      //ワンドリンク必須
+                    list.Add(row.price == null? "null": row.price);
+                    list.Add(row.extended_price == null? "null": row.extended_price);
+                    list.Add(row.method);
+                    list.Add(row.is_carry_over_disabled);     //前日繰り越し禁止
+                    list.Add(row.is_no_extension);            //延長不可
+                    list.Add(row.is_one_drink_required);      //ワンドリンク必須
                     ret.Add(Util.CreateLine(list));
                 }
             }
@@ -756,57 +756,57 @@ namespace WebRequest2
         public List<string> GetReservations(string json)
         {
             List<string> ret = new List<string>();
-            ResQueryReservations QueryReservations = JsonConvert.DeserializeObject<ResQueryReservations>(json);
+            ResQueryReservations response = JsonConvert.DeserializeObject<ResQueryReservations>(json);
 
             // 差分予約情報の最終更新日時 ex.2023/07/20 ⇒ 2023-07-20 への処理
-            ret.Add(QueryReservations.last_updated_at.ToString("yyyy-MM-dd"));
-            ret.Add(QueryReservations.last_updated_at.ToString("HH:mm:ss"));
+            ret.Add(response.last_updated_at.ToString("yyyy-MM-dd"));
+            ret.Add(response.last_updated_at.ToString("HH:mm:ss"));
 
             // 予約一覧を受け取り要素を分ける
-            if (QueryReservations.updated_reservations.Count > 0)
+            if (response.updated_reservations.Count > 0)
             {
-                foreach (UpdatedReservation updatedReservations in QueryReservations.updated_reservations)
+                foreach (UpdatedReservation updatedReservation in response.updated_reservations)
                 {
-                    foreach (RoomReservation roomReservations in updatedReservations.room_reservations)
+                    foreach (RoomReservation roomReservation in updatedReservation.room_reservations)
                     {
                         List<string> list = new List<string>();
                         // Record kind marker: "1" is an updated reservation and "2" is a deleted
                         // one. The terminal reads the row layout from this first field.
                         list.Add("1");
 
-                        list.Add(roomReservations.reservation_id);
-                        list.Add(updatedReservations.room_number);
-                        list.Add(roomReservations.pos_member_id);
+                        list.Add(roomReservation.reservation_id);
+                        list.Add(updatedReservation.room_number);
+                        list.Add(roomReservation.pos_member_id);
 
                         // Conversions.ToDate parses with the current culture and throws on text it
                         // cannot read, so a bad entry_at stops every line after it.
-                        DateTime entry_at = Conversions.ToDate(roomReservations.entry_at);
+                        DateTime entry_at = Conversions.ToDate(roomReservation.entry_at);
                         list.Add(entry_at.ToString("yyyy-MM-dd"));
                         list.Add(entry_at.ToString("HH:mm:ss"));
 
                         // int.Parse throws on a null, empty or non-numeric usage_time_minutes,
                         // which aborts the whole conversion rather than skipping one reservation.
-                        TimeSpan usage_time_minutes = TimeSpan.FromMinutes(int.Parse(roomReservations.usage_time_minutes));
+                        TimeSpan usage_time_minutes = TimeSpan.FromMinutes(int.Parse(roomReservation.usage_time_minutes));
                         // [分]の部分が-00:-01のような形で来てしまわれるため、それを回避するための処理を追加
-                        string durationString = (usage_time_minutes.Ticks < 0) ? "-" : "";
+                        string sign = (usage_time_minutes.Ticks < 0) ? "-" : "";
                         TimeSpan absDuration = TimeSpan.FromTicks(Math.Abs(usage_time_minutes.Ticks));    // 絶対値を取る
-                        list.Add($"{durationString}{(int)absDuration.TotalHours:D2}:{absDuration.Minutes:D2}");
+                        list.Add($"{sign}{(int)absDuration.TotalHours:D2}:{absDuration.Minutes:D2}");
 
-                        list.Add(roomReservations.num_people);
-                        list.Add(roomReservations.memo);
+                        list.Add(roomReservation.num_people);
+                        list.Add(roomReservation.memo);
 
-                        DateTime reserved_at = Conversions.ToDate(roomReservations.reserved_at);
+                        DateTime reserved_at = Conversions.ToDate(roomReservation.reserved_at);
                         list.Add(reserved_at.ToString("yyyy-MM-dd"));
                         list.Add(reserved_at.ToString("HH:mm:ss"));
 
-                        list.Add(roomReservations.member_name);
+                        list.Add(roomReservation.member_name);
 
-                        if (roomReservations.num_people_member_attribute != null)
+                        if (roomReservation.num_people_member_attribute != null)
                         {
-                            list.Add(roomReservations.num_people_member_attribute.general);
-                            list.Add(roomReservations.num_people_member_attribute.student);
-                            list.Add(roomReservations.num_people_member_attribute.senior);
-                            list.Add(roomReservations.num_people_member_attribute.parent_and_child);
+                            list.Add(roomReservation.num_people_member_attribute.general);
+                            list.Add(roomReservation.num_people_member_attribute.student);
+                            list.Add(roomReservation.num_people_member_attribute.senior);
+                            list.Add(roomReservation.num_people_member_attribute.parent_and_child);
                         }
                         else
                         {
@@ -819,24 +819,24 @@ namespace WebRequest2
                         // reservation_course has no null check, unlike
                         // num_people_member_attribute, so a reservation without a course throws
                         // here.
-                        list.Add(roomReservations.reservation_course.number);
-                        list.Add(roomReservations.reservation_course.name);
-                        list.Add(roomReservations.reservation_machines != null ? roomReservations.reservation_machines : "");
-                        list.Add(roomReservations.reservation_facilities != null ? roomReservations.reservation_facilities : "");
+                        list.Add(roomReservation.reservation_course.number);
+                        list.Add(roomReservation.reservation_course.name);
+                        list.Add(roomReservation.reservation_machines != null ? roomReservation.reservation_machines : "");
+                        list.Add(roomReservation.reservation_facilities != null ? roomReservation.reservation_facilities : "");
 
                         ret.Add(Util.CreateLine(list));
                     }
                 }
             }
             // 削除予約情報を取得
-            if (QueryReservations.deleted_reservations.Count > 0)
+            if (response.deleted_reservations.Count > 0)
             {
-                foreach (string deleted_reservations in QueryReservations.deleted_reservations)
+                foreach (string deletedReservationId in response.deleted_reservations)
                 {
                     // A deleted row is "2" plus the id and 18 empty fields, so it has 20 fields.
                     // That matches the 20 fields of an updated row, which starts with "1". Adding
                     // or removing a field in the updated row means changing this comma count too.
-                    ret.Add("2," + deleted_reservations + ",,,,,,,,,,,,,,,,,,");
+                    ret.Add("2," + deletedReservationId + ",,,,,,,,,,,,,,,,,,");
                 }
             }
 

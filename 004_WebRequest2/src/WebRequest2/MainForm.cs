@@ -200,7 +200,7 @@ namespace WebRequest2
                     // code -999, 0, and a message. The caller always gets a parseable response.
                     webResult = new WebResult(new List<string>()
           {
-            (-999).ToString(),
+            ErrorCode.GENERIC_EXC.ToString(),
             0.ToString(),
             "POS内部エラーが発生しました。"
           });

@@ -147,9 +147,7 @@ namespace WebRequest2
         /// </summary>
         public static string UnescapeStringForJson(string input)
         {
-            string result = input.Replace("\\\"", "\"").Replace("\\'", "'").Replace("\\\\", "\\");
-
-            return result;
+            return input.Replace("\\\"", "\"").Replace("\\'", "'").Replace("\\\\", "\\");
         }
 
         public static Boolean CheckInternetConnection()
@@ -228,9 +226,7 @@ namespace WebRequest2
                 }
             }
 
-            string result = Encoding.Default.GetString(values, start, length);
-
-            return result;
+            return Encoding.Default.GetString(values, start, length);
         }
 
         /// <summary>
