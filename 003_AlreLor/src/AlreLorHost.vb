@@ -6,19 +6,19 @@ Imports System.ServiceModel
 ''' </summary>
 Public Class AlreLorHost
 
-    Private s As New Server
-    Private h As ServiceHost
+    Private _Server As New Server
+    Private _ServiceHost As ServiceHost
 
     Public Sub Start()
-        s.Start()
+        _Server.Start()
         ' エンドポイントはコードで追加しないので App.config から読む
-        h = New ServiceHost(GetType(AlreLorService))
-        h.Open()
+        _ServiceHost = New ServiceHost(GetType(AlreLorService))
+        _ServiceHost.Open()
     End Sub
 
     Public Sub [Stop]()
-        s.Stop()
-        h.Close()
+        _Server.Stop()
+        _ServiceHost.Close()
     End Sub
 
 End Class

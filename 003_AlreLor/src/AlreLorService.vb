@@ -56,9 +56,9 @@ Public Class AlreLorService
     Private Function WaitForAccept(cmd As String, terminalID As Integer) As Boolean
         ' The store system creates the accept file once it has taken the request, and it gets 30 s
         ' to do so.
-        Dim dt As DateTime = DateTime.Now
-        dt = dt.AddSeconds(30)
-        Dim endtime As Long = dt.Ticks
+        Dim deadline As DateTime = DateTime.Now
+        deadline = deadline.AddSeconds(30)
+        Dim endtime As Long = deadline.Ticks
 
         Do Until (DateTime.Now.Ticks > endtime)
             ' For example, cmd "cic" and terminal 7 poll for "cic007.acc" every 100 ms.
@@ -85,9 +85,9 @@ Public Class AlreLorService
     Private Function ReadResult(ByRef status As Integer, ByRef msg As String, terminalID As Integer, ByRef data As Dictionary(Of String, String), Optional ByRef datalist As List(Of Dictionary(Of String, String)) = Nothing, Optional roomNo As String = "") As Boolean
 
         Logger.WriteTrace("DEBUG", "ReadResult")
-        Dim dt As DateTime = DateTime.Now
-        dt = dt.AddSeconds(60)
-        Dim endtime As Long = dt.Ticks
+        Dim deadline As DateTime = DateTime.Now
+        deadline = deadline.AddSeconds(60)
+        Dim endtime As Long = deadline.Ticks
         Dim filename As String = Path.Combine(My.MySettings.Default.WorkPath, String.Format("ret{0:000}.xml", terminalID))
         Dim found As Boolean = False
         ' This waits up to 60 s, checking every 100 ms, for the terminal's result file, e.g.
@@ -101,25 +101,25 @@ Public Class AlreLorService
         Loop
         If found Then
             Dim xmlDoc As New XmlDocument
-            Dim apoleng As Integer = 20
+            Dim retrycount As Integer = 20
             ' The result file may still be held open by its writer, so it is opened with
             ' FileShare.ReadWrite. There are up to 20 attempts 200 ms apart, about 4 s, and the
             ' last failure is rethrown to the caller.
-            For apocount As Integer = 1 To apoleng
+            For retry As Integer = 1 To retrycount
                 Try
                     Dim hFile = New FileStream(filename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                     xmlDoc.Load(hFile)
                     hFile.Close()
                     Logger.WriteTrace("DEBUG", "response XML[{0}]", xmlDoc.OuterXml)
                     Dim sBuf As String = File.ReadAllText(filename)
-                    If apocount > 1 Then
-                        Logger.WriteTrace("DEBUG", "Retried ReadResult({0}/{1}) {2}", apocount, apoleng, filename)
+                    If retry > 1 Then
+                        Logger.WriteTrace("DEBUG", "Retried ReadResult({0}/{1}) {2}", retry, retrycount, filename)
                     End If
                     Exit For
                 Catch ex As Exception
                     ' The processes holding the file are logged only on the first failure. An
                     ' error from that lookup is logged and does not use up a retry.
-                    If apocount = 1 Then
+                    If retry = 1 Then
                         Try
                             For Each proc In RestartManager.EnumerateProcessesUsingFiles(New String() {filename})
                                 If Not proc Is Nothing Then
@@ -132,7 +132,7 @@ Public Class AlreLorService
                             Exit Try
                         End Try
                     End If
-                    If apocount = apoleng Then
+                    If retry = retrycount Then
                         Throw ex
                     End If
                     System.Threading.Thread.Sleep(200)
@@ -152,23 +152,23 @@ Public Class AlreLorService
                     Logger.WriteTrace("DEBUG", "ReadResult({0}, data={1}:{2})", terminalID, status, msg)
                 End If
 
-                Dim datalg As Boolean = False
+                Dim hasRoomElements As Boolean = False
                 ' A single Room0001 to Room9999 element under Data switches to list mode. Without
                 ' one, all 9999 lookups run before falling back to the flat Data children.
-                For romcnt As Integer = 1 To 9999
-                    If xmlDoc.SelectSingleNode("/OrderResult/Data/Room" + romcnt.ToString("D4")) IsNot Nothing Then
-                        datalg = True
+                For roomIndex As Integer = 1 To 9999
+                    If xmlDoc.SelectSingleNode("/OrderResult/Data/Room" + roomIndex.ToString("D4")) IsNot Nothing Then
+                        hasRoomElements = True
                         Exit For
                     End If
                 Next
 
-                If datalg Then
+                If hasRoomElements Then
                     datalist = New List(Of Dictionary(Of String, String))
-                    For romcnt As Integer = 1 To 9999
+                    For roomIndex As Integer = 1 To 9999
 
-                        If xmlDoc.SelectSingleNode("/OrderResult/Data/Room" + romcnt.ToString("D4")) IsNot Nothing Then
+                        If xmlDoc.SelectSingleNode("/OrderResult/Data/Room" + roomIndex.ToString("D4")) IsNot Nothing Then
 
-                            Dim under As XmlNode = xmlDoc.SelectSingleNode("/OrderResult/Data/Room" + romcnt.ToString("D4"))
+                            Dim under As XmlNode = xmlDoc.SelectSingleNode("/OrderResult/Data/Room" + roomIndex.ToString("D4"))
                             ' In list mode data is reassigned for each room. After the loop it
                             ' refers to the last room's dictionary, so the ReceptionQR checks
                             ' below look only at that room.
@@ -177,7 +177,7 @@ Public Class AlreLorService
                                 ' For example, element Room0012 yields RoomNumber "0012". A child
                                 ' element also named RoomNumber, or any repeated child name, makes
                                 ' Add throw ArgumentException out of ReadResult.
-                                data.Add("RoomNumber", romcnt.ToString("D4"))
+                                data.Add("RoomNumber", roomIndex.ToString("D4"))
                                 For Each node As XmlNode In under.ChildNodes
                                     data.Add(node.Name, node.InnerText)
                                 Next
@@ -570,7 +570,7 @@ Public Class AlreLorService
                 Dim datalist As List(Of Dictionary(Of String, String)) = New List(Of Dictionary(Of String, String))
                 If ReadResult(status, msg, info.TerminalID, data_fromHost, datalist, info.RoomNumber) Then
                     If status = 0 Then
-                        Dim intStr As Integer = 0
+                        Dim intValue As Integer = 0
                         Dim buffStr As String = ""
                         result.ErrorCode = 0
                         result.ErrorMessage = ""
@@ -580,17 +580,17 @@ Public Class AlreLorService
                         If datalist.Count = 0 Then
                             Dim RoomInfoItem As New RoomInfoResult
                             RoomInfoItem.RoomNumber = info.RoomNumber
-                            RoomInfoItem.Status = If(data_fromHost.TryGetValue("Status", intStr), intStr, 0)
+                            RoomInfoItem.Status = If(data_fromHost.TryGetValue("Status", intValue), intValue, 0)
                             ' A 12-digit YYYYMMDDHHMI value gains "00" seconds to make the 14
                             ' digits StrToDate needs. A missing key gives the minimum date string.
                             RoomInfoItem.EntryTime = If(data_fromHost.TryGetValue("EntryTime", buffStr), StrToDate(buffStr + "00"), "0001-01-01T00:00:00+09:00")
-                            RoomInfoItem.UsageMinutes = If(data_fromHost.TryGetValue("UsageMinutes", intStr), intStr, 0)
+                            RoomInfoItem.UsageMinutes = If(data_fromHost.TryGetValue("UsageMinutes", intValue), intValue, 0)
                             RoomInfoItem.ExitTime = If(data_fromHost.TryGetValue("ExitTime", buffStr), StrToDate(buffStr + "00"), "0001-01-01T00:00:00+09:00")
-                            RoomInfoItem.Type1Number = If(data_fromHost.TryGetValue("Type1Number", intStr), intStr, 0)
-                            RoomInfoItem.Type2Number = If(data_fromHost.TryGetValue("Type2Number", intStr), intStr, 0)   ' Type3->Type2に修正　2018/04/25
-                            RoomInfoItem.Type3Number = If(data_fromHost.TryGetValue("Type3Number", intStr), intStr, 0)
-                            RoomInfoItem.Type4Number = If(data_fromHost.TryGetValue("Type4Number", intStr), intStr, 0)
-                            RoomInfoItem.Course = If(data_fromHost.TryGetValue("Course", intStr), intStr, 0)
+                            RoomInfoItem.Type1Number = If(data_fromHost.TryGetValue("Type1Number", intValue), intValue, 0)
+                            RoomInfoItem.Type2Number = If(data_fromHost.TryGetValue("Type2Number", intValue), intValue, 0)
+                            RoomInfoItem.Type3Number = If(data_fromHost.TryGetValue("Type3Number", intValue), intValue, 0)
+                            RoomInfoItem.Type4Number = If(data_fromHost.TryGetValue("Type4Number", intValue), intValue, 0)
+                            RoomInfoItem.Course = If(data_fromHost.TryGetValue("Course", intValue), intValue, 0)
                             RoomInfoItem.AycdType = If(data_fromHost.TryGetValue("AycdType", buffStr), buffStr, 0)
                             If (data_fromHost.TryGetValue("AycdEndTime", buffStr)) Then
                                 RoomInfoItem.AycdEndTime = StrToDate(buffStr + "00")
@@ -603,15 +603,15 @@ Public Class AlreLorService
                             For Each dl In datalist
                                 Dim RoomInfoItem As New RoomInfoResult
                                 RoomInfoItem.RoomNumber = If(dl.TryGetValue("RoomNumber", buffStr), buffStr, "0000")
-                                RoomInfoItem.Status = If(dl.TryGetValue("Status", intStr), intStr, 0)
+                                RoomInfoItem.Status = If(dl.TryGetValue("Status", intValue), intValue, 0)
                                 RoomInfoItem.EntryTime = If(dl.TryGetValue("EntryTime", buffStr), StrToDate(buffStr + "00"), "0001-01-01T00:00:00+09:00")
-                                RoomInfoItem.UsageMinutes = If(dl.TryGetValue("UsageMinutes", intStr), intStr, 0)
+                                RoomInfoItem.UsageMinutes = If(dl.TryGetValue("UsageMinutes", intValue), intValue, 0)
                                 RoomInfoItem.ExitTime = If(dl.TryGetValue("ExitTime", buffStr), StrToDate(buffStr + "00"), "0001-01-01T00:00:00+09:00")
-                                RoomInfoItem.Type1Number = If(dl.TryGetValue("Type1Number", intStr), intStr, 0)
-                                RoomInfoItem.Type2Number = If(dl.TryGetValue("Type2Number", intStr), intStr, 0)   ' Type3->Type2に修正　2018/04/25
-                                RoomInfoItem.Type3Number = If(dl.TryGetValue("Type3Number", intStr), intStr, 0)
-                                RoomInfoItem.Type4Number = If(dl.TryGetValue("Type4Number", intStr), intStr, 0)
-                                RoomInfoItem.Course = If(dl.TryGetValue("Course", intStr), intStr, 0)
+                                RoomInfoItem.Type1Number = If(dl.TryGetValue("Type1Number", intValue), intValue, 0)
+                                RoomInfoItem.Type2Number = If(dl.TryGetValue("Type2Number", intValue), intValue, 0)
+                                RoomInfoItem.Type3Number = If(dl.TryGetValue("Type3Number", intValue), intValue, 0)
+                                RoomInfoItem.Type4Number = If(dl.TryGetValue("Type4Number", intValue), intValue, 0)
+                                RoomInfoItem.Course = If(dl.TryGetValue("Course", intValue), intValue, 0)
                                 RoomInfoItem.AycdType = If(dl.TryGetValue("AycdType", buffStr), buffStr, 0)
                                 If (dl.TryGetValue("AycdEndTime", buffStr)) Then
                                     RoomInfoItem.AycdEndTime = StrToDate(buffStr + "00")
@@ -684,14 +684,14 @@ Public Class AlreLorService
                 ' last room's dictionary.
                 If ReadResult(status, msg, info.TerminalID, data_fromHost) Then
                     If status = 0 Then
-                        Dim intStr As Integer = 0
+                        Dim intValue As Integer = 0
                         Dim buffStr As String = ""
                         result.ErrorCode = 0
                         result.ErrorMessage = ""
 
                         result.ItemCode = If(data_fromHost.TryGetValue("ItemCode", buffStr), buffStr, 0)
                         result.ItemName = If(data_fromHost.TryGetValue("ItemName", buffStr), buffStr, 0)
-                        result.Price = If(data_fromHost.TryGetValue("Price", intStr), intStr, 0)
+                        result.Price = If(data_fromHost.TryGetValue("Price", intValue), intValue, 0)
 
                     Else
                         result.ErrorCode = status

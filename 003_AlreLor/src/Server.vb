@@ -28,15 +28,15 @@ Public Class Server
                 listener = New HttpListener
 
                 'リスニングポート取得しTPリッスンURL構築
-                Dim _lp As String = My.Settings.StanbyPort
-                If _lp = "80" Then
-                    _lp = ""
+                Dim portPart As String = My.Settings.StanbyPort
+                If portPart = "80" Then
+                    portPart = ""
                 Else
-                    _lp = ":" & _lp
+                    portPart = ":" & portPart
                 End If
 
                 'リスニましょう
-                listener.Prefixes.Add(String.Format("http://*{0}/", _lp))
+                listener.Prefixes.Add(String.Format("http://*{0}/", portPart))
                 listener.Start()
 
                 '非同リクエスト受け付開開始
@@ -112,9 +112,9 @@ Public Class Server
                 '呼び出しURL取得
                 Logger.WriteTrace("DEBUG", "url:" & req.RawUrl)
                 If req.RawUrl <> "" Then
-                    Dim _point As Integer = req.RawUrl.LastIndexOf("/") + 1
+                    Dim nameStart As Integer = req.RawUrl.LastIndexOf("/") + 1
                     Try
-                        _url = req.RawUrl.Substring(_point, req.RawUrl.Length - _point)
+                        _url = req.RawUrl.Substring(nameStart, req.RawUrl.Length - nameStart)
                     Catch ex As Exception
                         Logger.WriteTrace("ERR", "error:{0}", ex)
                     End Try
@@ -717,18 +717,17 @@ Public Class Server
 
     ''' <summary>体改行Tab除去処理
     ''' </summary>
-    ''' <param name="_log">ログ内容</param>
+    ''' <param name="text">応答テキスト</param>
     ''' <returns>調整後テキスト</returns>
     ''' <remarks></remarks>
-    Private Function adjustText(ByVal _log As String) As String
-        Dim _ret As String = Replace(
+    Private Function adjustText(ByVal text As String) As String
+        Return Replace(
                                 Replace(
                                     Replace(
-                                        Replace(_log, vbTab, String.Empty),
+                                        Replace(text, vbTab, String.Empty),
                                         vbCrLf, String.Empty),
                                     vbCr, String.Empty),
                                 vbLf, String.Empty)
-        Return _ret
     End Function
 
     ''' <summary>JSON文字列値のエスケープ</summary>
