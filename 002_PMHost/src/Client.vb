@@ -27,8 +27,8 @@ Public Class Client
     Private Const MESSAGEID_CANCELOPERATIONREQUEST As Integer = 19
     Private Const MESSAGEID_CANCELOPERATIONRESPONSE As Integer = 29
 
-    Private Shared MID As Integer
-    Private Shared SEQ As Integer
+    Private Shared _MessageCounter As Integer
+    Private Shared _SequenceCounter As Integer
 
     Private Const TIMEOUT As Integer = 5000
     Private Const STATUS_OK As Char = "O"c
@@ -43,11 +43,11 @@ Public Class Client
     Private Shared CurrentMember As New Dictionary(Of Integer, Long)
 
     Shared Function GetMessageID(ByVal id As Integer) As Integer
-        Return id * 100 + Interlocked.Increment(MID) Mod 100
+        Return id * 100 + Interlocked.Increment(_MessageCounter) Mod 100
     End Function
 
     Shared Function GetSequenceNo() As Integer
-        Return Interlocked.Increment(SEQ) Mod 10000
+        Return Interlocked.Increment(_SequenceCounter) Mod 10000
     End Function
 
     Private Shared Function GetCurrentMember(ByVal id As Integer) As Long
@@ -322,7 +322,7 @@ Public Class Client
                     Dim key As String = "Item" & i
                     If data.ContainsKey(key) Then
                         Dim val As String = data(key)
-                        If val.IndexOf(Chr(9)) >= 0 Then
+                        If val.IndexOf(ControlChars.Tab) >= 0 Then
                             lst.Add(val)
                         End If
                     End If
@@ -407,28 +407,28 @@ Public Class Client
             sb.Append(lst.Count.ToString("00"))
 
             For Each it In lst
-                Dim tx() As String = it.Split(Chr(&H9S))
-                If tx(0).Trim = "" Then
+                Dim fields() As String = it.Split(ControlChars.Tab)
+                If fields(0).Trim = "" Then
                     sb.Append("0")
                 Else
                     sb.Append("1")
                 End If
-                sb.Append(Util.PadRightSJIS(tx(0), 24))
+                sb.Append(Util.PadRightSJIS(fields(0), 24))
                 sb.Append(Util.PadRightSJIS(" ", 24))
-                Dim Num As Integer = Integer.Parse(tx(1))
-                Dim Amo As Integer = Integer.Parse(tx(2))
-                If Num >= 0 Then
+                Dim count As Integer = Integer.Parse(fields(1))
+                Dim amount As Integer = Integer.Parse(fields(2))
+                If count >= 0 Then
                     sb.Append("+")
                 Else
                     sb.Append("-")
                 End If
-                sb.Append(Math.Abs(Num).ToString("00"))
-                If Amo >= 0 Then
+                sb.Append(Math.Abs(count).ToString("00"))
+                If amount >= 0 Then
                     sb.Append("+")
                 Else
                     sb.Append("-")
                 End If
-                sb.Append(Math.Abs(Amo).ToString("000000"))
+                sb.Append(Math.Abs(amount).ToString("000000"))
             Next
             p.Data = sb.ToString
         Else
@@ -552,8 +552,8 @@ Public Class Client
     End Sub
 
     Private Function WaitForAccept(ByVal cmd As String) As Boolean
-        Dim time As Date = Date.Now.AddSeconds(10)
-        While Date.Now.Ticks <= time.Ticks
+        Dim deadline As Date = Date.Now.AddSeconds(10)
+        While Date.Now.Ticks <= deadline.Ticks
             If File.Exists(Path.Combine(Config.WorkPath, String.Format("{0}{1:000}.acc", cmd, _ID))) Then
                 Return True
             End If
@@ -563,10 +563,10 @@ Public Class Client
     End Function
 
     Private Function ReadResult(ByRef status As Integer, ByRef msg As String, ByRef data As Dictionary(Of String, String)) As Boolean
-        Dim time As Date = Date.Now.AddSeconds(10), r As Boolean
+        Dim deadline As Date = Date.Now.AddSeconds(10), r As Boolean
 
         Dim fn As String = Path.Combine(Config.WorkPath, String.Format("ret{0:000}.xml", _ID))
-        While Date.Now.Ticks <= time.Ticks
+        While Date.Now.Ticks <= deadline.Ticks
             If File.Exists(fn) Then
                 r = True
                 Exit While

@@ -56,19 +56,19 @@ Public Class MainForm
         End If
     End Sub
 
-    Private s As New Server
-    Private h As ServiceHost
+    Private _Server As New Server
+    Private _ServiceHost As ServiceHost
 
     Private Sub MainForm_FormClosed(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
-        s.Stop()
-        h.Close()
+        _Server.Stop()
+        _ServiceHost.Close()
     End Sub
 
     Private Sub MainForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
-        s.Start()
+        _Server.Start()
         ' No endpoints are added here, so they must come from the application configuration.
-        h = New ServiceHost(GetType(PMHostService))
-        h.Open()
+        _ServiceHost = New ServiceHost(GetType(PMHostService))
+        _ServiceHost.Open()
         ' Runs RoomManager's shared constructor now rather than on first use. The name must match
         ' the namespace-qualified type, or Type.GetType returns Nothing and this line throws.
         System.Runtime.CompilerServices.RuntimeHelpers.RunClassConstructor(Type.GetType("PMHost.RoomManager").TypeHandle)
@@ -134,17 +134,17 @@ Public Class MainForm
         Else
             systype = "PACKAGE"
         End If
-        Dim listresult As String = ""
+        Dim iniVersion As String = ""
         ' Entries read "system type|INI section|minimum version". The first matching entry whose
         ' INI VERSION parses decides. Versions compare as numbers, e.g. 1.95 passes 1.909 but 1.10
         ' does not.
         For Each req As String In RequireMagicVersion
-            Dim w() As String = req.Split("|"c)
-            If systype = w(0) Then
-                Dim reqtype As String = w(1)
-                Dim reqversion As Double = CDbl(w(2))
-                listresult = Util.GetINIValue(reqtype, "VERSION", MagicIni)
-                If listresult <> "Failure" AndAlso Double.TryParse(listresult, magicver) Then
+            Dim fields() As String = req.Split("|"c)
+            If systype = fields(0) Then
+                Dim reqtype As String = fields(1)
+                Dim reqversion As Double = CDbl(fields(2))
+                iniVersion = Util.GetINIValue(reqtype, "VERSION", MagicIni)
+                If iniVersion <> "Failure" AndAlso Double.TryParse(iniVersion, magicver) Then
                     If magicver >= reqversion Then
                         _VersionInfo = New VersionInfo With {.PMHostVersion = VERSION, .MagicVersion = magicver, .SystemType = reqtype}
                         Exit Sub
@@ -165,17 +165,17 @@ Public Class MainForm
     End Function
 
     Private Sub VersionUnmatch(ByVal systemtype As String, ByVal seeking As String)
-        Dim m As String = ""
+        Dim systemName As String = ""
         Select Case systemtype
             Case "KARAOKE"
-                m = "カラオケ"
+                systemName = "カラオケ"
             Case "SPARESORT"
-                m = "温浴"
+                systemName = "温浴"
             Case "HOTEL"
-                m = "ホテル"
+                systemName = "ホテル"
         End Select
         MessageBox.Show("バージョンが一致しない為起動できません。" & vbCrLf & _
-                        m & "システムのバージョン" & seeking & "以上を導入してください。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        systemName & "システムのバージョン" & seeking & "以上を導入してください。", "エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
         CloseApp()
     End Sub
 

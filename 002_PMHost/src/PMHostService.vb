@@ -323,10 +323,10 @@ Public Class PMHostService
         ' gaps are allowed. Fields are tab-separated: name, Amount, Price, then optionally the
         ' tax type and the reduced-tax flag.
         Do
-            Dim fd As String = "Item" & idx
+            Dim itemKey As String = "Item" & idx
 
-            If rdata.ContainsKey(fd) Then
-                Dim value As String = rdata.Item(fd)
+            If rdata.ContainsKey(itemKey) Then
+                Dim value As String = rdata.Item(itemKey)
 
                 If value.IndexOf(ControlChars.Tab) >= 0 Then
                     Dim itemdata As String() = value.Split(ControlChars.Tab)
@@ -563,13 +563,13 @@ Public Class PMHostService
     ''' files are cleared, and this also removes the request file that was never accepted.
     ''' </summary>
     Private Function WaitForAccept(ByVal cmd As String) As Boolean
-        Dim st As Date = Date.Now
+        Dim deadline As Date = Date.Now
 
-        st = st.AddSeconds(30)
+        deadline = deadline.AddSeconds(30)
 
-        Dim timeout As Long = st.Ticks
+        Dim deadlineTicks As Long = deadline.Ticks
 
-        Do While Date.Now.Ticks <= timeout
+        Do While Date.Now.Ticks <= deadlineTicks
             Dim search As String = String.Format("{0}{1:000}.acc", cmd, _TInfo.TerminalID)
             Dim resfile As String = IO.Path.Combine(Config.WorkPath, search)
 
@@ -595,16 +595,16 @@ Public Class PMHostService
     ''' otherwise.
     ''' </summary>
     Private Function ReadResult(ByRef status As Integer, ByRef msg As String, ByRef data As Dictionary(Of String, String), Optional ByRef datalist As List(Of Dictionary(Of String, String)) = Nothing) As Boolean
-        Dim st As Date = Date.Now
+        Dim deadline As Date = Date.Now
 
-        st = st.AddSeconds(60)
+        deadline = deadline.AddSeconds(60)
 
-        Dim timeout As Long = st.Ticks
+        Dim deadlineTicks As Long = deadline.Ticks
         Dim res As Boolean = False
 
         Dim resfile As String = IO.Path.Combine(Config.WorkPath, String.Format("ret{0:000}.xml", _TInfo.TerminalID))
 
-        Do While Date.Now.Ticks <= timeout
+        Do While Date.Now.Ticks <= deadlineTicks
             If IO.File.Exists(resfile) Then
                 res = True
                 Exit Do
@@ -683,8 +683,8 @@ Public Class PMHostService
                     data = New Dictionary(Of String, String)
 
                     If dnode IsNot Nothing Then
-                        For Each dd As Xml.XmlNode In dnode.ChildNodes
-                            data.Add(dd.Name, dd.InnerText)
+                        For Each child As Xml.XmlNode In dnode.ChildNodes
+                            data.Add(child.Name, child.InnerText)
                         Next
                     End If
 
@@ -692,7 +692,7 @@ Public Class PMHostService
                     ' name would collide with it and make Add throw.
                     ReadReceiptFile(data)
                 Else
-                    Dim qind As Integer = 1
+                    Dim guestNo As Integer = 1
 
                     datalist = New List(Of Dictionary(Of String, String))
 
@@ -702,20 +702,20 @@ Public Class PMHostService
                     ' entry. data is reassigned on every pass, so the caller's data ends up as
                     ' the last guest's dictionary. ReadReceiptFile is not called on this path.
                     Do
-                        Dim dnode As Xml.XmlNode = doc.SelectSingleNode("/OrderResult/Data/Guest" & qind.ToString("D2"))
+                        Dim dnode As Xml.XmlNode = doc.SelectSingleNode("/OrderResult/Data/Guest" & guestNo.ToString("D2"))
 
                         data = New Dictionary(Of String, String)
 
                         If dnode IsNot Nothing Then
-                            For Each dd As Xml.XmlNode In dnode.ChildNodes
-                                data.Add(dd.Name, dd.InnerText)
+                            For Each child As Xml.XmlNode In dnode.ChildNodes
+                                data.Add(child.Name, child.InnerText)
                             Next
                         End If
 
                         datalist.Add(data)
 
-                        qind += 1
-                    Loop Until doc.SelectSingleNode("/OrderResult/Data/Guest" & qind.ToString("D2")) Is Nothing
+                        guestNo += 1
+                    Loop Until doc.SelectSingleNode("/OrderResult/Data/Guest" & guestNo.ToString("D2")) Is Nothing
                 End If
 
                 ' After a successful parse, the result is deleted together with this
@@ -795,29 +795,29 @@ Public Class PMHostService
     Private Sub WriteXml(ByVal filename As String, ByVal rootname As String, ByVal data As Dictionary(Of String, String))
         DeleteResultFile()
 
-        Dim myxml As Xml.XmlTextWriter = Nothing
+        Dim writer As Xml.XmlTextWriter = Nothing
 
         Try
             ' The file is written under a leading underscore and renamed only after it is
             ' closed, so the unprefixed name appears only once the content is complete. The
             ' underscore name also falls outside DeleteResultFile's prefix match.
-            myxml = New Xml.XmlTextWriter(IO.Path.Combine(Config.WorkPath, String.Format("_{0}{1:000}.xml", filename, _TInfo.TerminalID)), System.Text.Encoding.UTF8)
+            writer = New Xml.XmlTextWriter(IO.Path.Combine(Config.WorkPath, String.Format("_{0}{1:000}.xml", filename, _TInfo.TerminalID)), System.Text.Encoding.UTF8)
 
-            myxml.WriteStartDocument()
-            myxml.WriteStartElement(rootname)
+            writer.WriteStartDocument()
+            writer.WriteStartElement(rootname)
 
             ' Elements come out under the given root in the dictionary's enumeration order.
             ' WriteString escapes the values, and a Nothing value gives an empty element. Keys
             ' must be valid XML element names.
-            For Each ff In data.Keys
-                myxml.WriteStartElement(ff)
-                myxml.WriteString(data.Item(ff))
-                myxml.WriteEndElement()
+            For Each key In data.Keys
+                writer.WriteStartElement(key)
+                writer.WriteString(data.Item(key))
+                writer.WriteEndElement()
             Next
 
-            myxml.WriteEndElement()
+            writer.WriteEndElement()
         Finally
-            If myxml IsNot Nothing Then myxml.Close()
+            If writer IsNot Nothing Then writer.Close()
         End Try
 
         ' File.Move throws if the target still exists, for example when the earlier delete
@@ -1164,10 +1164,10 @@ Public Class PMHostService
             ' Same Item0 to Item99 scan as in BeginCheckout, with a longer layout: name,
             ' Amount, Price, time, tax type, reduced-tax flag, field 6, item type.
             Do
-                Dim fd As String = "Item" & idx
+                Dim itemKey As String = "Item" & idx
 
-                If retdata.ContainsKey(fd) Then
-                    Dim value As String = retdata.Item(fd)
+                If retdata.ContainsKey(itemKey) Then
+                    Dim value As String = retdata.Item(itemKey)
 
                     If value.IndexOf(ControlChars.Tab) >= 0 Then
                         Dim itemdata As String() = value.Split(ControlChars.Tab)
@@ -1220,8 +1220,8 @@ Public Class PMHostService
         Catch ex As Exception
             If retdata IsNot Nothing Then
                 Logger.Write("Data Dump:")
-                For Each vv In retdata.Keys
-                    Logger.Write("  {0}={1}", vv, retdata.Item(vv))
+                For Each key In retdata.Keys
+                    Logger.Write("  {0}={1}", key, retdata.Item(key))
                 Next
             End If
             Throw
@@ -1257,20 +1257,20 @@ Public Class PMHostService
                 wdata.Add("C_CATType", cinfo.CATType.ToString)
             End If
 
-            Dim recash As Integer = 0
-            Dim ccash As Integer = 0
+            Dim receivedCash As Integer = 0
+            Dim changeCash As Integer = 0
 
             If details IsNot Nothing Then
                 ' Only one cash entry is allowed. A second one repeats the ReceivedCash key,
                 ' Add throws, and the outer Catch returns ERROR_FILE_UNDEFINED before any file
                 ' is written.
-                For Each dd In details
-                    If dd.PaymentMethod = PaymentMethods.Cash Then
-                        wdata.Add("ReceivedCash", dd.ReceivedAmount.ToString)
-                        wdata.Add("ChangedCash", dd.ChangedAmount.ToString)
+                For Each detail In details
+                    If detail.PaymentMethod = PaymentMethods.Cash Then
+                        wdata.Add("ReceivedCash", detail.ReceivedAmount.ToString)
+                        wdata.Add("ChangedCash", detail.ChangedAmount.ToString)
 
-                        recash = dd.ReceivedAmount
-                        ccash = dd.ChangedAmount
+                        receivedCash = detail.ReceivedAmount
+                        changeCash = detail.ChangedAmount
                     End If
                 Next
             End If
@@ -1280,8 +1280,8 @@ Public Class PMHostService
             ' Logs Cash, Credit or Other(n) for the method. Received and change amounts are
             ' logged only for cash with a positive received amount.
             Logger.Write("CommitCheckout({0}, {1})", _TInfo.TerminalID, If(method = PaymentMethods.Cash, "Cash", If(method = PaymentMethods.Credit, "Credit", "Other(" & method.ToString & ")")))
-            If method = PaymentMethods.Cash AndAlso recash > 0 Then
-                Logger.Write("  Received={0}, Changed={1}", recash, ccash)
+            If method = PaymentMethods.Cash AndAlso receivedCash > 0 Then
+                Logger.Write("  Received={0}, Changed={1}", receivedCash, changeCash)
             End If
 
             If Not WaitForAccept(FID_COMCO) Then
@@ -1363,8 +1363,8 @@ Public Class PMHostService
                 Catch ex As Exception
                     If rdata IsNot Nothing Then
                         Logger.Write("Data Dump:")
-                        For Each vv In rdata.Keys
-                            Logger.Write("  {0}={1}", vv, rdata.Item(vv))
+                        For Each key In rdata.Keys
+                            Logger.Write("  {0}={1}", key, rdata.Item(key))
                         Next
                     End If
                     Throw
@@ -2169,8 +2169,8 @@ Public Class PMHostService
         Catch ex As Exception
             If retdata IsNot Nothing Then
                 Logger.Write("Data Dump:")
-                For Each vv In retdata.Keys
-                    Logger.Write("  {0}={1}", vv, retdata.Item(vv))
+                For Each key In retdata.Keys
+                    Logger.Write("  {0}={1}", key, retdata.Item(key))
                 Next
             End If
             Throw
@@ -2646,8 +2646,8 @@ Public Class PMHostService
         Catch ex As Exception
             If retdata IsNot Nothing Then
                 Logger.Write("Data Dump:")
-                For Each vv In retdata.Keys
-                    Logger.Write("  {0}={1}", vv, retdata.Item(vv))
+                For Each key In retdata.Keys
+                    Logger.Write("  {0}={1}", key, retdata.Item(key))
                 Next
             End If
             Throw

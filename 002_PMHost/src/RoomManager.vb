@@ -15,7 +15,7 @@ Public Class RoomManager
 
     Private Shared BusinessDate As DateTime
 
-    ' ROOMEX.LST を読む(CF89)
+    ' ROOMEX.LST を読む
     Private Shared ReadRoomEx As Boolean
 
     ''' <summary>
@@ -63,7 +63,7 @@ Public Class RoomManager
 
     Public Shared Sub ReadRoomInfo()
         Dim sr As StreamReader = Nothing
-        Dim ln As String = Nothing
+        Dim line As String = Nothing
         Dim counter As Integer
         Dim list As List(Of RoomStat) = New List(Of RoomStat)
         ' A parse or read failure leaves RoomList as it was, because the new list is only assigned
@@ -84,30 +84,30 @@ Public Class RoomManager
                 End Try
             Next
             If sr IsNot Nothing Then
-                ln = sr.ReadLine()
+                line = sr.ReadLine()
                 ' Each line is number,status and, in ROOMEX.LST, also a booking flag and an HHMM
                 ' time; a line of "#" ends the list.
-                While ln IsNot Nothing And ln <> "#"
-                    Dim ary As String() = ln.Split(","c)
+                While line IsNot Nothing And line <> "#"
+                    Dim fields As String() = line.Split(","c)
                     counter += 1
                     Dim stat As RoomStat = New RoomStat()
                     ' Code is the 1-based line position, not the room number.
                     stat.Code = counter
-                    stat.Number = Integer.Parse(ary(0))
-                    stat.Status = Integer.Parse(ary(1))
+                    stat.Number = Integer.Parse(fields(0))
+                    stat.Status = Integer.Parse(fields(1))
 
                     ' 予約情報
                     If ReadRoomEx Then
-                        stat.Booking = Int32.Parse(ary(2)) = 1
+                        stat.Booking = Int32.Parse(fields(2)) = 1
                         If stat.Booking Then
                             ' The HHMM field is added to the business date, so "0930" gives the
                             ' business date at 9:30.
-                            stat.BookingTime = BusinessDate + New TimeSpan(Integer.Parse(ary(3).Substring(0, 2)), Integer.Parse(ary(3).Substring(2, 2)), 0)
+                            stat.BookingTime = BusinessDate + New TimeSpan(Integer.Parse(fields(3).Substring(0, 2)), Integer.Parse(fields(3).Substring(2, 2)), 0)
                         End If
                     End If
 
                     list.Add(stat)
-                    ln = sr.ReadLine()
+                    line = sr.ReadLine()
                 End While
             End If
 
@@ -149,7 +149,7 @@ Public Class RoomManager
                 If XmlDoc.DocumentElement Is Nothing Then Exit Sub
 
                 Dim list As List(Of GuestInfo) = New List(Of GuestInfo)()
-                Dim dics As Dictionary(Of String, GuestInfo) = New Dictionary(Of String, GuestInfo)
+                Dim icIndex As Dictionary(Of String, GuestInfo) = New Dictionary(Of String, GuestInfo)
 
                 For Each node As XmlNode In XmlDoc.SelectNodes("/VisitorList/Visitor")
                     Dim gi As GuestInfo
@@ -165,7 +165,7 @@ Public Class RoomManager
                     ' Only guests with a card ID are indexed; if two share a UID, the later node
                     ' wins.
                     If gi.ICCardID <> "" Then
-                        dics(gi.ICCardID) = gi
+                        icIndex(gi.ICCardID) = gi
                     End If
 
                 Next
@@ -173,7 +173,7 @@ Public Class RoomManager
                 GuestList = list
                 ' Both fields are reassigned from fully built collections, so lookups never see a
                 ' half-filled list.
-                GuestICIndex = dics
+                GuestICIndex = icIndex
             Catch exp As Exception
             End Try
         End If
