@@ -76,7 +76,7 @@ Public Class NPIExPrinter
                                                      ElseIf code.StartsWith("CODE39:") Then
                                                          ctrl = CMD_ALIGN_CENTER & CMD_BARCODE_CODE39 & code.Substring(7) & "*" & ChrW(0) & CMD_ALIGN_LEFT
                                                      ElseIf code.StartsWith("QR:") Then
-                                                         ctrl = CMD_ALIGN_CENTER & CMD_BARCODE_QR & Int((code.Length - 3) / 256) & (code.Length - 3) Mod 256 & code.Substring(3) & CMD_ALIGN_LEFT
+                                                         ctrl = CMD_ALIGN_CENTER & CMD_BARCODE_QR & ChrW((code.Length - 3) \ 256) & ChrW((code.Length - 3) Mod 256) & code.Substring(3) & CMD_ALIGN_LEFT
                                                      ElseIf code.StartsWith("SP") Then
                                                          Dim num As Integer = 0
                                                          If Integer.TryParse(code.Substring(2), num) AndAlso num >= 0 AndAlso num <= 32 Then

@@ -100,6 +100,23 @@ Public Class DeviceTests
         Next
     End Sub
 
+    ' NEC のプリンタは QR の長さを2バイト (上位、下位) で送る。送ったデータはトレースに16進で残る
+    <Fact>
+    Public Sub NecPrinterSendsTheQrLengthAsBytes()
+        Dim before = Settings("ReceiptPrinter")
+        ForgetDevice("_Printer")
+        SetSetting("ReceiptPrinter", "NEC")
+        Logger.CheckLogDir()
+        Try
+            DeviceManager.GetPrinter().PrintText("{QR:ABC}")
+            Dim trace = File.ReadAllLines(Path.Combine(".\log\", "TRACE_" & Date.Now.ToString("dd") & ".log"), Encoding.GetEncoding(932)).Last(Function(l) l.Contains("Print data="))
+            Assert.Contains("1b7104020000" & "0003" & "414243", trace)
+        Finally
+            SetSetting("ReceiptPrinter", before)
+            ForgetDevice("_Printer")
+        End Try
+    End Sub
+
     ' 釣銭機 (Glory) は機械がないので有効にできない: 起動時の初期化 (InitMachine) は初期化失敗 (InitFailure) と 107 のエラーを上げる
     <Fact>
     Public Sub GloryMoneyUnitReportsNoDeviceAtStart()
